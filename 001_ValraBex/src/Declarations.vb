@@ -1,0 +1,11 @@
+Option Compare Text
+
+Imports System.Windows.Forms
+''' <summary>
+''' Module members are shared by the whole program and are reachable without qualification.
+''' </summary>
+Module Declarations
+    Public Tempstring As String
+    Public AA As Integer
+    Public Xfa As Integer
+End Module
