@@ -80,6 +80,8 @@ Public Class Helper
         FileManagerEditors = 24
         Analysis = 25
         Lyrics = 26
+        Dialog
+        Passes
     End Enum
 
     ''' <summary>
@@ -104,6 +106,10 @@ Public Class Helper
         Progres
         EventDo
         UnModal
+        DoDialog
+        OptMsgDlg
+        DoCheckSpecPass
+        DoCheckSpecPermit
     End Enum
 
 #End Region
@@ -291,9 +297,9 @@ Public Class Helper
     ''' exception from a handler is skipped here, and any handlers after it in the list are not
     ''' called.
     ''' </summary>
-    Protected Friend Shared Sub RaiseMyEvent(ByVal HpId As Messkeys, ByVal ID As ConnectionTypes, ByVal SIData1 As Object, ByVal SIData2 As Object,
-                                   ByVal SIData3 As Object, ByVal SIData1Plus As String, ByVal SIData2Plus As String, ByVal SIData3Plus As String, ByVal PlainText As String,
-                                   ByRef AddData As Object, ByRef AddData2 As Object)
+    Public Shared Sub RaiseMyEvent(ByVal HpId As Messkeys, ByVal ID As ConnectionTypes, Optional ByVal SIData1 As Object = Nothing, Optional ByVal SIData2 As Object = Nothing,
+                                   Optional ByVal SIData3 As Object = Nothing, Optional ByVal SIData1Plus As String = "", Optional ByVal SIData2Plus As String = "", Optional ByVal SIData3Plus As String = "", Optional ByVal PlainText As String = "",
+                                   Optional ByRef AddData As Object = Nothing, Optional ByRef AddData2 As Object = Nothing)
         On Error Resume Next
 
         RaiseEvent Connection(HpId, ID, SIData1, SIData2, SIData3, SIData1Plus, SIData2Plus, SIData3Plus, PlainText, AddData, AddData2)

@@ -259,7 +259,7 @@ Public Class Reg
                 ReDim Preserve SubKeys(GetAllSubKeys)
 
                 'Get this subkey's name
-                iCharPos = InStr(sName, Chr$(0), vbTextCompare)
+                iCharPos = InStr(sName, Chr(0), vbTextCompare)
                 If iCharPos > 0 Then
                     SubKeys(GetAllSubKeys) = Left$(sName, (iCharPos - 1))
                 Else

@@ -202,6 +202,12 @@ Public Class SoftFunctions
         Dim HlpCapt As String = KeySi.ToString
         Return Ini.GetStrValue(HlpCapt, CStr(NrResource))
     End Function
+    ''' <summary>
+    ''' SI for the General key, as DB's messages use it.
+    ''' </summary>
+    Public Shared Function SI(ByRef NrResource As Short) As String
+        Return SI(Helper.Messkeys.General, NrResource)
+    End Function
     Public Shared Function PasswordCompare(ByVal vPass As String, ByVal vPassToConfirm As String) As Boolean
         On Error Resume Next
         Dim ResComp As Integer
