@@ -43,6 +43,12 @@ Public Class Helper
         ErrorExc = 5 '(opcja)
         Status = 2
         Ready = 1
+        Confirmation = 6
+        ' Names the Explorer control uses for members above.
+        Information = Info
+        [Error] = ErrorStop
+        Warning = ErrorExc
+        Progress = Status
     End Enum
 
 #End Region
@@ -82,6 +88,32 @@ Public Class Helper
         Lyrics = 26
         Dialog
         Passes
+        ActionError
+        AskInput
+        Error_1
+        ErrorsMSG
+        EventMessage
+        FileTools
+        Folders
+        Info
+        InformationSet
+        Libraries
+        LogError
+        LogInfo
+        Main
+        MsgBox
+        NewFolder
+        OPEN_close_progressbar
+        Operations
+        Processing
+        Progress
+        Question
+        QuestionMessage
+        Results
+        SoftBlocked
+        SpecificInfo
+        YesNoQ
+        x__Confirm
     End Enum
 
     ''' <summary>
@@ -110,6 +142,50 @@ Public Class Helper
         OptMsgDlg
         DoCheckSpecPass
         DoCheckSpecPermit
+        Action
+        ActionResults
+        ActiveX
+        ArchiveCanceled
+        ArchivePrepare
+        ArchiveReady
+        AskInputBox
+        Bin
+        Common
+        Current
+        Errors
+        EventTools
+        Exception
+        Failed
+        Failure
+        Files
+        HiProgress
+        IncorrectEncryptionFile
+        InfoBar
+        InfoBarBottom
+        Listing
+        LogAction
+        LogStatus
+        MyEvents
+        None
+        Operation
+        PasswordEncryptionFile
+        ProgressBar
+        ProgressWindow
+        RefreshGui
+        Shell
+        SinglePass
+        Success
+        TaskStatus
+        Texts
+        UseMessageBox
+        Validation
+        Warning
+        Web
+        ' Names GaltaRel uses for members above; they share the value, so they are the same.
+        ErrorMessage = MessageErr
+        Finished = Done
+        Information = Info
+        Progress = Progres
     End Enum
 
 #End Region

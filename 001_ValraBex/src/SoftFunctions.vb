@@ -20,7 +20,7 @@ Public Class SoftFunctions
         Helper.RaiseMyEvent(Helper.Messkeys.Dialog, Helper.ConnectionTypes.DoDialog, 0, 0, 0, "", "", "", "myinput", OwnerForm, 0)
     End Sub
     Public Shared Sub MyMes(ByVal HlpId As Helper.Messkeys, ByVal Kom As Object, ByVal Kom2 As Object, ByVal Kom3 As Object, _
-                           ByVal DefButton As Byte, ByVal TypeIcon As MyMsgIcons, ByVal TypNapisow As MyMessageButtonsType, ByVal Tytul As Object, _
+                           ByVal DefButton As Byte, Optional ByVal TypeIcon As MyMsgIcons = MyMsgIcons.icon_Question, Optional ByVal TypNapisow As MyMessageButtonsType = MyMessageButtonsType.Yes_YesToAll_No_NoToAll_Cancel, Optional ByVal Tytul As Object = 0, _
                            Optional ByVal ShowDoNotAsk As Boolean = False)
         On Error Resume Next
         Dim HlpCapt As String = HlpId.ToString
@@ -137,7 +137,7 @@ Public Class SoftFunctions
 
     Public Shared Function Message(ByVal HlpId As Helper.Messkeys, ByVal Kom As Object, _
                                   ByVal Kom2 As Object, ByVal Kom3 As Object, ByVal Przyciski As MsgBoxStyle, _
-                                  ByVal Tytul As Object) As MsgBoxResult
+                                  Optional ByVal Tytul As Object = 0) As MsgBoxResult
         On Error Resume Next
         Dim HlpCapt As String = HlpId.ToString
         Dim MessResul As MsgBoxResult
@@ -305,6 +305,7 @@ Public Class SoftFunctions
         Abort
         Ignore
         UseExists
+        NoResponse = NotAnswered
     End Enum
 
     Public Structure MyMessSetupStruc

@@ -6,7 +6,7 @@ Imports System.IO
 Imports System.Windows.Forms
 Imports ICSharpCode.SharpZipLib.Zip
 Imports ICSharpCode.SharpZipLib.BZip2
-Imports ICSharpCode.SharpZipLib.Checksums
+Imports ICSharpCode.SharpZipLib.Checksum
 Imports ICSharpCode.SharpZipLib.Tar
 Imports ICSharpCode.SharpZipLib.GZip
 Imports ValraBex
@@ -25,6 +25,11 @@ Public Class Archives
     ''' same archive.
     ''' </summary>
     Public FilesList() As ListViewItem
+    ''' <summary>
+    ''' Password for the archive in work. The host sets it when asked with "passarch"; the text
+    ''' "cancel" stops the operation.
+    ''' </summary>
+    Public Shared CurrentPassword As String
 #End Region
 
 #Region " Events "
@@ -81,7 +86,7 @@ Public Class Archives
                 If My.Computer.FileSystem.DirectoryExists(DestPath) Then
                     ' DefaultButton2 makes No the default. No returns False with nothing
                     ' extracted.
-                    If SoftFunctions.Message(SoftFunctions.Messkeys.Question, 98, ExtractName, 99, MsgBoxStyle.Question + MsgBoxStyle.YesNo + MsgBoxStyle.DefaultButton2, 0) = MsgBoxResult.No Then Exit Function
+                    If SoftFunctions.Message(Helper.Messkeys.Question, 98, ExtractName, 99, MsgBoxStyle.Question + MsgBoxStyle.YesNo + MsgBoxStyle.DefaultButton2, 0) = MsgBoxResult.No Then Exit Function
                 End If
                 ' CreateDirectory does nothing when the folder already exists.
                 Directory.CreateDirectory(DestPath)
@@ -111,7 +116,7 @@ Public Class Archives
                                   Optional ByVal ArchiveFileName As String = "") As Boolean
         On Error Resume Next
         If Helper.cFilesCol.Count = 0 Then
-            SoftFunctions.Message(SoftFunctions.Messkeys.Question, 2, 78, 0, MsgBoxStyle.Exclamation, 0)
+            SoftFunctions.Message(Helper.Messkeys.Question, 2, 78, 0, MsgBoxStyle.Exclamation, 0)
             Exit Function
         End If
         Dim ArchiveType As String = CStr(Reg.GetValue(True, "Archiver\ArchiveGeneral", "ArchType", "ZIP"))
@@ -139,7 +144,7 @@ Public Class Archives
         End If
 
         If My.Computer.FileSystem.FileExists(ArchivePath) Then
-            If SoftFunctions.Message(SoftFunctions.Messkeys.YesNoQ, 55, ArchivePath, 54, MsgBoxStyle.DefaultButton2 + MsgBoxStyle.Question + MsgBoxStyle.YesNo, 0) = MsgBoxResult.No Then
+            If SoftFunctions.Message(Helper.Messkeys.YesNoQ, 55, ArchivePath, 54, MsgBoxStyle.DefaultButton2 + MsgBoxStyle.Question + MsgBoxStyle.YesNo, 0) = MsgBoxResult.No Then
                 RaiseEvent Connection(Helper.ConnectionTypes.Finished, 0, 0, 0, "", 0)
                 Exit Function
             Else
@@ -232,8 +237,8 @@ Public Class Archives
                     SystemCommons.SHGetFileInfo(Path.GetExtension(sfi_new.Path), 0, returnValueXX, SystemCommons.cbFileInfo, sfi)
                     lvi.ImageIndex = returnValueXX.iIcon
                     lvi.SubItems.Add(returnValueXX.szTypeName)
-                    lvi.SubItems.Add(Mathematic.CurrencyToString(False, CDec(HojItem.Size), Mathematic.CurrencyMethoda.Byte, True))
-                    lvi.SubItems.Add(Mathematic.CurrencyToString(False, CDec(HojItem.CompressedSize), Mathematic.CurrencyMethoda.Byte, True))
+                    lvi.SubItems.Add(Mathematic.CurrencyToString(False, CDec(HojItem.Size), Mathematic.CurrencyMethoda.Bytes, True))
+                    lvi.SubItems.Add(Mathematic.CurrencyToString(False, CDec(HojItem.CompressedSize), Mathematic.CurrencyMethoda.Bytes, True))
                 End If
 
                 If HojItem.IsCrypted Then
@@ -589,7 +594,7 @@ Public Class Archives
                             ' Attention:
                             ' This is currently potentially unstable! Because a File can be a file
                             ' or a DIR! So it should be changed later.
-                            If SoftFunctions.Message(SoftFunctions.Messkeys.YesNoQ, _
+                            If SoftFunctions.Message(Helper.Messkeys.YesNoQ, _
                                                      55, fileName, 54, _
                                                      MsgBoxStyle.Critical + _
                                                      MsgBoxStyle.Question + _
@@ -655,7 +660,7 @@ EndPoint:
         NewFileName = Files.MiscFileRoutines.IncFileName(NewFileName)
         Dim MyNewFile As FileStream = File.Create(NewFileName)
 
-        BZip2.Decompress(MyBZip, MyNewFile)
+        BZip2.Decompress(MyBZip, MyNewFile, True)
         MyBZip.Close()
         MyBZip.Dispose()
         MyNewFile.Flush()
@@ -675,7 +680,7 @@ EndPoint:
         TargetDestPath = IO.Path.ChangeExtension(TargetDestPath, ".bz")
         Dim MyBZip As FileStream = File.Create(TargetDestPath)
 
-        BZip2.Compress(MyStream2, MyBZip, 4096 - 70)
+        BZip2.Compress(MyStream2, MyBZip, True, 4096 - 70)
         MyStream2.Close()
         MyStream2.Dispose()
         MyBZip.Close()
@@ -855,6 +860,82 @@ EndPoint:
 
         RaiseEvent Connection(Helper.ConnectionTypes.Finished, 92, 0, 0, TargetDestPath, 0)
     End Sub
+#End Region
+
+#Region " Filters "
+    ''' <summary>
+    ''' True when the file is to be packed by the compression options of Archive.ArchHelper.OPT
+    ''' (LoadArchOpt fills them): its name and attributes are not excluded, it is not hidden
+    ''' unless hidden files are included, and its date and size are within the set limits.
+    ''' </summary>
+    Public Shared Function FilterFilesForCompression(ByVal FilePath As String, ByVal FileItem As Helper.ShellFileInfo) As Boolean
+        Dim O As Archive.ArchHelper.ArchOptions = Archive.ArchHelper.OPT
+        Dim FI As New FileInfo(FilePath)
+        If O.ExcludeFilesUseCM AndAlso MatchesMask(FI.Name, O.ExcludeFilesDataCM) Then Return False
+        If O.ExcludeAttrUseCM AndAlso MatchesAttribute(FI.Attributes, O.ExcludeAttrDataCM) Then Return False
+        If Not O.IncludeHiddenCM AndAlso (FI.Attributes And FileAttributes.Hidden) <> 0 Then Return False
+        If O.BeforeDateUseCM AndAlso DateOfType(FI, O.BeforeDateTypeCM) < O.BeforeDateDataCM Then Return False
+        If O.AfterDateUseCM AndAlso DateOfType(FI, O.AfterDateTypeCM) > O.AfterDateDataCM Then Return False
+        If O.SizeLargerUseCM AndAlso FI.Length > O.SizeLargerDataCM * UnitBytes(O.SizeLargerTypeCM) Then Return False
+        If O.SizeSmallerUseCM AndAlso FI.Length < O.SizeSmallerDataCM * UnitBytes(O.SizeSmallerTypeCM) Then Return False
+        Return True
+    End Function
+    ''' <summary>
+    ''' True when the entry is to be extracted by the decompression options of
+    ''' Archive.ArchHelper.OPT. Attributes of -1 (TAR) are not checked. With SkipIfOlder an entry
+    ''' older than an existing TargetPath is skipped. UseFilters False passes every entry.
+    ''' </summary>
+    Public Shared Function FilterFilesForDeCompression(ByVal EntryName As String, ByVal TargetPath As String, ByVal EntryDate As Date, ByVal Attributes As Integer, ByVal Size As Long, ByVal UseFilters As Boolean) As Boolean
+        Dim O As Archive.ArchHelper.ArchOptions = Archive.ArchHelper.OPT
+        If Not UseFilters Then Return True
+        If O.ExcludeFilesUseDE AndAlso MatchesMask(Path.GetFileName(EntryName), O.ExcludeFilesDataDE) Then Return False
+        If O.ExcludeAttrUseDE AndAlso Attributes <> -1 AndAlso MatchesAttribute(CType(Attributes And &HFFFF, FileAttributes), O.ExcludeAttrDataDE) Then Return False
+        If O.BeforeDateUseDE AndAlso EntryDate < O.BeforeDateDataDE Then Return False
+        If O.AfterDateUseDE AndAlso EntryDate > O.AfterDateDataDE Then Return False
+        If O.SizeLargerUseDE AndAlso Size > O.SizeLargerDataDE * UnitBytes(O.SizeLargerTypeDE) Then Return False
+        If O.SizeSmallerUseDE AndAlso Size < O.SizeSmallerDataDE * UnitBytes(O.SizeSmallerTypeDE) Then Return False
+        If O.SkipIfOlderDE AndAlso File.Exists(TargetPath) AndAlso EntryDate < File.GetLastWriteTime(TargetPath) Then Return False
+        Return True
+    End Function
+    ''' <summary>
+    ''' Masks are separated by ";" or ",", e.g. "*.tmp;*.bak".
+    ''' </summary>
+    Private Shared Function MatchesMask(ByVal FileName As String, ByVal Masks As String) As Boolean
+        For Each Mask As String In (Masks & "").Split(";"c, ","c)
+            If Trim(Mask) > "" AndAlso FileName Like Trim(Mask) Then Return True
+        Next
+        Return False
+    End Function
+    ''' <summary>
+    ''' Names are those of IO.FileAttributes, e.g. "hidden;system", separated by ";", "," or spaces.
+    ''' </summary>
+    Private Shared Function MatchesAttribute(ByVal Attr As FileAttributes, ByVal Names As String) As Boolean
+        For Each Name As String In (Names & "").Split(";"c, ","c, " "c)
+            If Name > "" AndAlso Array.IndexOf(Split(Attr.ToString.ToLower, ", "), Name.ToLower) >= 0 Then Return True
+        Next
+        Return False
+    End Function
+    ''' <summary>
+    ''' Date type "created" or "accessed"; anything else ("modif") is the last write time.
+    ''' </summary>
+    Private Shared Function DateOfType(ByVal FI As FileInfo, ByVal DateType As String) As Date
+        Select Case DateType
+            Case "created" : Return FI.CreationTime
+            Case "accessed" : Return FI.LastAccessTime
+            Case Else : Return FI.LastWriteTime
+        End Select
+    End Function
+    ''' <summary>
+    ''' Size unit B, KB, MB or GB in bytes.
+    ''' </summary>
+    Private Shared Function UnitBytes(ByVal Unit As String) As Long
+        Select Case Unit
+            Case "KB" : Return 1024
+            Case "MB" : Return 1048576
+            Case "GB" : Return 1073741824
+            Case Else : Return 1
+        End Select
+    End Function
 #End Region
 
 #End Region

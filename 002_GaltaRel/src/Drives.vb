@@ -148,9 +148,9 @@ Public Class Drives
         DRW.UsedSizeGBstr = Mathematic.CurrencyToString(True, DRW.UsedSizeB, Mathematic.CurrencyMethoda.GB, False)
         DRW.UsedSizeTBstr = Mathematic.CurrencyToString(True, DRW.UsedSizeB, Mathematic.CurrencyMethoda.TB, False)
 
-        DRW.FreeSizeBstr = Mathematic.CurrencyToString(True, DRW.FreeSizeB, Mathematic.CurrencyMethoda.BASIC, False)
-        DRW.TotalSizeBstr = Mathematic.CurrencyToString(True, DRW.TotalSizeB, Mathematic.CurrencyMethoda.BASIC, False)
-        DRW.UsedSizeBstr = Mathematic.CurrencyToString(True, DRW.UsedSizeB, Mathematic.CurrencyMethoda.BASIC, False)
+        DRW.FreeSizeBstr = Mathematic.CurrencyToString(True, DRW.FreeSizeB, Mathematic.CurrencyMethoda.Bytes, False)
+        DRW.TotalSizeBstr = Mathematic.CurrencyToString(True, DRW.TotalSizeB, Mathematic.CurrencyMethoda.Bytes, False)
+        DRW.UsedSizeBstr = Mathematic.CurrencyToString(True, DRW.UsedSizeB, Mathematic.CurrencyMethoda.Bytes, False)
 
         ' Units are powers of 1024. For example, 1073741824 bytes gives 1 GB.
         DRW.FreeSizeKB = DRW.FreeSizeB / 1024

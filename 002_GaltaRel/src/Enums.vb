@@ -25,6 +25,53 @@ Public Class MovingFiles
     End Enum
 End Class
 
+''' <summary>
+''' Commands of Explorer.SpecialActions. Numbering starts at 1, as above.
+''' </summary>
+Public Enum BrowserActions
+    CopySelected = 1
+    CopyTo
+    CutSelected
+    Delete
+    Deselect
+    DeselectChecked
+    Dir
+    EraseFolder
+    FilInfoDialog
+    FiltrBy
+    GoUp
+    MoveTo
+    NewFolder
+    PasteSelected
+    Recycle
+    Redraw
+    Refresh
+    Rename
+    RenameDisk
+    Run
+    SelectAll
+    SelectAllChecked
+    SelectArchives
+    SelectExtensions
+    SelectFile
+    SelectFiles
+    SelectFolders
+    SelectWord
+    Shortcut
+    ToggleView
+End Enum
+''' <summary>
+''' View modes of Explorer.SetViewStyle.
+''' </summary>
+Public Enum ListViewStyle
+    Details = 1
+    LargeIcon
+    List
+    SmallIcon
+    Thumbnail
+    Tile
+End Enum
+
 Public Class AudioControl
     Public Enum MuteState As Integer
         Muted = 1

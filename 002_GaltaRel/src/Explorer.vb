@@ -346,7 +346,7 @@ Public Class Explorer
                 ' Example output: "C:\ Total 12 object(s) Free: <free> of <total> total", with
                 ' sizes from Drives.DRW formatted by CurrencyToString. When OneDriveInfo fails,
                 ' the root is shown with Drives.DRW.Erroro instead.
-                dStat = System.IO.Path.GetPathRoot(dname) & " Total " & explorerBrowser.Items.Count & " object(s) Free: " & ValraBex.Mathematic.CurrencyToString(False, Drives.DRW.FreeSizeB, ValraBex.Mathematic.CurrencyMethoda.mBytes, True) & " of " & ValraBex.Mathematic.CurrencyToString(False, Drives.DRW.TotalSizeB, ValraBex.Mathematic.CurrencyMethoda.mBytes, True) & " total"
+                dStat = System.IO.Path.GetPathRoot(dname) & " Total " & explorerBrowser.Items.Count & " object(s) Free: " & ValraBex.Mathematic.CurrencyToString(False, Drives.DRW.FreeSizeB, ValraBex.Mathematic.CurrencyMethoda.MB, True) & " of " & ValraBex.Mathematic.CurrencyToString(False, Drives.DRW.TotalSizeB, ValraBex.Mathematic.CurrencyMethoda.MB, True) & " total"
             Else
                 dStat = System.IO.Path.GetPathRoot(dname) & " " & Drives.DRW.Erroro
             End If
@@ -363,7 +363,7 @@ Public Class Explorer
                     dStat = "Total " & explorerBrowser.Items.Count & " connections"
                 Case Else
                     If Drives.OneDriveInfo(dname) Then
-                        dStat = System.IO.Path.GetPathRoot(dname) & " Total " & explorerBrowser.Items.Count & " object(s) Free: " & ValraBex.Mathematic.CurrencyToString(False, Drives.DRW.FreeSizeB, ValraBex.Mathematic.CurrencyMethoda.mBytes, True) & " of " & ValraBex.Mathematic.CurrencyToString(False, Drives.DRW.TotalSizeB, ValraBex.Mathematic.CurrencyMethoda.mBytes, True) & " total"
+                        dStat = System.IO.Path.GetPathRoot(dname) & " Total " & explorerBrowser.Items.Count & " object(s) Free: " & ValraBex.Mathematic.CurrencyToString(False, Drives.DRW.FreeSizeB, ValraBex.Mathematic.CurrencyMethoda.MB, True) & " of " & ValraBex.Mathematic.CurrencyToString(False, Drives.DRW.TotalSizeB, ValraBex.Mathematic.CurrencyMethoda.MB, True) & " total"
                     Else
                         dStat = System.IO.Path.GetPathRoot(dname) & " " & Drives.DRW.Erroro
                     End If

@@ -1682,12 +1682,12 @@ ErrHandler:
             .SizeGB = .Size / 1024 / 1024 / 1024
 
 
-            .SizeStr = Helper.CurrencyToString(False, FII.Size,
-                                               Helper.CurrencyMethoda.bytes, False)
+            .SizeStr = Mathematic.CurrencyToString(False, FII.Size,
+                                               Mathematic.CurrencyMethoda.bytes, False)
 
-            .SizeStrKB = Helper.CurrencyToString(False, FII.Size, Helper.CurrencyMethoda.KB, False)
-            .SizeStrMB = Helper.CurrencyToString(False, FII.Size, Helper.CurrencyMethoda.MB, False)
-            .SizeStrGB = Helper.CurrencyToString(False, FII.Size, Helper.CurrencyMethoda.GB, False)
+            .SizeStrKB = Mathematic.CurrencyToString(False, FII.Size, Mathematic.CurrencyMethoda.KB, False)
+            .SizeStrMB = Mathematic.CurrencyToString(False, FII.Size, Mathematic.CurrencyMethoda.MB, False)
+            .SizeStrGB = Mathematic.CurrencyToString(False, FII.Size, Mathematic.CurrencyMethoda.GB, False)
 
             '/////////////////////////////////////////////////////////////////
             '   VERSION INFO

@@ -431,8 +431,8 @@ Public Class ArchiveLister
                     End If
                     ' The column order is type, size, compressed size, date, encrypted flag, sort
                     ' key. The folder rows below fill the same columns with blanks.
-                    LItem1.SubItems.Add(CurrencyToString(False, EntryStream.Size, CurrencyMethoda.BytesToFriendly, True)) 'Data1
-                    LItem1.SubItems.Add(CurrencyToString(False, EntryStream.CompressedSize, CurrencyMethoda.BytesToFriendly, True)) 'Data2
+                    LItem1.SubItems.Add(CurrencyToString(False, EntryStream.Size, CurrencyMethoda.Auto, True)) 'Data1
+                    LItem1.SubItems.Add(CurrencyToString(False, EntryStream.CompressedSize, CurrencyMethoda.Auto, True)) 'Data2
                     LItem1.SubItems.Add(EntryStream.DateTime.ToString)
                     LItem1.SubItems.Add(EntryStream.IsCrypted)
                     LItem1.SubItems.Add("B" & LItem.DisplayName)
@@ -601,8 +601,8 @@ Public Class ArchiveLister
                     SHGetFileInfo(IO.Path.GetExtension(LItem.Path), 0, fattrs, cbFileInfo, j)
                     LItem1.ImageIndex = fattrs.iIcon
                     LItem1.SubItems.Add(fattrs.szTypeName)
-                    LItem1.SubItems.Add(CurrencyToString(False, EntryStream.TarHeader.Size, CurrencyMethoda.BytesToFriendly, True)) 'Data1
-                    LItem1.SubItems.Add(CurrencyToString(False, EntryStream.Size, CurrencyMethoda.BytesToFriendly, True)) 'Data2
+                    LItem1.SubItems.Add(CurrencyToString(False, EntryStream.TarHeader.Size, CurrencyMethoda.Auto, True)) 'Data1
+                    LItem1.SubItems.Add(CurrencyToString(False, EntryStream.Size, CurrencyMethoda.Auto, True)) 'Data2
                     LItem1.SubItems.Add(EntryStream.ModTime.ToString)
                     ' The encrypted column is always False for TAR rows.
                     LItem1.SubItems.Add(False)

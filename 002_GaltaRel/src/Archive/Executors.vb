@@ -28,7 +28,7 @@ Public Class Executors : Inherits ArchHelper
         ' Finally block logs the new archive only while it is still True.
         CreateZipArchive.Succes = True
         Dim Scurrent As String
-        Dim myArchive_crc As ICSharpCode.SharpZipLib.Checksums.Crc32
+        Dim myArchive_crc As ICSharpCode.SharpZipLib.Checksum.Crc32
         Dim myArchive_FactoryEntry As ICSharpCode.SharpZipLib.Zip.ZipEntryFactory
         Dim Password As String
         Dim TotalDataToScan As Long
@@ -49,7 +49,7 @@ Public Class Executors : Inherits ArchHelper
                 ' An empty password or the "cancel" reply aborts creation. Exit Function still
                 ' runs the Finally block, which closes the stream without logging.
                 If Password = "" Or Password = "cancel" Then
-                    Message(ValraBex.Helper.Messkeys.MsgBox, 121, 120, 0, MsgBoxStyle.Exclamation, SoftName)
+                    SoftFunctions.Message(ValraBex.Helper.Messkeys.MsgBox, 121, 120, 0, MsgBoxStyle.Exclamation, SoftName)
                     CreateZipArchive.Succes = False
                     Exit Function
                 End If
@@ -60,7 +60,7 @@ Public Class Executors : Inherits ArchHelper
                 RaiseMyEvent(ValraBex.Helper.Messkeys.Progress, ValraBex.Helper.ConnectionTypes.MyEvents, , , , , , , "openprogress")
             End If
             Scurrent = ""
-            myArchive_crc = New ICSharpCode.SharpZipLib.Checksums.Crc32
+            myArchive_crc = New ICSharpCode.SharpZipLib.Checksum.Crc32
             CreateZipArchive.ReturnString = TargetDestArchive
             ' The password is set before the first PutNextEntry so that it applies to the entries
             ' that follow.
@@ -183,7 +183,7 @@ Public Class Executors : Inherits ArchHelper
                 If My.Computer.FileSystem.DirectoryExists(DestinationFolder) Then
                     ' The default button is No, and No cancels the whole extraction. Yes extracts
                     ' into the existing folder.
-                    If Message(ValraBex.Helper.Messkeys.Progress, 98, DestinationFolder, 158, MsgBoxStyle.Question + MsgBoxStyle.YesNo + MsgBoxStyle.DefaultButton2) = MsgBoxResult.No Then
+                    If SoftFunctions.Message(ValraBex.Helper.Messkeys.Progress, 98, DestinationFolder, 158, MsgBoxStyle.Question + MsgBoxStyle.YesNo + MsgBoxStyle.DefaultButton2) = MsgBoxResult.No Then
                         RaiseMyEvent(ValraBex.Helper.Messkeys.MsgBox, ValraBex.Helper.ConnectionTypes.LogAction, 37)
                         Failed = True
                         Exit Try
@@ -287,7 +287,7 @@ Public Class Executors : Inherits ArchHelper
                                 ' success is logged.
                                 If Not OPT.OverwiteDE Then
                                     If My.Computer.FileSystem.FileExists(t) Then
-                                        Dim OverwriteOption As MsgBoxResult = Message(ValraBex.Helper.Messkeys.Progress, 157, fileName, 99, MsgBoxStyle.Question + MsgBoxStyle.YesNoCancel, SoftName)
+                                        Dim OverwriteOption As MsgBoxResult = SoftFunctions.Message(ValraBex.Helper.Messkeys.Progress, 157, fileName, 99, MsgBoxStyle.Question + MsgBoxStyle.YesNoCancel, SoftName)
                                         If OverwriteOption = MsgBoxResult.Yes Then
                                             OPT.OverwiteDE = True
                                         End If
@@ -949,7 +949,7 @@ Public Class Executors : Inherits ArchHelper
             ' When the folder already exists, a message is shown and nothing is added. Failed
             ' stays False on this path, so the Finally block still logs status 71.
             If outZipFile.FindEntry(newPath, True) > -1 Then
-                Message(ValraBex.Helper.Messkeys.Progress, 98, 0, 0, MsgBoxStyle.Exclamation)
+                SoftFunctions.Message(ValraBex.Helper.Messkeys.Progress, 98, 0, 0, MsgBoxStyle.Exclamation)
                 Exit Try
             Else
                 outZipFile.BeginUpdate()
@@ -1025,7 +1025,7 @@ Public Class Executors : Inherits ArchHelper
             If My.Computer.FileSystem.FileExists(DestFolderx) Then
                 ' The same Yes/No/Cancel rules as Unzip apply: Yes turns on the shared overwrite
                 ' option, No picks a numbered name, and Cancel stops.
-                OverwriteOption = Message(ValraBex.Helper.Messkeys.Progress, 157, DestFolderx, 99, MsgBoxStyle.Question + MsgBoxStyle.YesNoCancel, SoftName)
+                OverwriteOption = SoftFunctions.Message(ValraBex.Helper.Messkeys.Progress, 157, DestFolderx, 99, MsgBoxStyle.Question + MsgBoxStyle.YesNoCancel, SoftName)
                 If OverwriteOption = MsgBoxResult.Yes Then
                     OPT.OverwiteDE = True
                 End If
@@ -1096,7 +1096,7 @@ Public Class Executors : Inherits ArchHelper
         Dim OverwriteOption As MsgBoxResult
         If Not OPT.OverwiteDE Then
             If My.Computer.FileSystem.FileExists(DestFolderx) Then
-                OverwriteOption = Message(ValraBex.Helper.Messkeys.Progress, 157, DestFolderx, 99, MsgBoxStyle.Question + MsgBoxStyle.YesNoCancel, SoftName)
+                OverwriteOption = SoftFunctions.Message(ValraBex.Helper.Messkeys.Progress, 157, DestFolderx, 99, MsgBoxStyle.Question + MsgBoxStyle.YesNoCancel, SoftName)
                 If OverwriteOption = MsgBoxResult.Yes Then
                     OPT.OverwiteDE = True
                 End If
@@ -1167,7 +1167,7 @@ Public Class Executors : Inherits ArchHelper
                 fDir = IO.Path.GetFileNameWithoutExtension(TarFilePath)
                 DestinationFolder = IO.Path.Combine(DestinationFolder, IO.Path.GetFileNameWithoutExtension(TarFilePath))
                 If My.Computer.FileSystem.DirectoryExists(DestinationFolder) Then
-                    If Message(ValraBex.Helper.Messkeys.Progress, 98, DestinationFolder, 158, MsgBoxStyle.Question + MsgBoxStyle.YesNo + MsgBoxStyle.DefaultButton2) = MsgBoxResult.No Then
+                    If SoftFunctions.Message(ValraBex.Helper.Messkeys.Progress, 98, DestinationFolder, 158, MsgBoxStyle.Question + MsgBoxStyle.YesNo + MsgBoxStyle.DefaultButton2) = MsgBoxResult.No Then
                         RaiseMyEvent(ValraBex.Helper.Messkeys.MsgBox, ValraBex.Helper.ConnectionTypes.LogAction, 37)
                         Failed = True
                         Exit Try
@@ -1246,7 +1246,7 @@ Public Class Executors : Inherits ArchHelper
                             If fileName <> String.Empty Then
                                 If Not OPT.OverwiteDE Then
                                     If My.Computer.FileSystem.FileExists(t) Then
-                                        Dim OverwriteOption As MsgBoxResult = Message(ValraBex.Helper.Messkeys.Progress, 157, fileName, 99, MsgBoxStyle.Question + MsgBoxStyle.YesNoCancel, SoftName)
+                                        Dim OverwriteOption As MsgBoxResult = SoftFunctions.Message(ValraBex.Helper.Messkeys.Progress, 157, fileName, 99, MsgBoxStyle.Question + MsgBoxStyle.YesNoCancel, SoftName)
                                         If OverwriteOption = MsgBoxResult.Yes Then
                                             OPT.OverwiteDE = True
                                         End If
@@ -1431,7 +1431,7 @@ Public Class Executors : Inherits ArchHelper
                 ' The folder prompt appears only when the overwrite option is off. Answering No
                 ' cancels the extraction.
                 If My.Computer.FileSystem.DirectoryExists(DestinationFolder) And Not OPT.OverwiteDE Then
-                    If Message(ValraBex.Helper.Messkeys.Progress, 98, DestinationFolder, 158, MsgBoxStyle.Question + MsgBoxStyle.YesNo + MsgBoxStyle.DefaultButton2) = MsgBoxResult.No Then
+                    If SoftFunctions.Message(ValraBex.Helper.Messkeys.Progress, 98, DestinationFolder, 158, MsgBoxStyle.Question + MsgBoxStyle.YesNo + MsgBoxStyle.DefaultButton2) = MsgBoxResult.No Then
                         RaiseMyEvent(ValraBex.Helper.Messkeys.MsgBox, ValraBex.Helper.ConnectionTypes.LogAction, 37)
                         Failed = True
                         Exit Try

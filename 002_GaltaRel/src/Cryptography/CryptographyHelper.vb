@@ -134,7 +134,7 @@ Public MustInherit Class CryptographyHelper
         On Error Resume Next
 
         Dim BinaryReaderObj As BinaryReader
-        Dim Result As HeaderInfo = New Cryptography.CryptographyHelper.HeaderInfo
+        Dim Result As HeaderInfo = New CryptographyHelper.HeaderInfo
 
         If Files.Info.IfWebPath(FilePath) = True Then
             Return Result
@@ -218,7 +218,7 @@ Public MustInherit Class CryptographyHelper
         On Error Resume Next
 
         Dim BinaryReaderObj As BinaryReader
-        Dim Result As HeaderInfo = New Cryptography.CryptographyHelper.HeaderInfo
+        Dim Result As HeaderInfo = New CryptographyHelper.HeaderInfo
 
         'read 500 bytes only
         Dim nArray(0 To 501 - 1) As Byte
@@ -294,7 +294,7 @@ Public MustInherit Class CryptographyHelper
 
         On Error Resume Next
 
-        Dim Result As HeaderInfo = New Cryptography.CryptographyHelper.HeaderInfo
+        Dim Result As HeaderInfo = New CryptographyHelper.HeaderInfo
 
 
         'USE ARRAY OF FileByte
@@ -316,7 +316,7 @@ Public MustInherit Class CryptographyHelper
 
         On Error Resume Next
 
-        Dim Result As HeaderInfo = New Cryptography.CryptographyHelper.HeaderInfo
+        Dim Result As HeaderInfo = New CryptographyHelper.HeaderInfo
 
         'create byte array of string
         Dim TextStringByte() As Byte = System.Text.Encoding.UTF8.GetBytes(TextString)
