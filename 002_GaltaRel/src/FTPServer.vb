@@ -45,6 +45,7 @@ Public Class FTPServer
     Private retValue As Integer
     Private mes As String
     Private Reply As String
+    Private Pending As String = ""
 
     ''' <summary>
     ''' BLOCK_SIZE is Shared, so it is set before any instance field, and the buffer is always 512
@@ -137,7 +138,7 @@ Public Class FTPServer
         Do
             Dim bytes As Integer = dataSocket.Receive(Me.buffer, Me.buffer.Length, 0)
             s = (s & Me.ASCII.GetString(Me.buffer, 0, bytes))
-            If (bytes < Me.buffer.Length) Then
+            If (bytes <= 0) Then
                 Exit Do
             End If
         Loop
@@ -501,6 +502,7 @@ LoginFailed:
                 str.Close()
             End If
             output = New FileStream(locFileName, FileMode.Open)
+            If Not ResumeTransfer Then output.SetLength(0)
             ' The data socket is opened before REST and RETR, which keeps the order PASV, REST,
             ' RETR.
             dataSocket = Me.createDataSocket
@@ -741,29 +743,22 @@ LoginFailed:
     End Sub
 
     ''' <summary>
-    ''' Reads until a receive that does not fill the 512-byte buffer, then keeps only the last
-    ''' complete line. The reply ends in CRLF, so the last split element is empty and the
-    ''' second-to-last holds the line.
+    ''' Reads until a complete line has arrived and returns the first one. Replies that came with
+    ''' it (such as 226 right behind 125) stay in Pending for the next call.
     ''' </summary>
     Private Function ReadReplyLine() As String
         On Error Resume Next
 
-        Do
+        Do While Me.Pending.IndexOf(ControlChars.Lf) < 0
+            Me.bytes = 0
             Me.bytes = Me.ServerSocket.Receive(Me.buffer, Me.buffer.Length, 0)
-            Me.mes = (Me.mes & Me.ASCII.GetString(Me.buffer, 0, Me.bytes))
-            If (Me.bytes < Me.buffer.Length) Then
-                Exit Do
-            End If
+            If Me.bytes <= 0 Then Return Me.mes
+            Me.Pending = (Me.Pending & Me.ASCII.GetString(Me.buffer, 0, Me.bytes))
         Loop
 
-        Dim lineFeed As Char() = New Char() {ControlChars.Lf}
-        Dim Replies As String() = Me.mes.Split(lineFeed)
-
-        If (Me.mes.Length > 2) Then
-            Me.mes = Replies(Replies.Length - 2)
-        Else
-            Me.mes = Replies(0)
-        End If
+        Dim lineEnd As Integer = Me.Pending.IndexOf(ControlChars.Lf)
+        Me.mes = Me.Pending.Substring(0, lineEnd)
+        Me.Pending = Me.Pending.Substring(lineEnd + 1)
         ' A dash after the three-digit code marks a multi-line reply that is still going, so the
         ' next call reads more data onto mes until a line with a space there arrives.
         If Not Me.mes.Substring(3, 1).Equals(" ") Then

@@ -1,0 +1,137 @@
+Imports System.IO
+
+''' <summary>
+''' G24 against the FTP server that tests/run starts on 127.0.0.1 (FTP_PORT, FTP_ROOT).
+''' </summary>
+Public Class FtpTests
+
+    Private ReadOnly Root As String = Environment.GetEnvironmentVariable("FTP_ROOT")
+    Private ReadOnly Events As New List(Of FTPServer.ConnectionEnums)
+
+    Private Function Connect(Optional password As String = "secret") As FTPServer
+        Dim ftp As New FTPServer
+        AddHandler ftp.Connection, Sub(ID, Dane) Events.Add(ID)
+        ftp.RemoteHost = "127.0.0.1"
+        ftp.RemotePort = CInt(Environment.GetEnvironmentVariable("FTP_PORT"))
+        ftp.RemoteUser = "tester"
+        ftp.RemotePassword = password
+        ftp.ConnectToServer()
+        Return ftp
+    End Function
+
+    Private Function NewRemoteFolder(name As String) As String
+        Dim folder As String = Path.Combine(Root, name)
+        If Directory.Exists(folder) Then Directory.Delete(folder, True)
+        Directory.CreateDirectory(folder)
+        Return folder
+    End Function
+
+    <Fact>
+    Public Sub G24_ConnectListUploadDownload()
+        File.WriteAllText(Path.Combine(NewRemoteFolder("g24"), "old.txt"), "old")
+        Dim local As String = Path.Combine(Path.GetTempPath(), "g24-up.bin")
+        Dim data(3000) As Byte
+        Call New Random(24).NextBytes(data)
+        File.WriteAllBytes(local, data)
+
+        Dim ftp As FTPServer = Connect()
+        Assert.True(ftp.ServerStatuses.LoggedIN)
+        ftp.ServerDir("/g24")
+        Assert.Equal("old.txt", ftp.FilesList.Single().Text)
+        ftp.upload(local)
+        Assert.Equal(data, File.ReadAllBytes(Path.Combine(Root, "g24", "g24-up.bin")))
+        ftp.SetBinaryMode(True)
+        Assert.Equal(3001L, ftp.GetFileSize("g24-up.bin"))
+        Dim back As String = local & ".back"
+        File.Delete(back)
+        ftp.DownloadFiles("g24-up.bin", back, False, "g24-up.bin")
+        Assert.Equal(data, File.ReadAllBytes(back))
+        Assert.Contains(FTPServer.ConnectionEnums.TransferComplete, Events)
+        ftp.close()
+        Assert.False(ftp.ServerStatuses.LoggedIN)
+    End Sub
+
+    <Fact>
+    Public Sub RemoteFolderAndFileCommandsChangeTheServer()
+        Dim folder As String = NewRemoteFolder("cmds")
+        File.WriteAllText(Path.Combine(folder, "a.txt"), "a")
+        Dim ftp As FTPServer = Connect()
+        ftp.ServerDir("/cmds")
+        ftp.Abort()
+        ftp.mkdir("inner")
+        ftp.renameRemoteFile("a.txt", "b.txt")
+        ftp.ServerDir("/cmds")
+        Assert.Equal("inner", ftp.DirsList.Single().Text)
+        Assert.Equal("b.txt", ftp.FilesList.Single().Text)
+        ftp.deleteRemoteFile("b.txt")
+        ftp.rmdir("inner")
+        Assert.Empty(Directory.GetFileSystemEntries(folder))
+        ftp.ServerDir("/cmds/")
+        ftp.GoUp()
+        Assert.Equal("/", ftp.RemotePath)
+        Assert.Contains("cmds", ftp.DirsList.Select(Function(item) item.Text))
+        ftp.Disconnect()
+        Assert.False(ftp.ServerStatuses.LoggedIN)
+        Assert.Contains(FTPServer.ConnectionEnums.Disconected, Events)
+    End Sub
+
+    <Fact>
+    Public Sub DownloadReplacesOrResumesTheLocalFile()
+        Dim remote As String = Path.Combine(NewRemoteFolder("down"), "r.txt")
+        File.WriteAllText(remote, "0123456789")
+        Dim local As String = Path.Combine(Path.GetTempPath(), "down-r.txt")
+        Dim ftp As FTPServer = Connect()
+        ftp.ServerDir("/down")
+        File.WriteAllText(local, "a much longer local file")
+        ftp.DownloadFiles("r.txt", local, False, "r.txt")
+        Assert.Equal("0123456789", File.ReadAllText(local))
+        File.WriteAllText(local, "01234")
+        ftp.DownloadFiles("r.txt", local, True, "r.txt")
+        Assert.Equal("0123456789", File.ReadAllText(local))
+        ftp.close()
+    End Sub
+
+    <Fact>
+    Public Sub LongListingIsReadWhole()
+        Dim folder As String = NewRemoteFolder("long")
+        For i As Integer = 1 To 400
+            File.WriteAllText(Path.Combine(folder, "file-with-a-rather-long-name-" & i & ".txt"), "x")
+        Next
+        Dim ftp As FTPServer = Connect()
+        ftp.ServerDir("/long")
+        Assert.Equal(400, ftp.FilesList.Length)
+        ftp.close()
+    End Sub
+
+    <Fact>
+    Public Sub ErrorsAreReportedToTheHost()
+        Dim reported As New List(Of String)
+        Dim onConnection As ValraBex.Helper.ConnectionEventHandler =
+            Sub(HpId, ID, D1, D2, D3, P1, P2, P3, Plain, ByRef AddData, ByRef AddData2) reported.Add(HpId & "/" & ID & "/" & Plain)
+        AddHandler ValraBex.Helper.Connection, onConnection
+        Try
+            Dim refused As FTPServer = Connect("wrong")
+            Assert.False(refused.ServerStatuses.LoggedIN)
+            Assert.Contains(FTPServer.ConnectionEnums.ErrorOcurredStop, Events)
+            Assert.Contains(reported, Function(r) r.StartsWith("19/3/"))
+
+            NewRemoteFolder("errs")
+            Dim ftp As FTPServer = Connect()
+            ftp.ServerDir("/errs")
+            reported.Clear()
+            ftp.ServerDir("/missing")
+            Assert.Equal("/errs/", ftp.RemotePath)
+            Assert.Contains(reported, Function(r) r.StartsWith("19/3/"))
+
+            Events.Clear()
+            reported.Clear()
+            ftp.DownloadFiles("missing.txt", Path.Combine(Path.GetTempPath(), "missing.txt"), False, "missing.txt")
+            Assert.Equal(FTPServer.ConnectionEnums.ErrorOcurredStop, Assert.Single(Events))
+            Assert.Contains(reported, Function(r) r.StartsWith("19/3/"))
+            ftp.close()
+        Finally
+            RemoveHandler ValraBex.Helper.Connection, onConnection
+        End Try
+    End Sub
+
+End Class
