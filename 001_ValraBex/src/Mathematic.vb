@@ -183,10 +183,10 @@ Public Class Mathematic
                 ElseIf Numer >= 1048576 And Numer < 1073741824L Then '24 < 1GB    MB
                     tempdouble = Numer / 1024 / 1024
                     Metoda = CurrencyMethoda.MB
-                ElseIf Numer >= 1073741824L And Numer <= 1099511627799D Then
+                ElseIf Numer >= 1073741824L And Numer < 1099511627776D Then
                     tempdouble = Numer / 1024 / 1024 / 1024
                     Metoda = CurrencyMethoda.GB     '   GB
-                ElseIf Numer >= 1099511627800D Then
+                ElseIf Numer >= 1099511627776D Then
                     tempdouble = Numer / 1024 / 1024 / 1024 / 1024
                     Metoda = CurrencyMethoda.TB    '('24 > TB
                 End If

@@ -255,7 +255,7 @@ Public Class Options
         ' When CustomText is missing this appends only a trailing space. Substring matching
         ' ignores it.
         UserText &= " " & Reg.GetValue(True, "Options\Media", "CustomText", Nothing)
-        UserFiles = Reg.GetValue(True, "Options\Media", "MyText", ".pdf .mht .htm .html .mhtml .odt .zip .gzip .bz .tar .bzip2")
+        UserFiles = Reg.GetValue(True, "Options\Media", "MyFiles", ".pdf .mht .htm .html .mhtml .odt .zip .gzip .bz .tar .bzip2")
         UserTag = ".mpa .mp3 .mpc .mp+ .ogg .wma .wav"
         UserCvt = ".mp3 .wav .ogg .wma .mpc .mp+ .mp2 .mpa .g729 .g726 .g723 .g721 .raw .vox .au .aif .aiff .aifc"
         BolListArchivesAsFiles = Reg.GetValue(True, "Options\FileBrowser", "ListArchivesAsFiles", False)

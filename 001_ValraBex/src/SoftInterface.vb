@@ -99,7 +99,7 @@ Public Class SoftInterface
             Case "Processor"
                 WindowPositions(GenForma, False, AllPositions)
                 Dim MonitorName As Screen = Screen.FromHandle(GenForma.Handle)
-                Reg.GetValue(True, "Windows\Processor", "Monitor", MonitorName.DeviceName)
+                Reg.SetValue(True, "Windows\Processor", "Monitor", MonitorName.DeviceName)
             Case "GenOptions", "GenOptionsPlayers", "ArchiverOptions", _
                 "CopyMoveTo", "FloatBrowser", "DictionariesManager", _
                 "DailySchedulerWizard", "WeeklySchedulerWizard", _

@@ -25,4 +25,37 @@ Public Class EventsTests
         End Try
     End Sub
 
+    <Fact>
+    Public Sub ParseConnection_NumberedSlotKeepsItsPlus_ZeroSlotShowsPlainText_CancelReportsAsStatus()
+        ' Code 5 is looked up in Lang\<language>\Resources.dat beside ValraBex; the tests ship none, so
+        ' its text is empty and only the Plus text follows the space.
+        Dim status As String = Nothing
+        Dim onStatus As Helper.StatusInfoEventHandler = Sub(Raz, Dwa, Trzy) status = Raz.ToString & ":" & Dwa & ":" & Trzy
+        AddHandler Helper.StatusInfo, onStatus
+        Try
+            Helper.ParseConnection(Helper.Messkeys.General, Helper.ConnectionTypes.Cancel, 5, 0, Nothing, "plus", "", "", "plain", Nothing, Nothing)
+            Assert.Equal("Status: plus:plain", status)
+        Finally
+            RemoveHandler Helper.StatusInfo, onStatus
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub ParseConnection_MessageTypesShowOneBoxWithAllThreeTexts_OtherTypesNoStatus()
+        Dim statuses As Integer = 0
+        Dim onStatus As Helper.StatusInfoEventHandler = Sub(Raz, Dwa, Trzy) statuses += 1
+        AddHandler Helper.StatusInfo, onStatus
+        Helper.SoftName = "Events"
+        Try
+            Using host As New TestHost
+                Helper.ParseConnection(Helper.Messkeys.General, Helper.ConnectionTypes.MessageErr, "one", "two", "three", "", "", "", "", Nothing, Nothing)
+                Helper.ParseConnection(Helper.Messkeys.General, Helper.ConnectionTypes.Done, "four", "", "", "", "", "", "", Nothing, Nothing)
+                Assert.Equal({"Events|one" & vbCr & "two" & vbCr & "three"}, host.Boxes)
+            End Using
+            Assert.Equal(0, statuses)
+        Finally
+            RemoveHandler Helper.StatusInfo, onStatus
+        End Try
+    End Sub
+
 End Class

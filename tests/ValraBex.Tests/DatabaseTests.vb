@@ -1,0 +1,64 @@
+Imports System.Data.SqlServerCe
+
+Public Class DatabaseTests
+    Implements IDisposable
+
+    Private ReadOnly File As String = IO.Path.Combine(IO.Path.GetTempPath(), "valrabex-" & Guid.NewGuid.ToString("N") & ".sdf")
+    Private ReadOnly Connection As String = "Data Source=" & File
+
+    Private Sub Run(sql As String)
+        Using cmd As New SqlCeCommand
+            cmd.Connection = DB.CE.DBFunc.MyConnection
+            cmd.CommandText = sql
+            cmd.ExecuteNonQuery()
+        End Using
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        DB.CE.DBFunc.CloseMyConnection()
+        IO.File.Delete(File)
+    End Sub
+
+    <Fact>
+    Public Sub V16_CeTablesCountedUpdatedAndDeleted()
+        Assert.True(DB.CE.DBFunc.OpenMyConnection(Connection))
+        Run("CREATE TABLE Songs (Id INTEGER, Title TEXT, Plays INTEGER)")
+        Run("INSERT INTO Songs VALUES (1, 'Rock''n''Roll', 0), (2, 'Blues', 0), (3, 'Jazz', 0), (4, 'Pop', 0), (5, 'Soul', 0)")
+        Assert.Equal(5, DB.CE.DBFunc.RowsCount("Songs"))
+        Assert.Equal(1, DB.CE.DBFunc.RowsCountFrom("Songs", "Title", "Rock'n'Roll"))
+        Assert.Equal(1, DB.CE.DBFunc.UpdateDataDB("Songs", "Title", "Blue's", "Id", "2"))
+        Assert.Equal(1, DB.CE.DBFunc.UpdateDataDBObject("Songs", "Plays", 7, "Title", "Blue's"))
+        Assert.Equal(1, DB.CE.DBFunc.UpdateDataDBTwo("Songs", "Plays", "9", "Id", "3", "Title", "Jazz"))
+        Assert.Equal((1, 1), (DB.CE.DBFunc.RowsCountFrom("Songs", "Plays", "7"), DB.CE.DBFunc.RowsCountFrom("Songs", "Plays", "9")))
+
+        Dim exe As New DB.CE.DBExe
+        Assert.True(exe.OpenMyConnection(Connection))
+        Assert.Equal(1, exe.UpdateDataDB("Songs", "Plays", "1", "Id", "1"))
+        Assert.Equal(1, exe.DeleteFromTable("Songs", "Id", "1"))
+        Assert.Equal(2, exe.DeleteFromTableMultiple("Songs", "Id", "2^3^"))
+        Assert.Equal(1, exe.DeleteFromTableTwo("Songs", "Id", "4", "Title", "Pop"))
+        Assert.Equal(1, exe.DeleteFromTableThree("Songs", "Id", "5", "Title", "Soul", "Plays", "0"))
+        Run("INSERT INTO Songs VALUES (6, 'Funk', 0)")
+        Assert.True(exe.DeleteTable("Songs", True))
+        exe.CloseMyConnection()
+        Assert.Equal(0, DB.CE.DBFunc.RowsCount("Songs"))
+    End Sub
+
+    <Fact>
+    Public Sub DbErrors_ReturnFailure_AndRaiseConnectionForTheHost()
+        Using host As New TestHost
+            Assert.True(DB.CE.DBFunc.OpenMyConnection(Connection))
+            Assert.Equal(-1, DB.CE.DBFunc.RowsCount("Missing"))
+            Dim exe As New DB.CE.DBExe
+            Assert.False(exe.OpenMyConnection("Data Source=" & IO.Path.Combine(File, "no", "such.sdf")))
+            exe.MyConnection = DB.CE.DBFunc.MyConnection
+            Assert.Equal(-1, exe.DeleteFromTable("Missing", "Id", "1"))
+            Assert.False(exe.DeleteTable("Missing", True))
+            Assert.Equal({(Helper.Messkeys.Media, Helper.ConnectionTypes.ErrorExc, "81"), (Helper.Messkeys.General, Helper.ConnectionTypes.ErrorStop, "103"),
+                          (Helper.Messkeys.General, Helper.ConnectionTypes.ErrorStop, " Missing"), (Helper.Messkeys.General, Helper.ConnectionTypes.ErrorStop, " Missing")},
+                         host.Requests.Select(Function(r) (r.Key, r.Type, CStr(r.Data1))))
+            Assert.All(host.Requests, Sub(r) Assert.NotEmpty(CStr(r.Data2)))
+        End Using
+    End Sub
+
+End Class
