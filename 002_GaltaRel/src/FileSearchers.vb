@@ -468,7 +468,7 @@ AbortSearch:
                         If sFileName = "." Or sFileName = ".." Then
                             'do nothing
                         Else
-                            If wfd.dwFileAttributes = vbDirectory Then
+                            If CBool(wfd.dwFileAttributes And vbDirectory) Then
                                 ListFilesNamesOnly(Folder & sFileName)
                                 m_iRecCount -= 1
                             End If
@@ -514,7 +514,7 @@ AbortSearch:
             If sFileName = "." Or sFileName = ".." Then
                 'do nothing
             Else
-                If wfd.dwFileAttributes <> vbDirectory Then
+                If Not CBool(wfd.dwFileAttributes And vbDirectory) Then
                     FilesCount += 1
                     CurFileSizes += FileSizeWFD(wfd.nFileSizeHigh, wfd.nFileSizeLow)
                 End If
@@ -533,7 +533,7 @@ AbortSearch:
                     If sFileName = "." Or sFileName = ".." Then
                         'do nothing
                     Else
-                        If wfd.dwFileAttributes <> vbDirectory Then
+                        If Not CBool(wfd.dwFileAttributes And vbDirectory) Then
                             FilesCount += 1
                             CurFileSizes += FileSizeWFD(wfd.nFileSizeHigh, wfd.nFileSizeLow)
                         End If
@@ -559,7 +559,7 @@ AbortSearch:
                         If sFileName = "." Or sFileName = ".." Then
                             'do nothing
                         Else
-                            If wfd.dwFileAttributes = vbDirectory Then
+                            If CBool(wfd.dwFileAttributes And vbDirectory) Then
                                 GetSizesInFolderAsync(Folder & sFileName)
                                 m_iRecCount -= 1
                             End If
@@ -659,7 +659,7 @@ AbortSearch:
                         If sFileName = "." Or sFileName = ".." Then
                             'do nothing
                         Else
-                            If wfd.dwFileAttributes = vbDirectory Then
+                            If CBool(wfd.dwFileAttributes And vbDirectory) Then
                                 FindFilesInFolderSync(Folder & sFileName)
                             End If
                         End If
@@ -750,7 +750,7 @@ AbortSearch:
                         If sFileName = "." Or sFileName = ".." Then
                             'do nothing
                         Else
-                            If wfd.dwFileAttributes = vbDirectory Then
+                            If CBool(wfd.dwFileAttributes And vbDirectory) Then
                                 FindFilesInFolderSyncFF(Folder & sFileName)
                             End If
                         End If
@@ -837,7 +837,7 @@ AbortSearch:
                         If sFileName = "." Or sFileName = ".." Then
                             'do nothing
                         Else
-                            If wfd.dwFileAttributes = vbDirectory Then
+                            If CBool(wfd.dwFileAttributes And vbDirectory) Then
                                 FindFilesInFolderSyncFiles(Folder & sFileName)
                             End If
                         End If
@@ -922,7 +922,7 @@ AbortSearch:
                         If sFileName = "." Or sFileName = ".." Then
                             'do nothing
                         Else
-                            If wfd.dwFileAttributes = vbDirectory Then
+                            If CBool(wfd.dwFileAttributes And vbDirectory) Then
                                 FindFoldersInSyncFiles(Folder & sFileName)
                             End If
                         End If
@@ -1012,7 +1012,7 @@ AbortSearch:
                         If sFileName = "." Or sFileName = ".." Then
                             'do nothing
                         Else
-                            If wfd.dwFileAttributes = vbDirectory Then
+                            If CBool(wfd.dwFileAttributes And vbDirectory) Then
                                 FindSpecificFile(Folder & sFileName)
                             End If
                         End If
@@ -1120,7 +1120,7 @@ AbortSearch:
                         If sFileName = "." Or sFileName = ".." Then
                             'do nothing
                         Else
-                            If wfd.dwFileAttributes = vbDirectory Then
+                            If CBool(wfd.dwFileAttributes And vbDirectory) Then
                                 FindFilesTextOut(Folder & sFileName)
                             End If
                         End If

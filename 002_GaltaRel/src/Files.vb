@@ -533,10 +533,9 @@ ErrorHandle:
           myProcessStartInfo.RedirectStandardOutput = True
           myprocess.StartInfo = myProcessStartInfo
           myprocess.Start()
-          ' This busy-waits without pumping messages, so the UI does not respond until Regsvr32
+          ' This waits without pumping messages, so the UI does not respond until Regsvr32
           ' exits.
-          Do While Not myprocess.HasExited
-          Loop
+          myprocess.WaitForExit()
           myprocess.Close()
         Case Else
           SoftFunctions.Message(ValraBex.Helper.Messkeys.ActionError, 144, 0, 0, vbExclamation, Helper.SoftName)
@@ -1012,7 +1011,7 @@ ErrHandler:
           BytesRead = 0
           PartWritten = 0
           Do
-            BytesRead = SourceStream.Read(Buffer, 0, Buffer.Length)
+            BytesRead = SourceStream.Read(Buffer, 0, CInt(Math.Min(Buffer.Length, SegSize - PartWritten)))
             PartWritten += BytesRead
             If BytesRead > 0 Then
               PartStream.Write(Buffer, 0, BytesRead)
@@ -1436,7 +1435,7 @@ ErrHandler:
 
         ' Deletion is permanent and happens after both passes. A file that does not exist skips
         ' all of this and returns True.
-        My.Computer.FileSystem.DeleteFile(filepath, FileIO.UIOption.OnlyErrorDialogs, FileIO.RecycleOption.DeletePermanently)
+        My.Computer.FileSystem.DeleteFile(filepath, FileIO.UIOption.OnlyErrorDialogs, FileIO.RecycleOption.DeletePermanently, FileIO.UICancelOption.ThrowException)
       Catch ex As Exception
         Failed = True
         If GiveMess Then
@@ -1694,7 +1693,7 @@ ErrHandler:
             '/////////////////////////////////////////////////////////////////
             .Version = FileVersionInfo.GetVersionInfo(GivenPath).FileVersion
             If .Version > "" Then
-              .VersionProd = (.Version = FileVersionInfo.GetVersionInfo(GivenPath).ProductVersion)
+              .VersionProd = FileVersionInfo.GetVersionInfo(GivenPath).ProductVersion
             Else
               .VersionProd = ""
             End If
@@ -1940,7 +1939,7 @@ ErrorHandel:
       On Error Resume Next
       Declarations.Tempstring = Right(ifPath, 5)
       Select Case LCase(Path.GetExtension(ifPath))
-        Case ".zip", ".cab", ".rar", ".tar", ".bz", ".tib", ".gz", "bzip", ".bzip2", ".gzip"
+        Case ".zip", ".cab", ".rar", ".tar", ".bz", ".tib", ".gz", ".bzip", ".bzip2", ".gzip"
           Return True
 
       End Select

@@ -6,6 +6,7 @@
  * SHFILEOPSTRUCT (CharSet.Unicode) and SHGetFileInfoW. Paths may use \ as separator. */
 #define _GNU_SOURCE
 #include <ctype.h>
+#include <dlfcn.h>
 #include <dirent.h>
 #include <errno.h>
 #include <fcntl.h>
@@ -544,6 +545,7 @@ static MonoObject *call(const char *ns, const char *cls, const char *fn, int n, 
 /* this machine's folder for a CSIDL (the numbers of Environment.SpecialFolder); 0 if none */
 static int special(int csidl, int create, char *out)
 {
+    if (csidl == 0x0C) csidl = 5; /* CSIDL_MYDOCUMENTS is the documents folder, as Personal */
     void *a[] = { &csidl };
     MonoObject *s = call("System", "Environment", "GetFolderPath", 1, NULL, a);
     char *p = s ? mono_string_to_utf8(s) : NULL;
@@ -573,7 +575,7 @@ int SHGetSpecialFolderLocation(void *hwnd, int csidl, char **pidl)
 int SHGetPathFromIDList(const char *pidl, char *buf) { return pidl && buf && snprintf(buf, 260, "%s", pidl) >= 0; }
 
 /* SHGetFileInfo: display name, a type name ("File folder", "TXT File", "File"), icon index 0 and
- * no icon. A PIDL is a path here, so both overloads read the same. Returns 0 for a missing path
+ * a blank icon when SHGFI_ICON asks for one. A PIDL is a path here, so both overloads read the same. Returns 0 for a missing path
  * unless SHGFI_USEFILEATTRIBUTES (0x10) says to go by the name and dwFileAttributes. */
 typedef struct { void *hIcon; int iIcon; uint32_t dwAttributes; char szDisplayName[260], szTypeName[80]; } SHFILEINFOA;
 typedef struct { void *hIcon; int iIcon; uint32_t dwAttributes; uint16_t szDisplayName[260], szTypeName[80]; } SHFILEINFOW;
@@ -600,11 +602,26 @@ static int info(const char *path, uint32_t attr, uint32_t flags, char *disp, cha
     return 1;
 }
 
+/* SHGFI_ICON (0x100): a blank icon, 16 or (large) 32 pixels. Under Mono an HICON is a libgdiplus
+ * image, so this is a transparent libgdiplus bitmap. */
+static void *blank_icon(uint32_t flags)
+{
+    static int (*startup)(uintptr_t *, const void *, void *), (*create)(int, int, int, int, void *, void **);
+    struct { uint32_t version; void *callback; int nothread, nocodecs; } in = { 1, NULL, 0, 0 };
+    uintptr_t token;
+    void *h, *img = NULL;
+    if (!create && (h = dlopen("libgdiplus.so.0", RTLD_LAZY)) && (startup = dlsym(h, "GdiplusStartup")) && !startup(&token, &in, NULL))
+        create = dlsym(h, "GdipCreateBitmapFromScan0");
+    if (!(flags & 0x100) || !create) return NULL;
+    create(flags & 1 ? 16 : 32, flags & 1 ? 16 : 32, 0, 0x26200A /* 32bpp ARGB */, NULL, &img);
+    return img;
+}
+
 void *SHGetFileInfo(const char *path, uint32_t attr, SHFILEINFOA *fi, uint32_t cb, uint32_t flags)
 {
     char d[260], t[80];
     if (!fi || !info(path, attr, flags, d, t)) return NULL;
-    fi->hIcon = NULL, fi->iIcon = 0;
+    fi->hIcon = blank_icon(flags), fi->iIcon = 0;
     if (flags & 0x200) strcpy(fi->szDisplayName, d);
     if (flags & 0x400) strcpy(fi->szTypeName, t);
     return (void *)1;
