@@ -149,7 +149,7 @@ Public Class Archives
                 Exit Function
             Else
                 ' The existing archive goes to the Recycle Bin before the new one is written.
-                My.Computer.FileSystem.DeleteFile(ArchivePath, Microsoft.VisualBasic.FileIO.UIOption.OnlyErrorDialogs, Microsoft.VisualBasic.FileIO.RecycleOption.SendToRecycleBin)
+                My.Computer.FileSystem.DeleteFile(ArchivePath, Microsoft.VisualBasic.FileIO.UIOption.OnlyErrorDialogs, Microsoft.VisualBasic.FileIO.RecycleOption.SendToRecycleBin, FileIO.UICancelOption.ThrowException)
             End If
         End If
 
@@ -375,9 +375,6 @@ Public Class Archives
 
                     Dim Count As Int32 = 1024 * 1024
                     Dim buffer(Count - 1) As Byte
-                    CrCrcObj.Reset()
-                    CrCrcObj.Update(buffer)
-                    FileEntry.Crc = CrCrcObj.Value
 
                     Do
                         Count = SrcFileStream.Read(buffer, 0, buffer.Length)
@@ -602,7 +599,7 @@ Public Class Archives
                                                      MsgBoxStyle.DefaultButton2, 0) = _
                             MsgBoxResult.No Then GoTo EndPoint
                             ' The old file goes to the Recycle Bin, not a permanent delete.
-                            My.Computer.FileSystem.DeleteFile(DestPath, FileIO.UIOption.OnlyErrorDialogs, FileIO.RecycleOption.SendToRecycleBin)
+                            My.Computer.FileSystem.DeleteFile(DestPath, FileIO.UIOption.OnlyErrorDialogs, FileIO.RecycleOption.SendToRecycleBin, FileIO.UICancelOption.ThrowException)
                         End If
 
                         Using fs As FileStream = File.Create(DestPath)
@@ -848,6 +845,7 @@ EndPoint:
 
             End If
 
+            TarOS.CloseEntry()
             TarOS.Flush()
             SrcFileStream.Dispose()
         Next

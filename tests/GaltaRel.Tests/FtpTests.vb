@@ -1,5 +1,3 @@
-Imports System.IO
-
 ''' <summary>
 ''' G24 against the FTP server that tests/run starts on 127.0.0.1 (FTP_PORT, FTP_ROOT).
 ''' </summary>

@@ -1,5 +1,3 @@
-Imports System.IO
-
 ''' <summary>
 ''' Most file jobs rest on Folders.IsFolder, which goes through shlwapi's PathIsDirectoryA (stubs/win32).
 ''' </summary>

@@ -1,4 +1,3 @@
-Imports System.IO
 Imports Root = ValraBex.Reg.ERegRoot
 
 ''' <summary>

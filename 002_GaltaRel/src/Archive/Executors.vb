@@ -21,6 +21,7 @@ Public Class Executors : Inherits ArchHelper
     ''' <param name="BaseFolder">Source folder path</param>
     ''' <param name="TargetDestArchive">Target archive path</param>
     Public Function CreateZipArchive(ByVal BaseFolder As String, ByVal TargetDestArchive As String) As ValraBex.Helper.ActionResults
+        LoadArchOpt()
         ' The target file is created or truncated before the password check. An early exit still
         ' reaches the Finally block, which finishes and closes this stream.
         Dim myArchiveStream As New ICSharpCode.SharpZipLib.Zip.ZipOutputStream(File.Create(TargetDestArchive))
@@ -164,6 +165,7 @@ Public Class Executors : Inherits ArchHelper
     ''' password; the second writes the files. Returns False on cancel or error.
     ''' </summary>
     Public Function Unzip(ByVal ZipFilePath As String, ByVal DestinationFolder As String) As Boolean
+        LoadArchOpt()
         Dim Failed As Boolean
         Dim Fdir As String
         Dim BufferSize As Integer
@@ -304,14 +306,14 @@ Public Class Executors : Inherits ArchHelper
                                 ' The existing file, if overwrite was accepted, goes to the
                                 ' Recycle Bin rather than being truncated in place.
                                 If My.Computer.FileSystem.FileExists(t) Then
-                                    My.Computer.FileSystem.DeleteFile(t, FileIO.UIOption.OnlyErrorDialogs, FileIO.RecycleOption.SendToRecycleBin)
+                                    My.Computer.FileSystem.DeleteFile(t, FileIO.UIOption.OnlyErrorDialogs, FileIO.RecycleOption.SendToRecycleBin, FileIO.UICancelOption.ThrowException)
                                 End If
                                 Using ofs As Stream = File.Create(t)
                                     ' The buffer shrinks to the entry size for small entries; for
                                     ' example, a 100-byte entry with a 65536-byte option gets a
                                     ' 100-byte buffer. A zero-length entry gets an empty buffer,
                                     ' so the loop ends at once and an empty file is written.
-                                    If BufferSize > theEntry.Size Then BufferSize = CInt(theEntry.Size)
+                                    If BufferSize > theEntry.Size And theEntry.Size >= 0 Then BufferSize = CInt(theEntry.Size)
                                     Dim proceed As Boolean = False
                                     Do
                                         If ScanResponse = ScanFilesResponse.Aborted Then Exit Do
@@ -373,8 +375,6 @@ Public Class Executors : Inherits ArchHelper
         Dim FileCount As Integer = 0
         Dim FileCountExtract As Integer = 0
         Dim FilesSizeInBytes As Long = 0
-        ' The password is cleared, but this method never prompts or sets it, so encrypted entries
-        ' are read with no password.
         Archives.CurrentPassword = ""
         Dim Solidm As ICSharpCode.SharpZipLib.Zip.ZipEntry
         'Calculate files size in bytes for operations queue in proccessing volume
@@ -383,6 +383,8 @@ Public Class Executors : Inherits ArchHelper
                 While True
                     Solidm = SolidSearchFiles.GetNextEntry
                     If IsNothing(Solidm) Then Exit While
+                    If Solidm.IsCrypted And Archives.CurrentPassword = "" Then RaiseMyEvent(ValraBex.Helper.Messkeys.x__Confirm, ValraBex.Helper.ConnectionTypes.MyEvents, , , , , , , "passarch", ZipFilePath)
+                    SolidSearchFiles.Password = Archives.CurrentPassword
                     If Solidm.IsFile Then
                         For Idx As Integer = 1 To cFilesCol.Count
                             If InStr(Solidm.Name, cFilesCol(Idx)) > 0 Then
@@ -419,6 +421,7 @@ Public Class Executors : Inherits ArchHelper
         Try
             Using s As New ICSharpCode.SharpZipLib.Zip.ZipInputStream(File.OpenRead(ZipFilePath))
                 RaiseMyEvent(ValraBex.Helper.Messkeys.Progress, ValraBex.Helper.ConnectionTypes.TaskStatus, 93, , , ZipFilePath)
+                s.Password = Archives.CurrentPassword
                 theEntry = s.GetNextEntry
                 ' For each archive entry the selection is scanned, and the scan stops at the first
                 ' match. So an entry is written at most once, even if it appears in the selection
@@ -496,7 +499,7 @@ Public Class Executors : Inherits ArchHelper
                                         RaiseMyEvent(ValraBex.Helper.Messkeys.Progress, ValraBex.Helper.ConnectionTypes.MyEvents, , , , , , , "openprogress")
                                     End If
                                     Dim ofs As IO.FileStream = File.Create(newPath)
-                                    If BufferSize > theEntry.Size Then BufferSize = CInt(theEntry.Size)
+                                    If BufferSize > theEntry.Size And theEntry.Size >= 0 Then BufferSize = CInt(theEntry.Size)
                                     FileCountExtract += 1
                                     Do
                                         If ScanResponse = ScanFilesResponse.Aborted Then Exit Do
@@ -730,6 +733,7 @@ Public Class Executors : Inherits ArchHelper
         Try
             outZipFile.IsStreamOwner = False
             Using s As New ICSharpCode.SharpZipLib.Zip.ZipInputStream(File.OpenRead(SourceZipFilePath))
+                s.Password = HasloSrc
                 RaiseMyEvent(ValraBex.Helper.Messkeys.Progress, ValraBex.Helper.ConnectionTypes.TaskStatus, 93, , , SourceZipFilePath)
                 Dim theEntry As ICSharpCode.SharpZipLib.Zip.ZipEntry = s.GetNextEntry
                 Dim proceed As Boolean
@@ -749,8 +753,6 @@ Public Class Executors : Inherits ArchHelper
                         End If
                         If proceed Then
                             If theEntry.IsCrypted Then
-                                ' The source password is applied only when the matched entry is
-                                ' encrypted.
                                 s.Password = HasloSrc
                             End If
                             Dim directoryName As String = ""
@@ -817,10 +819,10 @@ Public Class Executors : Inherits ArchHelper
                                 If proceed Then
                                     If fileName <> String.Empty Then
                                         outZipFile.BeginUpdate()
-                                        ' The entry is buffered whole, sized from the size stored
-                                        ' in its header.
-                                        Dim SourceFileBytes(CInt(theEntry.Size - 1)) As Byte
-                                        Dim i_a As Integer = s.Read(SourceFileBytes, 0, SourceFileBytes.Length)
+                                        ' The entry is buffered whole.
+                                        Dim ms As New MemoryStream
+                                        s.CopyTo(ms)
+                                        Dim SourceFileBytes() As Byte = ms.ToArray
                                         Dim m As New Executors.MemoryDataSource(SourceFileBytes)
                                         m.GetSource()
                                         outZipFile.Add(m, directoryName)
@@ -995,10 +997,8 @@ Public Class Executors : Inherits ArchHelper
         Dim FileCountAdd As Integer = 0
         Dim outZipFile As New ICSharpCode.SharpZipLib.Zip.ZipFile(ZipFilePath)
         Try
-            ' The data is tested as well as the headers, stopping at the first error. The result
-            ' reaches the user only through ZipTestResults, and this function returns False only
-            ' when an exception is thrown.
-            outZipFile.TestArchive(True, ICSharpCode.SharpZipLib.Zip.TestStrategy.FindFirstError, New ICSharpCode.SharpZipLib.Zip.ZipTestResultHandler(AddressOf ZipTestResults))
+            ' The data is tested as well as the headers, stopping at the first error.
+            Failed = Not outZipFile.TestArchive(True, ICSharpCode.SharpZipLib.Zip.TestStrategy.FindFirstError, New ICSharpCode.SharpZipLib.Zip.ZipTestResultHandler(AddressOf ZipTestResults))
         Catch ex As Exception
             Failed = True
             RaiseMyEvent(ValraBex.Helper.Messkeys.Progress, ValraBex.Helper.ConnectionTypes.ErrorMessage, 172, ex.Message)
@@ -1040,7 +1040,7 @@ Public Class Executors : Inherits ArchHelper
             End If
         End If
         If My.Computer.FileSystem.FileExists(DestFolderx) Then
-            My.Computer.FileSystem.DeleteFile(DestFolderx, FileIO.UIOption.OnlyErrorDialogs, FileIO.RecycleOption.SendToRecycleBin)
+            My.Computer.FileSystem.DeleteFile(DestFolderx, FileIO.UIOption.OnlyErrorDialogs, FileIO.RecycleOption.SendToRecycleBin, FileIO.UICancelOption.ThrowException)
         End If
         RaiseMyEvent(ValraBex.Helper.Messkeys.Progress, ValraBex.Helper.ConnectionTypes.TaskStatus, 83, , , BZipFilePath)
         Dim fsIn As System.IO.FileStream = System.IO.File.OpenRead(BZipFilePath)
@@ -1112,7 +1112,7 @@ Public Class Executors : Inherits ArchHelper
         End If
         ' The existing file goes to the Recycle Bin before a new one is created at that path.
         If My.Computer.FileSystem.FileExists(DestFolderx) Then
-            My.Computer.FileSystem.DeleteFile(DestFolderx, FileIO.UIOption.OnlyErrorDialogs, FileIO.RecycleOption.SendToRecycleBin)
+            My.Computer.FileSystem.DeleteFile(DestFolderx, FileIO.UIOption.OnlyErrorDialogs, FileIO.RecycleOption.SendToRecycleBin, FileIO.UICancelOption.ThrowException)
         End If
         Dim buffer(4095) As Byte
         Using s As System.IO.Stream = New ICSharpCode.SharpZipLib.GZip.GZipInputStream(System.IO.File.OpenRead(ZipFilePath))
@@ -1152,6 +1152,7 @@ Public Class Executors : Inherits ArchHelper
     ''' Windows attributes, so -1 is passed to the filters.
     ''' </summary>
     Public Function UnTar(ByVal TarFilePath As String, ByVal DestinationFolder As String) As Boolean
+        LoadArchOpt()
         Dim Failed As Boolean
         Dim fDir As String
         Dim BufferSize As Integer
@@ -1261,7 +1262,7 @@ Public Class Executors : Inherits ArchHelper
                                     End If
                                 End If
                                 If My.Computer.FileSystem.FileExists(t) Then
-                                    My.Computer.FileSystem.DeleteFile(t, FileIO.UIOption.OnlyErrorDialogs, FileIO.RecycleOption.SendToRecycleBin)
+                                    My.Computer.FileSystem.DeleteFile(t, FileIO.UIOption.OnlyErrorDialogs, FileIO.RecycleOption.SendToRecycleBin, FileIO.UICancelOption.ThrowException)
                                 End If
                                 Using ofs As Stream = File.Create(t)
                                     If BufferSize > theEntry.Size Then BufferSize = CInt(theEntry.Size)
@@ -1307,6 +1308,7 @@ Public Class Executors : Inherits ArchHelper
     ''' transform, which turns backslashes into slashes and gives directories a trailing slash.
     ''' </summary>
     Public Function CreateTarArchive(ByVal BaseFolder As String, ByVal TargetDestArchive As String) As ValraBex.Helper.ActionResults
+        LoadArchOpt()
         ' The target file is created or truncated here, before the Try block.
         Dim myTar As New ICSharpCode.SharpZipLib.Tar.TarOutputStream(File.Create(TargetDestArchive))
         CreateTarArchive.Succes = True
@@ -1626,11 +1628,11 @@ Public Class Executors : Inherits ArchHelper
                             Case MessageResponsesEnum.YesToAll
                                 ' An overwritten target goes to the Recycle Bin rather than being
                                 ' deleted permanently.
-                                My.Computer.FileSystem.DeleteFile(destpath, FileIO.UIOption.OnlyErrorDialogs, FileIO.RecycleOption.SendToRecycleBin)
+                                My.Computer.FileSystem.DeleteFile(destpath, FileIO.UIOption.OnlyErrorDialogs, FileIO.RecycleOption.SendToRecycleBin, FileIO.UICancelOption.ThrowException)
                                 SeeIfTargetCanBeOverwritten.Succes = True
                                 Exit Function
                             Case MessageResponsesEnum.Yes
-                                My.Computer.FileSystem.DeleteFile(destpath, FileIO.UIOption.OnlyErrorDialogs, FileIO.RecycleOption.SendToRecycleBin)
+                                My.Computer.FileSystem.DeleteFile(destpath, FileIO.UIOption.OnlyErrorDialogs, FileIO.RecycleOption.SendToRecycleBin, FileIO.UICancelOption.ThrowException)
                                 MyMessSetup.Response = MessageResponsesEnum.NoResponse
                                 SeeIfTargetCanBeOverwritten.Succes = True
                                 Exit Function
@@ -1649,7 +1651,7 @@ Public Class Executors : Inherits ArchHelper
                                 Exit Function
                         End Select
                     Case MessageResponsesEnum.Yes, MessageResponsesEnum.YesToAll
-                        My.Computer.FileSystem.DeleteFile(destpath, FileIO.UIOption.OnlyErrorDialogs, FileIO.RecycleOption.SendToRecycleBin)
+                        My.Computer.FileSystem.DeleteFile(destpath, FileIO.UIOption.OnlyErrorDialogs, FileIO.RecycleOption.SendToRecycleBin, FileIO.UICancelOption.ThrowException)
                         SeeIfTargetCanBeOverwritten.Succes = True
                     Case MessageResponsesEnum.No, MessageResponsesEnum.NoToAll
                         destpath = Files.MiscFileRoutines.IncFileName(destpath)

@@ -273,9 +273,9 @@ Public Class Cryptography
                          Optional ByVal vOutFile As String = "", Optional ByVal RedirectPath As String = "", Optional ByRef vHeader As HeaderInfo = Nothing) As Boolean
         On Error Resume Next
         LoadOptions()
-        ' Decryption takes its settings from the header in the input, so there is no
-        ' UseDefaultOptions here.
-        Dim NewHeader As HeaderInfo = ReadHeader(True, TextToDecrypt, CryptoStreamMode.Read, True, False)
+        ' Decryption takes its settings from the header in the input. DataToText output carries
+        ' none, so its settings come from the options, as TextEncrypting's defaults do.
+        Dim NewHeader As HeaderInfo = If(FileMehod = FileProcessingMethod.DataToText, GetHeaderFromOptions(5), ReadHeader(True, TextToDecrypt, CryptoStreamMode.Read, True, False))
         If Not NewHeader.Proceed Then Return False
         If vPass = "" Then
             SaltStr = ""

@@ -1166,7 +1166,7 @@ BrakPrzetwarzania:
                 Helper.RaiseMyEvent(Messkeys.LogInfo, ConnectionTypes.Status, IIf(Tryb = CryptoStreamMode.Write, 76, 77), FileToEncrypt, 0, "", "", "", "", 0, 0)
             Else
                 Helper.ScanResponse = Helper.ScanFilesResponse.Aborted
-                If MianaPliku > "" Then
+                If MianaPliku > "" And MianaPliku <> FileToEncrypt Then
                     Dim fs2 As New IO.FileInfo(MianaPliku)
                     fs2.Delete()
                 End If
@@ -1449,7 +1449,7 @@ PrzerwijPracę:
             outFileStream.FlushFinalBlock()
             '' Close the output file.
             fsIn.Close()
-            msOUT.Close()
+            ReDim Preserve FileByte(CType(msOUT.Position - 1, Int32))
             outFileStream.Close()
             outFileStream.Dispose()
             fsIn.Dispose()
@@ -1457,7 +1457,6 @@ PrzerwijPracę:
             fsIn = Nothing
             msOUT = Nothing
             outFileStream = Nothing
-            ReDim Preserve FileByte(CType(lgth - 1, Int32))
         Catch cryptErr1 As CryptographicException
             w.Succes = False
             Helper.RaiseMyEvent(Messkeys.LogInfo, ConnectionTypes.Action, 75, cryptErr1.Message, 0, "", "", "", "", 0, 0)
@@ -1689,6 +1688,9 @@ BrakPrzetwarzania:
             If Not PosledniInfo.Proceed Then
                 Return False
             End If
+        End If
+        If Not CheckOriginal(PosledniInfo, Pass) Then
+            Return False
         End If
 
         Dim fsIn As System.IO.MemoryStream = Nothing
