@@ -506,6 +506,8 @@ Public Class Explorer
             ' same change on the other.
             Dim moveEffect As Byte() = New Byte(3) {CByte(If(cut, 2, 5)), 0, 0, 0}
             dropEffect.Write(moveEffect, 0, moveEffect.Length)
+            ' Rewound, so that PasteFiles reads the value from the start of the stream.
+            dropEffect.Position = 0
             data.SetData("Preferred DropEffect", dropEffect)
 
             Clipboard.SetDataObject(data)
@@ -1026,7 +1028,8 @@ Public Class Explorer
             For i = 0 To explorerBrowser.SelectedItems.Count - 1
                 ValraBex.SoftFunctions.EventDo()
                 If ScanResponse = ScanFilesResponse.Aborted Then Exit For
-                If IsFolder(explorerBrowser.SelectedItems.Item(i).ParsingName) Then
+                ' A selected file is listed itself and a selected folder by its files.
+                If Not IsFolder(explorerBrowser.SelectedItems.Item(i).ParsingName) Then
                     RaiseEvent ListFiles(explorerBrowser.SelectedItems.Item(i).ParsingName, False)
                 Else
                     dir1 = New IO.DirectoryInfo(explorerBrowser.SelectedItems.Item(i).ParsingName)
