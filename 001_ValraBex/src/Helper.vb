@@ -118,7 +118,7 @@ Public Class Helper
 
     ''' <summary>
     ''' The first five members equal BarInfoTypes 1 to 5. MessageOK starts at 8, so the members
-    ''' after it take 9 to 17 and never meet them; 6 and 7 are unused.
+    ''' after it count up from 9 and never meet them; 6 and 7 are unused.
     ''' </summary>
     Public Enum ConnectionTypes '--Typy po³¹czeñ formy-Processora,-nowa budowa
 
