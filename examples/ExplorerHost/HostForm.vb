@@ -16,6 +16,8 @@ Public Class HostForm
 
     <STAThread>
     Shared Sub Main(args As String())
+        ' The library's dialog and status texts come from Lang/English/Resources.dat beside the program.
+        ValraBex.WorldLocalization.SetSoftwareCulture("English")
         Application.Run(New HostForm(If(args.Length > 0, args(0), Environment.CurrentDirectory)))
     End Sub
 
