@@ -1,7 +1,7 @@
 ''' <summary>
 ''' The calling program's side for the file-job tests: answers the input dialog raised through
 ''' ValraBex.Helper.Connection, records every raised event, closes the library's own MsgBox with a
-''' chosen answer from a timer, and gives each test a fresh temporary folder.
+''' chosen answer from a timer (recording its text), and gives each test a fresh temporary folder.
 ''' </summary>
 Public Class FileJobsHost
     Implements IDisposable
@@ -13,6 +13,7 @@ Public Class FileJobsHost
     Private WithEvents BoxCloser As Timer
     Private BoxAnswer As DialogResult
     Public BoxesClosed As Integer
+    Public ReadOnly Boxes As New List(Of String)
 
     Public Sub New()
         IO.Directory.CreateDirectory(Folder)
@@ -52,7 +53,10 @@ Public Class FileJobsHost
 
     Private Sub BoxCloser_Tick(sender As Object, e As EventArgs) Handles BoxCloser.Tick
         For Each f As Form In Application.OpenForms.Cast(Of Form).ToArray()
-            If f.Modal Then f.DialogResult = BoxAnswer : BoxesClosed += 1
+            If Not f.Modal Then Continue For
+            ' Mono's message box keeps its text in a private field.
+            Boxes.Add(CStr(f.GetType().GetField("msgbox_text", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)?.GetValue(f)))
+            f.DialogResult = BoxAnswer : BoxesClosed += 1
         Next
     End Sub
 

@@ -156,6 +156,23 @@ Public Class FilesTests
     End Sub
 
     <Fact>
+    Public Sub G4_NewFileWithATakenName_ShowsTheShippedEnglishText()
+        Dim language = ValraBex.Helper.MyLang
+        ValraBex.Helper.MyLang = "English"
+        Try
+            Using h As New FileJobsHost
+                Dim taken = h.MakeFile("note.txt")
+                h.InputAnswer = "note.txt"
+                h.AnswerBoxes(DialogResult.OK)
+                Files.Action.CreateNewFile(h.Folder)
+                Assert.Equal({"A file with this name already exists:" & vbCr & taken & vbCr}, h.Boxes)
+            End Using
+        Finally
+            ValraBex.Helper.MyLang = language
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub G5_ShortcutCreatedEditedReadBackAndResolved()
         Using h As New FileJobsHost
             Dim target = h.MakeFile("tool.exe"), link = IO.Path.Combine(h.Folder, "links", "tool.lnk")

@@ -27,8 +27,8 @@ Public Class EventsTests
 
     <Fact>
     Public Sub ParseConnection_NumberedSlotKeepsItsPlus_ZeroSlotShowsPlainText_CancelReportsAsStatus()
-        ' Code 5 is looked up in Lang\<language>\Resources.dat beside ValraBex; the tests ship none, so
-        ' its text is empty and only the Plus text follows the space.
+        ' Code 5 is looked up in Lang\<language>\Resources.dat beside ValraBex; General has no text 5
+        ' there, so its text is empty and only the Plus text follows the space.
         Dim status As String = Nothing
         Dim onStatus As Helper.StatusInfoEventHandler = Sub(Raz, Dwa, Trzy) status = Raz.ToString & ":" & Dwa & ":" & Trzy
         AddHandler Helper.StatusInfo, onStatus
