@@ -54,7 +54,7 @@ Public Class FTPServer
     Private buffer() As Byte = New Byte((BLOCK_SIZE - 1)) {}
     Private ASCII As Encoding = Encoding.ASCII
     ''' <summary>
-    ''' Tried in order and the first pattern that matches anything is used for the whole listing.
+    ''' Joined into one pattern, so each listing line is read by the first of them that fits it.
     ''' The first five read Unix-style lines, with a year or an hh:mm time; the last reads lines
     ''' like "03-15-21 02:30PM &lt;DIR&gt; name".
     ''' </summary>
@@ -248,16 +248,7 @@ Public Class FTPServer
     Private Function GetMatchingRegex(ByVal line As String) As MatchCollection
         On Error Resume Next
 
-        Dim i As Integer = 0
-        Dim rx As Regex
-        For i = i To Me.ParseFormats.Length - 1
-            rx = New Regex(Me.ParseFormats(i))
-            Dim matches As MatchCollection = rx.Matches(line)
-            If (matches.Count > 0) Then
-                Return matches
-            End If
-        Next i
-        Return Nothing
+        Return New Regex(String.Join("|", Me.ParseFormats)).Matches(line)
     End Function
 
 #End Region

@@ -102,6 +102,18 @@ Public Class FtpTests
     End Sub
 
     <Fact>
+    Public Sub ListingMixingYearsAndTimesIsReadWhole()
+        Dim folder As String = NewRemoteFolder("mixed")
+        File.WriteAllText(Path.Combine(folder, "old.txt"), "o")
+        File.SetLastWriteTime(Path.Combine(folder, "old.txt"), New DateTime(2020, 1, 2))
+        File.WriteAllText(Path.Combine(folder, "new.txt"), "n")
+        Dim ftp As FTPServer = Connect()
+        ftp.ServerDir("/mixed")
+        Assert.Equal({"new.txt", "old.txt"}, ftp.FilesList.Select(Function(item) item.Text).OrderBy(Function(n) n))
+        ftp.close()
+    End Sub
+
+    <Fact>
     Public Sub ErrorsAreReportedToTheHost()
         Dim reported As New List(Of String)
         Dim onConnection As ValraBex.Helper.ConnectionEventHandler =
