@@ -606,9 +606,9 @@ LoginFailed:
         If [resume] Then
             Try
                 SetBinaryMode(True)
-                ' A -1 from GetFileSize fails the offset > 0 test below, so the whole file is
+                ' A -1 from GetFileSize fails the offset > 0 tests below, so the whole file is
                 ' sent.
-                offset = GetFileSize(fileName)
+                offset = GetFileSize(System.IO.Path.GetFileName(fileName))
             Catch ex As Exception
                 offset = 0
             End Try
@@ -628,7 +628,7 @@ LoginFailed:
         End If
 
         input = New FileStream(fileName, FileMode.Open)
-        If offset <> 0 Then
+        If offset > 0 Then
             ' Skips the part the server already has, so the local and remote positions match after
             ' REST.
             input.Seek(offset, SeekOrigin.Begin)

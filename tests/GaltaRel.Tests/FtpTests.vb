@@ -114,6 +114,22 @@ Public Class FtpTests
     End Sub
 
     <Fact>
+    Public Sub UploadResumeSendsOnlyTheMissingPart()
+        Dim remote As String = Path.Combine(NewRemoteFolder("resume"), "resume.txt")
+        File.WriteAllText(remote, "abcde")
+        Dim local As String = Path.Combine(Path.GetTempPath(), "resume.txt")
+        File.WriteAllText(local, "0123456789")
+        Dim ftp As FTPServer = Connect()
+        ftp.ServerDir("/resume")
+        ftp.upload(local, True)
+        Assert.Equal("abcde56789", File.ReadAllText(remote))
+        File.Delete(remote)
+        ftp.upload(local, True)
+        Assert.Equal("0123456789", File.ReadAllText(remote))
+        ftp.close()
+    End Sub
+
+    <Fact>
     Public Sub ErrorsAreReportedToTheHost()
         Dim reported As New List(Of String)
         Dim onConnection As ValraBex.Helper.ConnectionEventHandler =
