@@ -102,6 +102,34 @@ Public Class FtpTests
     End Sub
 
     <Fact>
+    Public Sub ListingMixingYearsAndTimesIsReadWhole()
+        Dim folder As String = NewRemoteFolder("mixed")
+        File.WriteAllText(Path.Combine(folder, "old.txt"), "o")
+        File.SetLastWriteTime(Path.Combine(folder, "old.txt"), New DateTime(2020, 1, 2))
+        File.WriteAllText(Path.Combine(folder, "new.txt"), "n")
+        Dim ftp As FTPServer = Connect()
+        ftp.ServerDir("/mixed")
+        Assert.Equal({"new.txt", "old.txt"}, ftp.FilesList.Select(Function(item) item.Text).OrderBy(Function(n) n))
+        ftp.close()
+    End Sub
+
+    <Fact>
+    Public Sub UploadResumeSendsOnlyTheMissingPart()
+        Dim remote As String = Path.Combine(NewRemoteFolder("resume"), "resume.txt")
+        File.WriteAllText(remote, "abcde")
+        Dim local As String = Path.Combine(Path.GetTempPath(), "resume.txt")
+        File.WriteAllText(local, "0123456789")
+        Dim ftp As FTPServer = Connect()
+        ftp.ServerDir("/resume")
+        ftp.upload(local, True)
+        Assert.Equal("abcde56789", File.ReadAllText(remote))
+        File.Delete(remote)
+        ftp.upload(local, True)
+        Assert.Equal("0123456789", File.ReadAllText(remote))
+        ftp.close()
+    End Sub
+
+    <Fact>
     Public Sub ErrorsAreReportedToTheHost()
         Dim reported As New List(Of String)
         Dim onConnection As ValraBex.Helper.ConnectionEventHandler =
