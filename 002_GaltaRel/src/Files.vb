@@ -266,7 +266,7 @@ Public Class Files
       0, 0, "", "", "", "", 0, 0)
 
       Helper.RaiseMyEvent(ValraBex.Helper.Messkeys.ActionError, ValraBex.Helper.ConnectionTypes.Action, 12,
-      0, 0, "", "", "", "FileDelete", e.Cancelled, e.Result)
+      0, 0, "", "", "", "FileDelete", e.Cancelled, 0)
 
     End Sub
 
@@ -442,7 +442,7 @@ Public Class Files
       0, 0, "", "", "", "", 0, 0)
 
       Helper.RaiseMyEvent(ValraBex.Helper.Messkeys.ActionError, ValraBex.Helper.ConnectionTypes.Action, 12,
-      0, 0, "", "", "", "FileCopy", e.Cancelled, e.Result)
+      0, 0, "", "", "", "FileCopy", e.Cancelled, 0)
 
     End Sub
 
@@ -729,7 +729,7 @@ ErrHandler:
           oldpath.Description = Info.FII.Description  ' FILEDESC 
         End If
         If oldpath.Description = "" Then
-          Files.Info.InitFileName(TargetFilePath)
+          Files.Info.InitFileName(oldpath.TargetPath)
           oldpath.Description = Files.Info.FileDescription()
         End If
 
@@ -747,7 +747,7 @@ ErrHandler:
 
         If Hotkey > "" Then oldpath.Hotkey = Hotkey Else oldpath.Hotkey = Info.FII.Hotkey
         If WorkingDirectory > "" Then oldpath.WorkingDirectory = WorkingDirectory Else oldpath.WorkingDirectory = Info.FII.WorkingDirectory
-        If WorkingDirectory = "" Then oldpath.WorkingDirectory = Path.GetDirectoryName(TargetFilePath) 'DESTDIRECT
+        If WorkingDirectory = "" Then oldpath.WorkingDirectory = Path.GetDirectoryName(oldpath.TargetPath) 'DESTDIRECT
 
         oldpath.Save()
         Return True
@@ -1016,11 +1016,11 @@ ErrHandler:
             If BytesRead > 0 Then
               PartStream.Write(Buffer, 0, BytesRead)
             End If
-            If PartWritten >= SegSize Then Exit Do
             If SourceStream.Position >= SourceLength Then
               EndReached = True
               Exit Do
             End If
+            If PartWritten >= SegSize Then Exit Do
             SoftFunctions.EventDo()
           Loop Until Helper.ScanResponse = Helper.ScanFilesResponse.Aborted
 
@@ -1660,7 +1660,7 @@ ErrHandler:
             '/////////////////////////////////////////////////////////////////
             '   ATTRIBUTES
             '/////////////////////////////////////////////////////////////////
-            .Attributes = My.Computer.FileSystem.GetFileInfo(GivenPath).Attributes
+            .Attributes = File.GetAttributes(GivenPath)
             '/////////////////////////////////////////////////////////////////
             '   Is Directory ?
             '/////////////////////////////////////////////////////////////////
@@ -1950,12 +1950,12 @@ ErrorHandel:
 
 
     ''' <summary>
-    ''' Only the first five characters are examined, so a prefix counts only at the very start of
+    ''' Only the first six characters are examined, so a prefix counts only at the very start of
     ''' ifPath.
     ''' </summary>
     Public Shared Function IfWebPath(ByVal ifPath As String) As Boolean
       On Error Resume Next
-      Declarations.Tempstring = Left(ifPath, 5)
+      Declarations.Tempstring = Left(ifPath, 6)
       If InStr(Declarations.Tempstring, "https:", CompareMethod.Text) > 0 Or
          InStr(Declarations.Tempstring, "mms:", CompareMethod.Text) > 0 Or
          InStr(Declarations.Tempstring, "http:", CompareMethod.Text) > 0 Or

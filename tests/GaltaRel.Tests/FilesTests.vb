@@ -62,6 +62,17 @@ Public Class FilesTests
     End Sub
 
     <Fact>
+    Public Sub AsyncDeleteAndCopyOfAMissingFile_StillReportTheirCompletionAsFailed()
+        Using h As New FileJobsHost
+            Dim missing = IO.Path.Combine(h.Folder, "missing.txt")
+            Assert.True(Files.Action.PribenixShellDelete(missing, FileIO.RecycleOption.DeletePermanently, False, True))
+            Assert.Equal("Action|12|FileDelete|True", h.WaitFor("FileDelete"))
+            Assert.True(Files.Action.PribenixShellCopyMove(missing, IO.Path.Combine(h.Folder, "dest"), Files.Action.pribenixCopyMethod.sCopy, False, False, True))
+            Assert.Equal("Action|12|FileCopy|True", h.WaitFor("FileCopy"))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub PasteCopyRenamesOnCollisionWhilePlainCopyOverwrites()
         Using h As New FileJobsHost
             Dim a = h.MakeFile("a.txt", 10), dest = IO.Path.Combine(h.Folder, "dest")
@@ -174,6 +185,18 @@ Public Class FilesTests
     End Sub
 
     <Fact>
+    Public Sub EditShortCut_WithoutANewTargetKeepsTheLinksOwn()
+        Using h As New FileJobsHost
+            Dim target = h.MakeFile("tool.exe"), link = IO.Path.Combine(h.Folder, "tool.lnk")
+            Assert.True(New Files.Action().CreateShortCut("My tool", target, link, "", "", ""))
+            Call New Files.Info().GetLinkInfo(link)
+            Assert.True(New Files.Action().EditShortCut(link, "Edited"))
+            Assert.Equal(target, Files.Info.IfLink(link, True))
+            Assert.Equal("Edited", Files.Info.FII.Description)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub G6_SplitIntoPartsAndJoinBackToSameBytes()
         Using h As New FileJobsHost
             Dim src = h.MakeFile("data.bin", 5000), parts = IO.Path.Combine(h.Folder, "parts")
@@ -198,6 +221,16 @@ Public Class FilesTests
             Call New Files.Action().SplitFile(src, seg, parts)
             Dim sizes = IO.Directory.GetFiles(parts).OrderBy(Function(p) p).Select(Function(p) New IO.FileInfo(p).Length).ToArray()
             Assert.Equal({seg, seg, 524288L}, sizes)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub SplitFile_ExactMultipleOfThePartSizeWritesNoEmptyPart()
+        Using h As New FileJobsHost
+            Dim src = h.MakeFile("even.bin", 4096), parts = IO.Path.Combine(h.Folder, "parts")
+            IO.Directory.CreateDirectory(parts)
+            Call New Files.Action().SplitFile(src, 2048, parts)
+            Assert.Equal(2, IO.Directory.GetFiles(parts).Length)
         End Using
     End Sub
 
@@ -233,6 +266,19 @@ Public Class FilesTests
             Assert.True(Files.Info.IfWebPath("http://x"))
             Assert.False(Files.Info.IfWebPath("C:\a\www.x"))
         End Using
+    End Sub
+
+    <Fact>
+    Public Sub OneFileInfo_MissingFileFailsWithWarning56()
+        Using h As New FileJobsHost
+            Assert.False(Files.Info.OneFileInfo(IO.Path.Combine(h.Folder, "missing.txt"), 0))
+            Assert.NotNull(h.WaitFor("Warning|56", 0))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub IfWebPath_KnowsHttps()
+        Assert.True(Files.Info.IfWebPath("https://host/x"))
     End Sub
 
     <Fact>
