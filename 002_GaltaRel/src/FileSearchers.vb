@@ -685,10 +685,11 @@ AbortSearch:
         Dim sFileNamePattern As String
         Dim sFileName As String
         Dim wfd As New SystemCommons.WIN32_FIND_DATA
-        ' Stripping "*" turns "*.txt" into ".txt". That text is then matched by String.Contains,
-        ' which is ordinal and case-sensitive and ignores Option Compare Text. Anything that is a
-        ' folder or fails the test goes to cFoldersCol, so that list is not folders only.
-        sFileNamePattern = Replace(m_sFilePattern, "*", "")
+        ' Stripping "*" turns "*.txt" into ".txt" and "*.*" into "", which every name contains.
+        ' That text is then matched by String.Contains, which is ordinal and case-sensitive and
+        ' ignores Option Compare Text. Anything that is a folder or fails the test goes to
+        ' cFoldersCol, so that list is not folders only.
+        sFileNamePattern = Replace(Replace(m_sFilePattern, "*.*", "*"), "*", "")
         Folder = AddSlash(Folder)
         hSearch = FindFirstFileW(Folder & m_sFilePattern, wfd)
         'get all files
@@ -776,8 +777,8 @@ AbortSearch:
         Dim sFileName As String
         Dim wfd As New SystemCommons.WIN32_FIND_DATA
         ' Both sides are lowercased, so ".MP3" matches ".mp3". The test is containment, so "*.txt"
-        ' keeps any file whose name contains ".txt".
-        sFileNamePattern = LCase(Replace(m_sFilePattern, "*", ""))
+        ' keeps any file whose name contains ".txt"; "*.*" keeps every file.
+        sFileNamePattern = LCase(Replace(Replace(m_sFilePattern, "*.*", "*"), "*", ""))
         Folder = AddSlash(Folder)
 
         hSearch = FindFirstFileW(Folder & m_sFilePattern, wfd)
@@ -1140,10 +1141,10 @@ AbortSearch:
 
     ''' <summary>
     ''' Selection sort on a 1-based Collection. For each position it finds the smallest remaining
-    ''' value (largest when descending), read through CallByName and compared as Integer, and moves
-    ''' that item in front of the position. Example, ascending 3, 1, 2: the first pass gives 1, 3, 2
-    ''' and the second gives 1, 2, 3. There is no error handler here, so a failing CallByName or
-    ''' CInt goes back to the caller.
+    ''' value (largest when descending), read through CallByName as Integer, or the item itself
+    ''' when psSortPropertyName is empty, and moves that item in front of the position. Example,
+    ''' ascending 3, 1, 2: the first pass gives 1, 3, 2 and the second gives 1, 2, 3. There is no
+    ''' error handler here, so a failing CallByName or CInt goes back to the caller.
     ''' </summary>
     Public Sub SortCollection(col As Collection, psSortPropertyName As String, pbAscending As Boolean, Optional psKeyPropertyName As String = "")
         Dim lngCount As Integer
@@ -1159,15 +1160,15 @@ AbortSearch:
         bKeyExists = (psKeyPropertyName <> "")
         For lngCount = 1 To col.Count - 1
             objItem = col(lngCount)
-            objChosenValue = CallByName(objItem, psSortPropertyName, CallType.Get)
+            objChosenValue = If(psSortPropertyName = "", objItem, CInt(CallByName(objItem, psSortPropertyName, CallType.Get)))
             lngChosenIndex = lngCount
             For lngCount2 = lngCount + 1 To col.Count
                 objItem = col(lngCount2)
-                objThisValue = CallByName(objItem, psSortPropertyName, CallType.Get)
+                objThisValue = If(psSortPropertyName = "", objItem, CInt(CallByName(objItem, psSortPropertyName, CallType.Get)))
                 If pbAscending Then
-                    bNewIsBigger = (CInt(objThisValue) < CInt(objChosenValue))
+                    bNewIsBigger = (objThisValue < objChosenValue)
                 Else
-                    bNewIsBigger = (CInt(objThisValue) > CInt(objChosenValue))
+                    bNewIsBigger = (objThisValue > objChosenValue)
                 End If
                 If bNewIsBigger Then
                     objChosenValue = objThisValue
@@ -1229,7 +1230,7 @@ AbortSearch:
                         Searcher.Init("*.*", pathOnly, False, FileSearchers.EFileFinderOutputStyle.FillFoldersOnlyCollection, False, False)
                         Searcher.FindFiles()
                         If cFoldersCol.Count = 0 Then Return ""
-                        Searcher.Init("*.*", cFoldersCol(0), True, FileSearchers.EFileFinderOutputStyle.FillFoldersOnlyCollection, False, False)
+                        Searcher.Init("*.*", cFoldersCol(1), True, FileSearchers.EFileFinderOutputStyle.FillFilesOnlyCollection, False, False)
                         Searcher.FindFiles()
                     End If
                 End If

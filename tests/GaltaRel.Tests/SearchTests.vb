@@ -96,6 +96,36 @@ Public Class SearchTests
     End Sub
 
     <Fact>
+    Public Sub AllFilesMask_TakesAFileWithoutExtensionAsAFile()
+        Using h As New FileJobsHost
+            h.MakeFile("notes")
+            Run("*.*", h.Folder, False, FileSearchers.EFileFinderOutputStyle.FillFilesOnlyCollection)
+            Assert.Equal({"notes"}, Names(GaltaRel.Helper.cFilesCol, h.Folder))
+            Run("*.*", h.Folder, False, FileSearchers.EFileFinderOutputStyle.FillFilesFoldersDividedCollection)
+            Assert.Equal({"notes"}, Names(GaltaRel.Helper.cFilesCol, h.Folder))
+            Assert.Empty(GaltaRel.Helper.cFoldersCol)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub SortAry_SortsTheFoundPathsThemselves()
+        Using h As New FileJobsHost
+            For Each p In {"c", "a", "b"} : GaltaRel.Helper.cFilesCol.Add(p) : Next
+            Call New FileSearchers().SortAry(0)
+            Assert.Equal({"a", "b", "c"}, GaltaRel.Helper.cFilesCol.Cast(Of String).ToArray())
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub SearchNextPrev_FirstInAFolderWithOnlyASubfolderIsTheSubfoldersFirstFile()
+        Using h As New FileJobsHost
+            h.MakeFile("only/inner/x.txt")
+            Dim only = IO.Path.Combine(h.Folder, "only")
+            Assert.Equal(only & "\inner\x.txt", New FileSearchers().SearchNextPrev(only, FileSearchers.Directions.p_first, SortOrder.Ascending, True, True, ".txt"))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub Search_EntersSubfoldersWhateverTheirOtherAttributes()
         Using h As New FileJobsHost
             Dim root = Tree(h), locked = IO.Path.Combine(root, "sub")
