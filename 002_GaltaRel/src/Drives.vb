@@ -181,7 +181,7 @@ Public Class Drives
     Public Shared Function FindDriveIndex(ByVal Pathtodrive As String) As Integer
         On Error Resume Next
         ' Compares only the first letter of the drive name with the first letter of the path.
-        For Index = 0 To My.Computer.FileSystem.Drives.Count
+        For Index = 0 To My.Computer.FileSystem.Drives.Count - 1
             If LCase(Left(My.Computer.FileSystem.Drives.Item(Index).Name, 1)) = LCase(Left(Pathtodrive, 1)) Then FindDriveIndex = Index : Exit For
         Next
     End Function

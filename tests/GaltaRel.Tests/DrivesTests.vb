@@ -18,4 +18,9 @@ Public Class DrivesTests
         Assert.NotNull(Drives.GetDiskDefaultIcon(drive.DriveType, drive.Name))
     End Sub
 
+    <Fact>
+    Public Sub FindDriveIndex_OfAPathOnNoDriveIsTheFirstDrive()
+        Assert.Equal(0, Drives.FindDriveIndex("Q:\x"))
+    End Sub
+
 End Class
