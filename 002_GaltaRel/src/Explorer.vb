@@ -824,10 +824,9 @@ Public Class Explorer
             For i = 0 To explorerBrowser.SelectedItems.Count - 1
                 If Not IsFolder(explorerBrowser.SelectedItems.Item(i).ParsingName) Then
                     ' The extension is matched as a case-insensitive substring of Wildcards, so
-                    ' with "*.jpg;*.png" a file "a.JPG" matches. A file without extension gives
-                    ' "", which InStr finds at position 1, so such files are collected whenever
-                    ' Wildcards is not empty.
-                    If InStr(Wildcards, System.IO.Path.GetExtension(explorerBrowser.SelectedItems.Item(i).ParsingName), CompareMethod.Text) > 0 Then
+                    ' with "*.jpg;*.png" a file "a.JPG" matches. A file without extension is left
+                    ' out.
+                    If System.IO.Path.HasExtension(explorerBrowser.SelectedItems.Item(i).ParsingName) AndAlso InStr(Wildcards, System.IO.Path.GetExtension(explorerBrowser.SelectedItems.Item(i).ParsingName), CompareMethod.Text) > 0 Then
                         cFilesCol.Add(explorerBrowser.SelectedItems.Item(i).ParsingName, Nothing, Nothing, Nothing)
                     End If
                 End If
@@ -835,7 +834,7 @@ Public Class Explorer
         Else
             For i = 0 To explorerBrowser.Items.Count - 1
                 If Not IsFolder(explorerBrowser.Items.Item(i).ParsingName) Then
-                    If InStr(Wildcards, System.IO.Path.GetExtension(explorerBrowser.Items.Item(i).ParsingName), CompareMethod.Text) > 0 Then
+                    If System.IO.Path.HasExtension(explorerBrowser.Items.Item(i).ParsingName) AndAlso InStr(Wildcards, System.IO.Path.GetExtension(explorerBrowser.Items.Item(i).ParsingName), CompareMethod.Text) > 0 Then
                         cFilesCol.Add(explorerBrowser.Items.Item(i).ParsingName, Nothing, Nothing, Nothing)
                     End If
                 End If
@@ -966,7 +965,7 @@ Public Class Explorer
                         cFilesCol.Add(bsc, Nothing, Nothing, Nothing)
                         If ScanResponse = ScanFilesResponse.Aborted Then Exit Sub
                     Next
-                    For Each iFName In My.Computer.FileSystem.GetFiles(bsc.Path, FileIO.SearchOption.SearchAllSubDirectories)
+                    For Each iFName In My.Computer.FileSystem.GetFiles(explorerBrowser.SelectedItems.Item(i).ParsingName, FileIO.SearchOption.SearchAllSubDirectories)
                         she = Microsoft.WindowsAPICodePack.Shell.ShellObject.FromParsingName(iFName)
                         bsc = ConvertToBSC(she)
                         ValraBex.SoftFunctions.EventDo()
@@ -992,7 +991,7 @@ Public Class Explorer
                         cFilesCol.Add(bsc, Nothing, Nothing, Nothing)
                         If ScanResponse = ScanFilesResponse.Aborted Then Exit Sub
                     Next
-                    For Each iFile In My.Computer.FileSystem.GetFiles(bsc.Path, FileIO.SearchOption.SearchAllSubDirectories)
+                    For Each iFile In My.Computer.FileSystem.GetFiles(explorerBrowser.Items.Item(i).ParsingName, FileIO.SearchOption.SearchAllSubDirectories)
                         she = Microsoft.WindowsAPICodePack.Shell.ShellObject.FromParsingName(iFile)
                         bsc = ConvertToBSC(she)
                         ValraBex.SoftFunctions.EventDo()

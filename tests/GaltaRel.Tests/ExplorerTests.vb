@@ -145,4 +145,22 @@ Public Class ExplorerTests
         Assert.Equal({InRoot("sub", "c.txt") & "|False", InRoot("a.txt") & "|False"}, listed)
     End Sub
 
+    <Fact>
+    Public Sub ShellObjectCollector_TakesTheSelectedFoldersOwnFilesBesideItsSubfolders()
+        Directory.CreateDirectory(InRoot("sub", "deep"))
+        Browser.SpecialActions(BrowserActions.Refresh)
+        SelectItems("sub")
+        Browser.GetAllFilesAsIsRecurse_ShellObject(True)
+        Assert.Contains(InRoot("sub", "c.txt"), GaltaRel.Helper.cFilesCol.Cast(Of GaltaRel.Helper.ShellFileInfo).Select(Function(f) f.Path))
+    End Sub
+
+    <Fact>
+    Public Sub WildcardCollector_LeavesOutAFileWithoutExtension()
+        File.WriteAllText(InRoot("notes"), "n")
+        Browser.SpecialActions(BrowserActions.Refresh)
+        SelectItems("a.txt", "notes")
+        Browser.GetFilesToCollectionNoRecurseWildcards(True, "*.txt;*.zip")
+        Assert.Equal({InRoot("a.txt")}, GaltaRel.Helper.cFilesCol.Cast(Of String))
+    End Sub
+
 End Class
