@@ -2431,7 +2431,7 @@ ErrorHandel:
         Root = Path.GetPathRoot(Root)
       End If
       ParseResults.Add(Root)
-      Folder = Replace(vpath, Root, "")
+      Folder = Mid(vpath, Len(Root) + 1)
       Folder = Path.GetDirectoryName(Folder)
       If Folder > "" Then
         If Folder.StartsWith(DirSep) Then

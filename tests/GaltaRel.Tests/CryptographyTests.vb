@@ -187,13 +187,7 @@ Public Class CryptographyTests
             Assert.True(Cryptography.Cryptography.DataEncrypting(IO.File.ReadAllBytes(plain), Pass, False, FileProcessingMethod.DataToArray, "", mem))
             Dim box As Byte() = FileByte
             Assert.False(Cryptography.Cryptography.DataDecrypting(box, Pass, FileProcessingMethod.DataToArray), "array to array")
-            Dim cwd As String = Environment.CurrentDirectory
-            Try
-                Environment.CurrentDirectory = h.Root
-                Assert.False(Cryptography.Cryptography.DataDecrypting(box, Pass, FileProcessingMethod.DataToFile, "fromarray.bin"), "array to file")
-            Finally
-                Environment.CurrentDirectory = cwd
-            End Try
+            Assert.False(Cryptography.Cryptography.DataDecrypting(box, Pass, FileProcessingMethod.DataToFile, IO.Path.Combine(h.Root, "fromarray.bin")), "array to file")
             Assert.False(IO.File.Exists(IO.Path.Combine(h.Root, "fromarray_DECRYPTED.bin")) AndAlso IO.File.ReadAllBytes(IO.Path.Combine(h.Root, "fromarray_DECRYPTED.bin")).Length > 0, "array to file left plain output")
         End Using
     End Sub
@@ -217,23 +211,17 @@ Public Class CryptographyTests
         Using h As New ArchCryptHost()
             Dim data(999) As Byte
             Call New Random(3).NextBytes(data)
-            ' The array writers name their output beside the given path (name_ENCRYPTED.ext);
-            ' relative names keep that inside the test folder.
-            Dim cwd As String = Environment.CurrentDirectory
-            Try
-                Environment.CurrentDirectory = h.Root
-                Assert.True(Cryptography.Cryptography.DataEncrypting(data, Pass, True, FileProcessingMethod.DataToFile, "v4.bin"))
-                Dim r As HeaderInfo = ReadHeader("v4_ENCRYPTED.bin", Security.Cryptography.CryptoStreamMode.Read, False, False)
-                Assert.True(r.Existing AndAlso r.Proceed AndAlso r.Header.EndsWith("4"))
-                Assert.Equal(AlgorithmEnums.AES, r.Alg)
-                Assert.Equal(256S, r.KeySize)
-                Assert.True(Cryptography.Cryptography.FileDecrypting("v4_ENCRYPTED.bin", Pass, FileProcessingMethod.FileToArray, True, Nothing, False, False, "", True, False).Succes)
-                Assert.Equal(data, FileByte)
-                Assert.True(Cryptography.Cryptography.DataDecrypting(IO.File.ReadAllBytes("v4_ENCRYPTED.bin"), Pass, FileProcessingMethod.DataToFile, "back.bin"))
-                Assert.Equal(data, IO.File.ReadAllBytes("back_DECRYPTED.bin"))
-            Finally
-                Environment.CurrentDirectory = cwd
-            End Try
+            ' The array writers name their output beside the given path (name_ENCRYPTED.ext).
+            Dim v4 As String = IO.Path.Combine(h.Root, "v4_ENCRYPTED.bin")
+            Assert.True(Cryptography.Cryptography.DataEncrypting(data, Pass, True, FileProcessingMethod.DataToFile, IO.Path.Combine(h.Root, "v4.bin")))
+            Dim r As HeaderInfo = ReadHeader(v4, Security.Cryptography.CryptoStreamMode.Read, False, False)
+            Assert.True(r.Existing AndAlso r.Proceed AndAlso r.Header.EndsWith("4"))
+            Assert.Equal(AlgorithmEnums.AES, r.Alg)
+            Assert.Equal(256S, r.KeySize)
+            Assert.True(Cryptography.Cryptography.FileDecrypting(v4, Pass, FileProcessingMethod.FileToArray, True, Nothing, False, False, "", True, False).Succes)
+            Assert.Equal(data, FileByte)
+            Assert.True(Cryptography.Cryptography.DataDecrypting(IO.File.ReadAllBytes(v4), Pass, FileProcessingMethod.DataToFile, IO.Path.Combine(h.Root, "back.bin")))
+            Assert.Equal(data, IO.File.ReadAllBytes(IO.Path.Combine(h.Root, "back_DECRYPTED.bin")))
         End Using
     End Sub
 
@@ -244,16 +232,9 @@ Public Class CryptographyTests
             Assert.True(Encrypt(plain, IO.Path.Combine(h.Root, "box.enc"), NewHeader(AlgorithmEnums.AES, 256)))
             Dim container As Byte() = IO.File.ReadAllBytes(IO.Path.Combine(h.Root, "box.enc"))
             h.PassAnswer = Pass
-            Dim cwd As String = Environment.CurrentDirectory
-            Try
-                Environment.CurrentDirectory = h.Root
-                ' With no redirect the viewing copy would go to the container's own path.
-                Cryptography.Cryptography.CheckEncryptedToOpen("box.enc", FileProcessingMethod.FileToFile)
-                Assert.True(IO.File.Exists("box.enc"))
-                Assert.Equal(container, IO.File.ReadAllBytes("box.enc"))
-            Finally
-                Environment.CurrentDirectory = cwd
-            End Try
+            ' With no redirect the viewing copy would go to the container's own path.
+            Cryptography.Cryptography.CheckEncryptedToOpen(IO.Path.Combine(h.Root, "box.enc"), FileProcessingMethod.FileToFile)
+            Assert.Equal(container, IO.File.ReadAllBytes(IO.Path.Combine(h.Root, "box.enc")))
         End Using
     End Sub
 

@@ -278,7 +278,7 @@ Public Class FilesTests
             Assert.Equal(IO.Path.Combine(h.Folder, "Photos (2)"), Files.MiscFileRoutines.IncDirName(photos))
             Dim fresh = IO.Path.Combine(h.Folder, "new.txt")
             Assert.Equal(fresh, Files.MiscFileRoutines.IncFileName(fresh))
-            Assert.Equal({"", "home", "cat", "", "c.txt"}, Files.MiscFileRoutines.ParsePath("home/cat/c.txt", False).Cast(Of String).ToArray())
+            Assert.Equal({"/", "home", "cat", "", "c.txt"}, Files.MiscFileRoutines.ParsePath("/home/cat/c.txt", False).Cast(Of String).ToArray())
             Assert.Equal("/home/dog/c.txt", Files.MiscFileRoutines.ReplaceInPath("/home/cat/c.txt", "cat", "dog").ReturnString)
 
             ValraBex.Helper.SoftPath = h.Folder
