@@ -809,7 +809,7 @@ EndPoint:
             SrcEntry = CStr(Helper.cFilesCol.Item(i))
             SrcEntry = SrcEntry.Replace(BaseFolder, "")
 
-            If SrcEntry.StartsWith("\") Then
+            If SrcEntry.StartsWith("\") Or SrcEntry.StartsWith("/") Then
                 SrcEntry = SrcEntry.Remove(0, 1)
             End If
 

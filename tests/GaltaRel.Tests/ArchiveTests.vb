@@ -64,6 +64,7 @@ Public Class ArchiveTests
             arc.CreateZipArchive(base, o("arc.zip"))
             ArchCryptHost.SelectNames(a, b)
             arc.CreateTarArchive(base, o("arc.tar"))
+            arc.CreateTarArchive(base.TrimEnd(IO.Path.DirectorySeparatorChar), o("nosep.tar"))
             ArchCryptHost.SelectNames(a)
             arc.CreateBZipArchive(base, o("arc.bz"))
             arc.CreateGZipArchive(base, o("arc.gz"))
@@ -86,6 +87,10 @@ Public Class ArchiveTests
                 Assert.True(ArchCryptHost.SameBytes(a, IO.Path.Combine(x, "a.txt")), name & ": a.txt")
                 Assert.True(ArchCryptHost.SameBytes(b, IO.Path.Combine(x, "sub", "b.bin")), name & ": sub/b.bin")
             Next
+            ' A base folder given without its trailing separator gives the same member names.
+            Dim names As String = Nothing
+            ArchCryptHost.Tool("tar", "-tf """ & o("nosep.tar") & """", names)
+            Assert.Equal("a.txt" & vbLf & "sub/b.bin" & vbLf, names)
             Assert.True(ArchCryptHost.SameBytes(a, Decompress("bzip2", o("arc.bz"))), "arc.bz")
             Assert.True(ArchCryptHost.SameBytes(a, Decompress("gzip", o("arc.gz"))), "arc.gz")
             Assert.True(ArchCryptHost.SameBytes(a, Decompress("bzip2", o("exe.bz2"))), "exe.bz2")
@@ -144,6 +149,12 @@ Public Class ArchiveTests
             Assert.False(IO.File.Exists(IO.Path.Combine(x("one"), "a.txt")), "UnzipSingleFiles took an unselected entry")
             Assert.True(ArchCryptHost.SameBytes(a, IO.Path.Combine(x("onetar"), "t", "a.txt")), "UnTarSingleFiles")
             Assert.False(IO.Directory.Exists(IO.Path.Combine(x("onetar"), "t", "sub")), "UnTarSingleFiles took an unselected entry")
+            ' With a BasePath (the archive folder the user is browsing) the entry lands below it.
+            ArchCryptHost.SelectNames("sub/deep/c.txt")
+            Assert.True(ex.UnzipSingleFiles(t & ".zip", x("base"), "sub", False))
+            Assert.True(ex.UnTarSingleFiles(t & ".tar", x("basetar"), "sub", False))
+            Assert.True(IO.File.Exists(IO.Path.Combine(x("base"), "deep", "c.txt")), "UnzipSingleFiles with a BasePath")
+            Assert.True(IO.File.Exists(IO.Path.Combine(x("basetar"), "t", "deep", "c.txt")), "UnTarSingleFiles with a BasePath")
         End Using
     End Sub
 

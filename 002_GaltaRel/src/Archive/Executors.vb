@@ -454,7 +454,7 @@ Public Class Executors : Inherits ArchHelper
                                     If directoryName.StartsWith(BasePath) Then
                                         directoryName = directoryName.Remove(0, BasePath.Length)
                                     End If
-                                    If directoryName.StartsWith("\") Then
+                                    If directoryName.StartsWith("\") Or directoryName.StartsWith("/") Then
                                         directoryName = directoryName.Remove(0, 1)
                                     End If
                                     newPath = IO.Path.Combine( _
@@ -1495,7 +1495,7 @@ Public Class Executors : Inherits ArchHelper
                                 If directoryName.StartsWith(BasePath) Then
                                     directoryName = directoryName.Remove(0, BasePath.Length)
                                 End If
-                                If directoryName.StartsWith("\") Then
+                                If directoryName.StartsWith("\") Or directoryName.StartsWith("/") Then
                                     directoryName = directoryName.Remove(0, 1)
                                 End If
                                 newPath1 = IO.Path.Combine( _
