@@ -250,9 +250,9 @@ Public Class Libraries
 
         ' Prefixing the marker lets the name be cut out between two markers. Example:
         ' "<Libraries>\Music.library-ms" becomes "library-ms\Music.library-ms", then
-        ' "library-msMusic.library-ms" once every backslash is removed.
+        ' "library-msMusic.library-ms" once every \ and / is removed.
         vStr = "library-ms" & vPath.Replace(KnownFolders.Libraries.Path, "")
-        vStr = vStr.Replace("\", "")
+        vStr = vStr.Replace("\", "").Replace("/", "")
 
         vChar1 = "library-ms"
         vChar2 = ".library-ms"

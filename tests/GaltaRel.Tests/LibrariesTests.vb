@@ -8,7 +8,7 @@ Public Class LibrariesTests
             IO.Directory.CreateDirectory(one) : IO.Directory.CreateDirectory(two)
             h.InputAnswer = name
             Assert.True(libs.CreateLibrary())
-            Dim libPath = Files.MiscFileRoutines.AddSlash(Libraries.GetLibraryPath()) & name & ".library-ms"
+            Dim libPath = IO.Path.Combine(Libraries.GetLibraryPath(), name & ".library-ms")
             Assert.True(IO.File.Exists(libPath))
             Assert.True(Libraries.IsLibraryPath(libPath))
 
