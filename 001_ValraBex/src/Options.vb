@@ -166,7 +166,7 @@ Public Class Options
         If InStr(ths, "[Software Path]", CompareMethod.Text) > 0 Then
             ' "[Software Path]\x.png" becomes Textures\x.png under Helper.SoftPath. The folder
             ' part of the stored path is dropped.
-            ths = IO.Path.Combine(Helper.SoftPath, "Textures\" & IO.Path.GetFileName(ths))
+            ths = IO.Path.Combine(Helper.SoftPath, "Textures", IO.Path.GetFileName(Replace(ths, "\", "/")))
         End If
         If InStr(ths, "[My Documents]", CompareMethod.Text) > 0 Then
             ths = IO.Path.Combine(My.Computer.FileSystem.SpecialDirectories.MyDocuments, IO.Path.GetFileName(ths))

@@ -55,7 +55,7 @@ Public Class OptionsTests
     <Fact>
     Public Sub PagesPic_SkinPictureBeforeGridPicture_SwitchedOffGivesNothing()
         Helper.SoftName = "Pages"
-        Dim dir As String = IO.Directory.CreateDirectory(IO.Path.Combine(IO.Path.GetTempPath(), "pages-" & Guid.NewGuid.ToString("N"))).FullName
+        Dim dir As String = IO.Directory.CreateDirectory(IO.Path.Combine(IO.Path.GetTempPath(), "pages-" & Guid.NewGuid.ToString("N"), "Textures")).FullName
         Dim pic = Function(side As Integer) As String
                       Dim path As String = IO.Path.Combine(dir, side & ".png")
                       Using b As New Bitmap(side, side) : b.Save(path, Imaging.ImageFormat.Png) : End Using
@@ -73,6 +73,10 @@ Public Class OptionsTests
         Assert.Equal(2, Options.PagesPic(0, "Light").Width)
         Assert.Equal(4, Options.PagesPic(1, "").Width)
         Assert.Equal(5, Options.PagesPic(2, "").Width)
+        ' A picture kept in the program's Textures folder, stored the Windows way.
+        Helper.SoftPath = IO.Path.GetDirectoryName(dir)
+        Reg.SetValue(True, "Options\Backgrounds\MetroBackground", "GridPicPath", "[Software Path]\" & IO.Path.GetFileName(pic(6)))
+        Assert.Equal(6, Options.PagesPic(2, "").Width)
     End Sub
 
     <Fact>
