@@ -169,10 +169,10 @@ Public Class Options
             ths = IO.Path.Combine(Helper.SoftPath, "Textures", IO.Path.GetFileName(Replace(ths, "\", "/")))
         End If
         If InStr(ths, "[My Documents]", CompareMethod.Text) > 0 Then
-            ths = IO.Path.Combine(My.Computer.FileSystem.SpecialDirectories.MyDocuments, IO.Path.GetFileName(ths))
+            ths = IO.Path.Combine(My.Computer.FileSystem.SpecialDirectories.MyDocuments, IO.Path.GetFileName(Replace(ths, "\", "/")))
         End If
         If InStr(ths, "[My Pictures]", CompareMethod.Text) > 0 Then
-            ths = IO.Path.Combine(My.Computer.FileSystem.SpecialDirectories.MyPictures, IO.Path.GetFileName(ths))
+            ths = IO.Path.Combine(My.Computer.FileSystem.SpecialDirectories.MyPictures, IO.Path.GetFileName(Replace(ths, "\", "/")))
         End If
         If My.Computer.FileSystem.FileExists(ths) Then
             ' Image.FromFile keeps the file open until the returned Image is disposed.
