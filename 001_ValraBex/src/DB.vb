@@ -677,8 +677,8 @@ Public Class DB
                     If drec.HasRows Then
                         If InStr(elementtoread, "*") > 0 Then
                             Dim fiedl() As String = Split(elementtoread, "*")
-                            Tempstring = ""
                             Do While drec.Read
+                                Tempstring = ""
                                 For i As Integer = 0 To fiedl.Length - 1
                                     Tempstring = Tempstring & Trim(drec(fiedl(i))) & "*"
                                 Next

@@ -61,4 +61,33 @@ Public Class DatabaseTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub V17_SqlTablesOnTheSqlServerStandIn()
+        Dim conn As String = "Data Source=127.0.0.1," & Environment.GetEnvironmentVariable("SQL_PORT") & ";Initial Catalog=valrabex" & Guid.NewGuid.ToString("N") & ";User ID=tester;Password=secret"
+        Assert.True(DB.SQL.DBFunc.OpenMyConnection(conn))
+        Using cmd As New SqlClient.SqlCommand("CREATE TABLE Songs (Id INTEGER, Title TEXT, Artist TEXT)", DB.SQL.DBFunc.MyConnection)
+            cmd.ExecuteNonQuery()
+        End Using
+        Dim exe As New DB.SQL.DBExe
+        Assert.True(exe.OpenMyConnection(conn))
+        For Each song In {(1, "Dawn", "Kim"), (2, "Tide", "Kim"), (3, "Rock'n'Roll", "Lee")}
+            Assert.Equal(1, exe.InsertToDB("Songs", New ArrayList From {"Id", "Title", "Artist"}, New ArrayList From {song.Item1, song.Item2, song.Item3}))
+        Next
+        Assert.Equal(1, DB.SQL.DBFunc.SelectFromDB("Songs", "Artist", "Lee", "Title"))
+        Assert.Equal({"Rock'n'Roll"}, Helper.ARGS)
+        Assert.Equal(2, DB.SQL.DBFunc.SelectFromDB("Songs", "Artist", "Kim", "Title*Id"))
+        Assert.Equal({"Dawn*1*", "Tide*2*"}, Helper.ARGS)
+        Assert.Equal(1, exe.UpdateDataDB("Songs", "Artist", "O'Neil", "Title", "Rock'n'Roll"))
+        Assert.Equal(1, DB.SQL.DBFunc.UpdateDataDBObject("Songs", "Id", 7, "Artist", "O'Neil"))
+        Assert.Equal(1, exe.DeleteFromTable("Songs", "Id", "7"))
+        Assert.Equal(2, DB.SQL.DBFunc.RowsCount("Songs"))
+        exe.CloseMyConnection()
+        Using host As New TestHost
+            Assert.Equal(-1, DB.SQL.DBFunc.RowsCount("Missing"))
+            Assert.Equal((Helper.Messkeys.General, Helper.ConnectionTypes.ErrorStop, "103"), host.Requests.Select(Function(r) (r.Key, r.Type, CStr(r.Data1))).Single())
+            Assert.Contains("no such table: Missing", CStr(host.Requests(0).Data2))
+        End Using
+        DB.SQL.DBFunc.CloseMyConnection()
+    End Sub
+
 End Class
