@@ -8,7 +8,7 @@ Imports System.Text.RegularExpressions
 Public Class Ini
 
 #Region "Private Declare Functions"
-    <DllImport("kernel32.dll", CharSet:=CharSet.Auto)>
+    <DllImport("kernel32.dll", CharSet:=CharSet.Unicode)>
     Private Shared Function GetPrivateProfileSection(ByVal lpAppName As String, <[In](), Out()>
                                                      ByVal lpReturnedString As Char(), ByVal nSize As UInteger, ByVal lpFileName As String) As UInteger
 

@@ -3,7 +3,8 @@
  * and advapi32 (registry key and value listing), doing their work on this machine under Mono.
  * win32.targets builds it and maps those DLL names here. Strings arrive as Mono marshals each
  * declaration: UTF-8 for Declare Ansi/Unicode/Auto and CharSet.Ansi/Auto, UTF-16 only in
- * SHFILEOPSTRUCT (CharSet.Unicode) and SHGetFileInfoW. Paths may use \ as separator. */
+ * GetPrivateProfileSectionW, SHFILEOPSTRUCT (CharSet.Unicode) and SHGetFileInfoW. Paths may use
+ * \ as separator. */
 #define _GNU_SOURCE
 #include <ctype.h>
 #include <dlfcn.h>
@@ -220,33 +221,36 @@ int WritePrivateProfileStringA(const char *sec, const char *key, const char *val
     return ini_done(&f, file);
 }
 
-static int bytes(unsigned char *buf, unsigned *o, unsigned n, const char *s, int len)
+static int units(uint16_t *buf, unsigned *o, unsigned n, const char *s, int len)
 {
     const unsigned char *p = (const unsigned char *)s, *e = p + len;
     while (p < e) {
         uint32_t c = cp(&p, e);
-        if (*o + 2 >= n) return 0;
-        buf[(*o)++] = c < 256 ? c : '?';
+        if (*o + 2 + (c > 0xFFFF) >= n) return 0;
+        if (c > 0xFFFF) buf[(*o)++] = 0xD7C0 + (c >> 10), c = 0xDC00 | (c & 0x3FF);
+        buf[(*o)++] = c;
     }
     return 1;
 }
 
-/* Entries "key=value\0...\0\0" in one byte per character (Mono widens each byte of a Char()
- * buffer to a Char); characters above U+00FF become '?'. */
-unsigned GetPrivateProfileSection(const char *sec, unsigned char *buf, unsigned n, const char *file)
+/* Entries "key=value\0...\0\0" in UTF-16 units, as Windows' wide function (CharSet.Unicode:
+ * names and buffer are UTF-16). */
+unsigned GetPrivateProfileSectionW(const uint16_t *sec16, uint16_t *buf, unsigned n, const uint16_t *file16)
 {
     ini_t f;
     int at, end, len;
     unsigned o = 0;
     const char *s;
+    char sec[PATH_MAX], file[PATH_MAX];
     if (!buf || n < 2) return 0;
-    ini_load(&f, file);
-    at = sec ? ini_sect(&f, sec, &end) : -1;
+    if (sec16) from16(sec16, sec);
+    ini_load(&f, file16 ? (from16(file16, file), file) : NULL);
+    at = sec16 ? ini_sect(&f, sec, &end) : -1;
     for (int i = at + 1; at >= 0 && i < end; i++) {
         char *l = f.l[i], *q = strchr(l, '='), *e = l + strlen(l);
         trimmed(l, q ? q : e, &s, &len);
         if (!len && !q) continue;
-        if (!bytes(buf, &o, n, s, len) || (q && (trimmed(q + 1, e, &s, &len), !bytes(buf, &o, n, "=", 1) || !bytes(buf, &o, n, s, len)))) {
+        if (!units(buf, &o, n, s, len) || (q && (trimmed(q + 1, e, &s, &len), !units(buf, &o, n, "=", 1) || !units(buf, &o, n, s, len)))) {
             buf[n - 2] = buf[n - 1] = 0;
             ini_done(&f, NULL);
             return n - 2; /* did not fit */

@@ -13,6 +13,7 @@ Public Class IniTests
         Ini.SaveStrVal("Main", "Name", "Value one")
         Ini.SaveNumVal("Main", "Count", 42)
         Ini.SaveStrVal("Other", "Key", "x")
+        Ini.SaveStrVal("Other", "City", "Łódź")
         Assert.Equal("Value one", Ini.GetStrValue("main", "NAME"))
         Assert.Equal(42, Ini.GetNumVal("Main", "Count"))
         Assert.Equal(0, Ini.GetNumVal("Main", "Missing"))
@@ -21,6 +22,7 @@ Public Class IniTests
         Assert.Equal({"a=1", "b=2"}, Ini.GetINISectionCustom("Main"))
         Assert.Null(Ini.GetINISection("Missing"))
         Assert.Equal("x", Ini.GetStrValue("Other", "Key"))
+        Assert.Equal({"x", "Łódź"}, Ini.GetINISection("Other"))
     End Sub
 
     <Fact>
