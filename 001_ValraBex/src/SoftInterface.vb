@@ -393,14 +393,14 @@ Public Class SoftInterface
         Ini.InitCommon(IniOnlyFilename)
         IniStrings = Ini.GetINISection(IniSection)
         ' An empty section counts as not loaded.
-        If IniStrings.Length > 0 Then Preprocessed = True Else Preprocessed = False
+        Preprocessed = IniStrings.Length > 0
     End Sub
     Public Shared Sub PreprocessCustom(ByVal IniFilename As String, ByVal IniSection As String)
         On Error Resume Next
         Release()
         Ini.InitCustom(IniFilename)
         IniStrings = Ini.GetINISectionCustom(IniSection)
-        If IniStrings.Length > 0 Then Preprocessed = True Else Preprocessed = False
+        Preprocessed = IniStrings.Length > 0
     End Sub
     Public Shared Sub Release()
         IniStrings = Nothing

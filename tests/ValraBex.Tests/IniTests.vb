@@ -45,6 +45,10 @@ Public Class IniTests
             Assert.Equal("Close", SoftInterface.GetCaption("Anything", "2", "x"))
             SoftInterface.Release()
             Assert.Equal("x", SoftInterface.GetCaption("Anything", "2", "x"))
+            SoftInterface.Preprocess("Interface.dat", "NoSuchSection")
+            Assert.Equal("Close", SoftInterface.GetCaption("Main", "2", "x"))
+            SoftInterface.PreprocessCustom(Path.Combine(dir, "Interface.dat"), "NoSuchSection")
+            Assert.Equal("Close", SoftInterface.GetCaption("Main", "2", "x"))
             Assert.Equal("&&Open", SoftInterface.CheckCaptionSyntax(SoftInterface.GetCaption("Main", "1", "x")))
         Finally
             Helper.MyLang = language
