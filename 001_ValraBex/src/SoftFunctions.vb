@@ -10,8 +10,8 @@ Public Class SoftFunctions
 
         If Title = "" Then
             Title = Helper.SoftName
-            InputDialogSet.MinChars = MinChars
         End If
+        InputDialogSet.MinChars = MinChars
         InputDialogSet.Accepted = False 'reset
         InputDialogSet.Title = Title
         InputDialogSet.Prompt = Prompt

@@ -28,6 +28,8 @@ Public Class DialogTests
             SoftFunctions.SetInputDialog("", "Name?", "tip", True, 3)
             Assert.Equal(("Dialogs", "Name?", "tip", False, True, 3S), (asked.Title, asked.Prompt, asked.UserAnswer, asked.Accepted, asked.PassChars, asked.MinChars))
             Assert.Equal(("typed", True), (SoftFunctions.InputDialogSet.UserAnswer, SoftFunctions.InputDialogSet.Accepted))
+            SoftFunctions.SetInputDialog("Own title", "Name?", "tip", True, 5)
+            Assert.Equal(("Own title", 5S), (asked.Title, asked.MinChars))
 
             SoftFunctions.MyMes(Helper.Messkeys.General, "First line", 0, "Third", 1, SoftFunctions.MyMsgIcons.icon_Question, MBT.Yes_No, 0, True)
             Assert.Equal(("First line", "", "Third", "Dialogs", MBT.Yes_No, True, MRE.NotAnswered), (shown.Kom1, shown.Kom2, shown.Kom3, shown.Title, shown.TypNapisow, shown.DoNotAskVisible, shown.Response))
