@@ -556,7 +556,7 @@ Public Class WorldLocalization : Inherits Dates
                 SetGlobalization("China")
                 Options.GetFont("Options\GeneralFont", "ChineseSimplifiedFont", True)
             Case "Chinese Traditional"
-                SetGlobalization("")
+                SetGlobalization("Taiwan")
                 Options.GetFont("Options\GeneralFont", "ChineseTraditionalFont", True)
             ' Any language not listed gets the United States culture and the GridFont, the
             ' same as English.

@@ -30,6 +30,8 @@ Public Class LocalizationTests
         Assert.Equal("United Kingdom", WorldLocalization.GetCurrentCountry(WorldLocalization.GetCurrentCountryFormat("UK")))
         Assert.True(WorldLocalization.CompareShortDatePatterns("dd/MM/yyyy", "d/M/yy"))
         Assert.False(WorldLocalization.CompareShortDatePatterns("M/d/yyyy", "d/M/y"))
+        WorldLocalization.SetSoftwareCulture("Chinese Traditional")
+        Assert.Equal("zh-TW", Thread.CurrentThread.CurrentCulture.Name)
     End Sub
 
     <Fact>
