@@ -33,10 +33,10 @@ Public Class DB
             End Function
             Public Function OpenMyConnectionOnDemand(ByVal MyConnectionString As String) As Boolean
                 Try
-                    MyConnection.ConnectionString = MyConnectionString
                     If MyConnection.State = ConnectionState.Open Then
                         Exit Try
                     ElseIf Not MyConnection.State = ConnectionState.Open Then
+                        MyConnection.ConnectionString = MyConnectionString
                         MyConnection.Open()
                     End If
                 Catch ex As Exception
@@ -66,8 +66,8 @@ Public Class DB
             End Function
             Public Function DeleteTable(ByVal TableName As String, ByVal MyConnectionString As String) As Boolean
                 Try
-                    MyConnection.ConnectionString = MyConnectionString
                     If MyConnection.State = ConnectionState.Closed Then
+                        MyConnection.ConnectionString = MyConnectionString
                         MyConnection.Open()
                     End If
                     DeleteTable = Not DeleteTable(TableName, True)
@@ -197,10 +197,10 @@ Public Class DB
             End Function
             Public Shared Function OpenMyConnectionOnDemand(ByVal MyConnectionString As String) As Boolean
                 Try
-                    MyConnection.ConnectionString = MyConnectionString
                     If MyConnection.State = ConnectionState.Open Then
                         Exit Try
                     ElseIf Not MyConnection.State = ConnectionState.Open Then
+                        MyConnection.ConnectionString = MyConnectionString
                         MyConnection.Open()
                     End If
                 Catch ex As Exception
@@ -469,10 +469,10 @@ Public Class DB
             End Function
             Public Function OpenMyConnectionOnDemand(ByVal MyConnectionString As String) As Boolean
                 Try
-                    MyConnection.ConnectionString = MyConnectionString
                     If MyConnection.State = ConnectionState.Open Then
                         Exit Try
                     ElseIf Not MyConnection.State = ConnectionState.Open Then
+                        MyConnection.ConnectionString = MyConnectionString
                         MyConnection.Open()
                     End If
                 Catch ex As Exception
@@ -497,8 +497,8 @@ Public Class DB
             End Function
             Public Function DeleteTable(ByVal TableName As String, ByVal MyConnectionString As String) As Boolean
                 Try
-                    MyConnection.ConnectionString = MyConnectionString
                     If MyConnection.State = ConnectionState.Closed Then
+                        MyConnection.ConnectionString = MyConnectionString
                         MyConnection.Open()
                     End If
                     DeleteTable = Not DeleteTable(TableName, True)
@@ -634,10 +634,10 @@ Public Class DB
             End Function
             Public Shared Function OpenMyConnectionOnDemand(ByVal MyConnectionString As String) As Boolean
                 Try
-                    MyConnection.ConnectionString = MyConnectionString
                     If MyConnection.State = ConnectionState.Open Then
                         Exit Try
                     ElseIf Not MyConnection.State = ConnectionState.Open Then
+                        MyConnection.ConnectionString = MyConnectionString
                         MyConnection.Open()
                     End If
                 Catch ex As Exception

@@ -22,6 +22,7 @@ Public Class DatabaseTests
     <Fact>
     Public Sub V16_CeTablesCountedUpdatedAndDeleted()
         Assert.True(DB.CE.DBFunc.OpenMyConnection(Connection))
+        Assert.True(DB.CE.DBFunc.OpenMyConnectionOnDemand(Connection))
         Run("CREATE TABLE Songs (Id INTEGER, Title TEXT, Plays INTEGER)")
         Run("INSERT INTO Songs VALUES (1, 'Rock''n''Roll', 0), (2, 'Blues', 0), (3, 'Jazz', 0), (4, 'Pop', 0), (5, 'Soul', 0)")
         Assert.Equal(5, DB.CE.DBFunc.RowsCount("Songs"))
@@ -33,14 +34,14 @@ Public Class DatabaseTests
 
         Dim exe As New DB.CE.DBExe
         Assert.True(exe.OpenMyConnection(Connection))
+        Assert.True(exe.OpenMyConnectionOnDemand(Connection))
         Assert.Equal(1, exe.UpdateDataDB("Songs", "Plays", "1", "Id", "1"))
         Assert.Equal(1, exe.DeleteFromTable("Songs", "Id", "1"))
         Assert.Equal(2, exe.DeleteFromTableMultiple("Songs", "Id", "2^3^"))
         Assert.Equal(1, exe.DeleteFromTableTwo("Songs", "Id", "4", "Title", "Pop"))
         Assert.Equal(1, exe.DeleteFromTableThree("Songs", "Id", "5", "Title", "Soul", "Plays", "0"))
         Run("INSERT INTO Songs VALUES (6, 'Funk', 0)")
-        Assert.True(exe.DeleteTable("Songs", True))
-        exe.CloseMyConnection()
+        Assert.True(exe.DeleteTable("Songs", Connection))
         Assert.Equal(0, DB.CE.DBFunc.RowsCount("Songs"))
     End Sub
 
