@@ -13,6 +13,7 @@ Public Class IniTests
         Ini.SaveStrVal("Main", "Name", "Value one")
         Ini.SaveNumVal("Main", "Count", 42)
         Ini.SaveStrVal("Other", "Key", "x")
+        Ini.SaveStrVal("Other", "City", "Łódź")
         Assert.Equal("Value one", Ini.GetStrValue("main", "NAME"))
         Assert.Equal(42, Ini.GetNumVal("Main", "Count"))
         Assert.Equal(0, Ini.GetNumVal("Main", "Missing"))
@@ -21,6 +22,7 @@ Public Class IniTests
         Assert.Equal({"a=1", "b=2"}, Ini.GetINISectionCustom("Main"))
         Assert.Null(Ini.GetINISection("Missing"))
         Assert.Equal("x", Ini.GetStrValue("Other", "Key"))
+        Assert.Equal({"x", "Łódź"}, Ini.GetINISection("Other"))
     End Sub
 
     <Fact>
@@ -43,6 +45,10 @@ Public Class IniTests
             Assert.Equal("Close", SoftInterface.GetCaption("Anything", "2", "x"))
             SoftInterface.Release()
             Assert.Equal("x", SoftInterface.GetCaption("Anything", "2", "x"))
+            SoftInterface.Preprocess("Interface.dat", "NoSuchSection")
+            Assert.Equal("Close", SoftInterface.GetCaption("Main", "2", "x"))
+            SoftInterface.PreprocessCustom(Path.Combine(dir, "Interface.dat"), "NoSuchSection")
+            Assert.Equal("Close", SoftInterface.GetCaption("Main", "2", "x"))
             Assert.Equal("&&Open", SoftInterface.CheckCaptionSyntax(SoftInterface.GetCaption("Main", "1", "x")))
         Finally
             Helper.MyLang = language
