@@ -66,11 +66,13 @@ Public Class DatabaseTests
     Public Sub V17_SqlTablesOnTheSqlServerStandIn()
         Dim conn As String = "Data Source=127.0.0.1," & Environment.GetEnvironmentVariable("SQL_PORT") & ";Initial Catalog=valrabex" & Guid.NewGuid.ToString("N") & ";User ID=tester;Password=secret"
         Assert.True(DB.SQL.DBFunc.OpenMyConnection(conn))
+        Assert.True(DB.SQL.DBFunc.OpenMyConnectionOnDemand(conn))
         Using cmd As New SqlClient.SqlCommand("CREATE TABLE Songs (Id INTEGER, Title TEXT, Artist TEXT)", DB.SQL.DBFunc.MyConnection)
             cmd.ExecuteNonQuery()
         End Using
         Dim exe As New DB.SQL.DBExe
         Assert.True(exe.OpenMyConnection(conn))
+        Assert.True(exe.OpenMyConnectionOnDemand(conn))
         For Each song In {(1, "Dawn", "Kim"), (2, "Tide", "Kim"), (3, "Rock'n'Roll", "Lee")}
             Assert.Equal(1, exe.InsertToDB("Songs", New ArrayList From {"Id", "Title", "Artist"}, New ArrayList From {song.Item1, song.Item2, song.Item3}))
         Next
