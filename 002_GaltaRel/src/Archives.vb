@@ -532,10 +532,10 @@ Public Class Archives
         'Displaying Events in the GUI while unzipping
         Dim DirStruct As Boolean = CBool(Reg.GetValue(True, "Archiver\ZIP\ZIPDecompress", "ZIPRecreateDirs", True))
 
-        'Reading in a ZipFile
-        Using MyZip As New ZipInputStream(File.OpenRead(ZipFilePath))
+        'Reading in a ZipFile, or a TarFile for a .tar (its entries are read late-bound)
+        Using MyZip As Stream = If(LCase$(Path.GetExtension(ZipFilePath)) = ".tar", CType(New TarInputStream(File.OpenRead(ZipFilePath)), Stream), New ZipInputStream(File.OpenRead(ZipFilePath)))
 
-            Dim TheEntry As ZipEntry = MyZip.GetNextEntry
+            Dim TheEntry As Object = CObj(MyZip).GetNextEntry
             Dim directoryName As String
             Dim pathToZip As String
             Dim fileName As String
@@ -626,7 +626,7 @@ Public Class Archives
                         Exit For
                     End If
                 Next
-                TheEntry = MyZip.GetNextEntry
+                TheEntry = CObj(MyZip).GetNextEntry
             End While
 
         End Using

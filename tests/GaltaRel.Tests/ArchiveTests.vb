@@ -123,6 +123,10 @@ Public Class ArchiveTests
             arc.DecompressSingleFiles(t & ".zip", x("arcone"))
             Assert.True(ArchCryptHost.SameBytes(b, IO.Path.Combine(x("arcone"), "sub", "b.bin")), "DecompressSingleFiles")
             Assert.Equal(1, IO.Directory.GetFiles(x("arcone"), "*", IO.SearchOption.AllDirectories).Length)
+            ' A .tar is read as TAR; its rows come from the host (Archives lists only ZIPs).
+            arc.FilesList = {New ListViewItem("b.bin") With {.Tag = New GaltaRel.Helper.ShellFileInfo With {.Path = "sub/b.bin"}}}
+            arc.DecompressSingleFiles(t & ".tar", x("arctar"))
+            Assert.True(ArchCryptHost.SameBytes(b, IO.Path.Combine(x("arctar"), "sub", "b.bin")), "DecompressSingleFiles tar")
 
             Dim ex As New Archive.Executors()
             Assert.True(ex.Unzip(t & ".zip", x("exe")))
