@@ -275,6 +275,12 @@ Public Class ArchiveTests
             ArchCryptHost.SelectNames("sub/b.bin")
             Assert.True(ex.UnzipSingleFiles(zip, h.Dir("one"), "", False), "UnzipSingleFiles")
             Assert.True(ArchCryptHost.SameBytes(b, IO.Path.Combine(h.Root, "one", "sub", "b.bin")), "UnzipSingleFiles bytes")
+            ' "cancel" stops before any try with it as the password.
+            h.ArchPassword = "cancel"
+            h.Seen.Clear()
+            Assert.False(ex.UnzipSingleFiles(zip, h.Dir("cancelled"), "", False), "UnzipSingleFiles cancel")
+            Assert.DoesNotContain(h.Seen, Function(e) e.StartsWith("ErrorMessage"))
+            h.ArchPassword = "s3cret-pass"
             ' Copying into another ZIP takes the source's password as an argument.
             ArchCryptHost.SelectNames("sub/b.bin")
             Assert.True(ex.UnzipSingleFilesToArchive(zip, copy, "s3cret-pass", "", "", ""), "UnzipSingleFilesToArchive")

@@ -384,6 +384,10 @@ Public Class Executors : Inherits ArchHelper
                     Solidm = SolidSearchFiles.GetNextEntry
                     If IsNothing(Solidm) Then Exit While
                     If Solidm.IsCrypted And Archives.CurrentPassword = "" Then RaiseMyEvent(ValraBex.Helper.Messkeys.x__Confirm, ValraBex.Helper.ConnectionTypes.MyEvents, , , , , , , "passarch", ZipFilePath)
+                    If Archives.CurrentPassword = "cancel" Then
+                        Failed = True
+                        Exit While
+                    End If
                     SolidSearchFiles.Password = Archives.CurrentPassword
                     If Solidm.IsFile Then
                         For Idx As Integer = 1 To cFilesCol.Count
