@@ -209,6 +209,24 @@ Public Class CryptographyTests
             Assert.Equal(IO.File.ReadAllBytes(plain), FileByte)
             Dim r As ValraBex.Helper.ActionResults = Cryptography.Cryptography.FileDecrypting(enc, Pass, FileProcessingMethod.FileToText, True, Nothing, False, False, "", True, False)
             Assert.Equal(IO.File.ReadAllText(plain), r.ReturnString)
+            Assert.True(r.Succes, "FileToText")
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub FileEncryptedToArray_DecryptsBackToTheFile_ExpiryKept()
+        Using h As New ArchCryptHost()
+            Dim plain As String = h.MakeFile("plain.bin", 3000)
+            Assert.True(Cryptography.Cryptography.FileEncrypting(plain, Pass, True, FileProcessingMethod.FileToArray, "", Nothing, True).Succes, "FileToArray")
+            Assert.True(Cryptography.Cryptography.DataDecrypting(FileByte, Pass, FileProcessingMethod.DataToArray), "DataDecrypting")
+            Assert.Equal(IO.File.ReadAllBytes(plain), FileByte)
+            Assert.True(Cryptography.Cryptography.FileEncrypting(plain, Pass, True, FileProcessingMethod.FileToText, "", Nothing, True).Succes, "FileToText")
+            Dim hd As HeaderInfo = NewHeader(AlgorithmEnums.AES, 128)
+            hd.Expire = True
+            hd.ExpireDate = Today.AddDays(-1).ToShortDateString()
+            hd.Tag = Today.AddDays(-10).ToShortDateString()
+            Assert.True(Cryptography.Cryptography.FileEncrypting(plain, Pass, False, FileProcessingMethod.FileToArray, "", hd, True).Succes)
+            Assert.False(Cryptography.Cryptography.DataDecrypting(FileByte, Pass, FileProcessingMethod.DataToArray), "expired")
         End Using
     End Sub
 

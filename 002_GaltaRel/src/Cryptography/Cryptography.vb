@@ -165,6 +165,7 @@ Public Class Cryptography
                 ' returned as UTF-8 text.
                 Dim ProceedToConvert = DecryptInstance.DecryptFileToArray(vFile, vPass, NewHeader)
                 If ProceedToConvert.Succes Then
+                    Proceed.Succes = True
                     Proceed.ReturnString = System.Text.Encoding.UTF8.GetString(FileByte)
                     FileByte = Nothing
                     Return Proceed
