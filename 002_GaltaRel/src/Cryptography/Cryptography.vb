@@ -115,6 +115,7 @@ Public Class Cryptography
                 ' text. The buffer is then cleared so the next call starts empty.
                 Dim ProceedToConvert = CryptInstance.EncryptFileToArray(vFile, vPass, NewHeader)
                 If ProceedToConvert.Succes Then
+                    Proceed.Succes = True
                     Proceed.ReturnString = System.Text.Encoding.UTF8.GetString(FileByte)
                     FileByte = Nothing
                     Return Proceed

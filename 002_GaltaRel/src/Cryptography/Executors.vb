@@ -1177,167 +1177,17 @@ PrzerwijPracę:
         Return w
     End Function
     ''' <summary>
-    ''' Encrypt the file, skipping its first 124 bytes, into the shared array.
+    ''' Encrypt the file into the shared array, with the header the array path writes.
     ''' </summary>
     Friend Function EncryptFileToArray(ByVal FileToEncrypt As String, ByVal Pass As String, ByRef vHeader As HeaderInfo) As ActionResults
         Dim w As New ActionResults
-        If Not CheckOriginal(vHeader, Pass) Then
-            Return w
-        End If
-
-        Dim fsIn As System.IO.FileStream = Nothing
-        Dim msOUT As System.IO.MemoryStream = Nothing
-        Dim outFileStream As CryptoStream = Nothing
         Try
-            Helper.ScanResponse = Helper.ScanFilesResponse.Accepted
-
-            w.Succes = True
-            Helper.RaiseMyEvent(Messkeys.LogInfo, ConnectionTypes.Operation, 74, FileToEncrypt, 0, "", "", "", "", 0, 0)
-            '' Open the input stream.
-            fsIn = New System.IO.FileStream(FileToEncrypt, IO.FileMode.Open, IO.FileAccess.Read)
-            Dim lgth As Long = fsIn.Length
-            Dim buffer As Integer = OPT.BufferSize
-            Dim ReadBuffer(buffer) As Byte
-            Dim bytesProcessed As Long = 124
-            fsIn.Position = bytesProcessed
-
-            ReDim FileByte(CType(lgth - bytesProcessed, Integer))
-            msOUT = New System.IO.MemoryStream(FileByte)
-
-            If lgth > 1048576 Then
-                Helper.RaiseMyEvent(Messkeys.OPEN_close_progressbar, ConnectionTypes.Listing, 0, 0, 0, "", "", "", "openprogress", 0, 0)
-            End If
-
-            '-------------------------------------------------------------------------------------
-
-            Select Case vHeader.Alg
-                Case AlgorithmEnums.AES
-                    Dim alg As New RijndaelManaged
-
-                    Dim Key() As Byte = CreateKey(vHeader.Alg, Pass, vHeader.Hashe, vHeader.KeySize)
-                    If Key Is Nothing Then
-                        w.Succes = False
-                        GoTo PrzerwijPracę
-                    End If
-
-                    alg.Mode = CipherMode.CBC
-
-                    '' Create a CryptoStream. Pass:
-                    ''  1. The underlying output stream.
-                    ''  2. The encryptor object.
-                    ''  3. CryptoStreamMode.Write.
-                    outFileStream = New CryptoStream(msOUT, alg.CreateEncryptor(Key, V4), CryptoStreamMode.Write)
-
-                Case AlgorithmEnums.DES
-                    Dim alg As New DESCryptoServiceProvider
-                    Dim Key() As Byte = CreateKey(vHeader.Alg, Pass, vHeader.Hashe, vHeader.KeySize)
-                    If Key Is Nothing Then
-                        w.Succes = False
-                        GoTo PrzerwijPracę
-                    End If
-                    alg.Mode = CipherMode.CBC
-
-                    '' Create a CryptoStream. Pass:
-                    ''  1. The underlying output stream.
-                    ''  2. The encryptor object.
-                    ''  3. CryptoStreamMode.Write.
-                    outFileStream = New CryptoStream(msOUT, alg.CreateEncryptor(Key, V4), CryptoStreamMode.Write)
-
-                Case AlgorithmEnums.TripleDES
-                    Dim alg As New TripleDESCryptoServiceProvider
-                    Dim Key() As Byte = CreateKey(vHeader.Alg, Pass, vHeader.Hashe, vHeader.KeySize)
-                    If Key Is Nothing Then
-                        w.Succes = False
-                        GoTo PrzerwijPracę
-                    End If
-                    alg.Mode = CipherMode.CBC
-
-                    '' Create a CryptoStream. Pass:
-                    ''  1. The underlying output stream.
-                    ''  2. The encryptor object.
-                    ''  3. CryptoStreamMode.Write.
-                    outFileStream = New CryptoStream(msOUT, alg.CreateEncryptor(Key, V4), CryptoStreamMode.Write)
-
-                Case AlgorithmEnums.RC2
-                    Dim alg As New RC2CryptoServiceProvider
-                    Dim Key() As Byte = CreateKey(vHeader.Alg, Pass, vHeader.Hashe, vHeader.KeySize)
-                    If Key Is Nothing Then
-                        w.Succes = False
-                        GoTo PrzerwijPracę
-                    End If
-                    alg.Mode = CipherMode.CBC
-
-                    '' Create a CryptoStream. Pass:
-                    ''  1. The underlying output stream.
-                    ''  2. The encryptor object.
-                    ''  3. CryptoStreamMode.Write.
-                    outFileStream = New CryptoStream(msOUT, alg.CreateEncryptor(Key, V4), CryptoStreamMode.Write)
-            End Select
-
-            '' Read from the input and write to the CryptoStream in chunks.
-            Dim chunk As Integer
-            '' Loop until we are at the end of the input or an error occurs.
-
-            While bytesProcessed < lgth
-                chunk = fsIn.Read(ReadBuffer, 0, OPT.BufferSize)
-                outFileStream.Write(ReadBuffer, 0, chunk)
-                bytesProcessed += chunk
-                If Helper.ScanResponse = Helper.ScanFilesResponse.Aborted Then
-                    w.Succes = False
-                    Exit While
-                End If
-                Helper.RaiseMyEvent(Messkeys.LogInfo, ConnectionTypes.Progress, CType(bytesProcessed / lgth * 100, Integer), 0, 0, "", "", "", "", 0, 0)
-            End While
-            '' Flush the output stream.
-            outFileStream.FlushFinalBlock()
-            '' Close the output file.
-            fsIn.Close()
-            msOUT.Close()
-            outFileStream.Close()
-            outFileStream.Dispose()
-            fsIn.Dispose()
-            msOUT.Dispose()
-        Catch cryptErr1 As CryptographicException
-            w.Succes = False
-            Helper.RaiseMyEvent(Messkeys.LogInfo, ConnectionTypes.Action, 75, cryptErr1.Message, 0, "", "", "", "", 0, 0)
-            If Not fsIn Is Nothing Then
-                fsIn.Close()
-                fsIn.Dispose()
-            End If
-            If Not outFileStream Is Nothing Then
-                outFileStream.Close()
-                outFileStream.Dispose()
-            End If
-            If Not msOUT Is Nothing Then
-                msOUT.Close()
-                msOUT.Dispose()
-            End If
+            w.Succes = CryptographyArrayToArray(IO.File.ReadAllBytes(FileToEncrypt), Pass, CryptoStreamMode.Write, False, vHeader)
         Catch ex As System.Exception
-            w.Succes = False
             Helper.RaiseMyEvent(Messkeys.LogInfo, ConnectionTypes.Action, 75, ex.Message, 0, "", "", "", "", 0, 0)
-            If Not fsIn Is Nothing Then
-                fsIn.Close()
-                fsIn.Dispose()
-            End If
-            If Not outFileStream Is Nothing Then
-                outFileStream.Close()
-                outFileStream.Dispose()
-            End If
-            If Not msOUT Is Nothing Then
-                msOUT.Close()
-                msOUT.Dispose()
-            End If
-        Finally
-            Helper.RaiseMyEvent(Messkeys.OPEN_close_progressbar, ConnectionTypes.Listing, 0, 0, 0, "", "", "", "closeprogress", 0, 0)
-            If w.Succes Then
-                Helper.RaiseMyEvent(Messkeys.LogInfo, ConnectionTypes.Status, 77, FileToEncrypt, 0, "", "", "", "", 0, 0)
-            Else
-                Helper.ScanResponse = Helper.ScanFilesResponse.Aborted
-            End If
+            Helper.ScanResponse = Helper.ScanFilesResponse.Aborted
         End Try
-PrzerwijPracę:
         Return w
-
     End Function
     Friend Function DecryptFileToArray(ByVal FileToDecrypt As String, ByVal Pass As String, ByRef vHeader As HeaderInfo) As ActionResults
         Dim w As New ActionResults
