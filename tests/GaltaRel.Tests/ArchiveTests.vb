@@ -128,6 +128,10 @@ Public Class ArchiveTests
             arc.DecompressSingleFiles(t & ".zip", x("arcone"))
             Assert.True(ArchCryptHost.SameBytes(b, IO.Path.Combine(x("arcone"), "sub", "b.bin")), "DecompressSingleFiles")
             Assert.Equal(1, IO.Directory.GetFiles(x("arcone"), "*", IO.SearchOption.AllDirectories).Length)
+            ' A .tar is read as TAR; its rows come from the host (Archives lists only ZIPs).
+            arc.FilesList = {New ListViewItem("b.bin") With {.Tag = New GaltaRel.Helper.ShellFileInfo With {.Path = "sub/b.bin"}}}
+            arc.DecompressSingleFiles(t & ".tar", x("arctar"))
+            Assert.True(ArchCryptHost.SameBytes(b, IO.Path.Combine(x("arctar"), "sub", "b.bin")), "DecompressSingleFiles tar")
 
             Dim ex As New Archive.Executors()
             Assert.True(ex.Unzip(t & ".zip", x("exe")))
@@ -282,6 +286,12 @@ Public Class ArchiveTests
             ArchCryptHost.SelectNames("sub/b.bin")
             Assert.True(ex.UnzipSingleFiles(zip, h.Dir("one"), "", False), "UnzipSingleFiles")
             Assert.True(ArchCryptHost.SameBytes(b, IO.Path.Combine(h.Root, "one", "sub", "b.bin")), "UnzipSingleFiles bytes")
+            ' "cancel" stops before any try with it as the password.
+            h.ArchPassword = "cancel"
+            h.Seen.Clear()
+            Assert.False(ex.UnzipSingleFiles(zip, h.Dir("cancelled"), "", False), "UnzipSingleFiles cancel")
+            Assert.DoesNotContain(h.Seen, Function(e) e.StartsWith("ErrorMessage"))
+            h.ArchPassword = "s3cret-pass"
             ' Copying into another ZIP takes the source's password as an argument.
             ArchCryptHost.SelectNames("sub/b.bin")
             Assert.True(ex.UnzipSingleFilesToArchive(zip, copy, "s3cret-pass", "", "", ""), "UnzipSingleFilesToArchive")

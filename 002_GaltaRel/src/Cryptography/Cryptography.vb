@@ -115,6 +115,7 @@ Public Class Cryptography
                 ' text. The buffer is then cleared so the next call starts empty.
                 Dim ProceedToConvert = CryptInstance.EncryptFileToArray(vFile, vPass, NewHeader)
                 If ProceedToConvert.Succes Then
+                    Proceed.Succes = True
                     Proceed.ReturnString = System.Text.Encoding.UTF8.GetString(FileByte)
                     FileByte = Nothing
                     Return Proceed
@@ -165,6 +166,7 @@ Public Class Cryptography
                 ' returned as UTF-8 text.
                 Dim ProceedToConvert = DecryptInstance.DecryptFileToArray(vFile, vPass, NewHeader)
                 If ProceedToConvert.Succes Then
+                    Proceed.Succes = True
                     Proceed.ReturnString = System.Text.Encoding.UTF8.GetString(FileByte)
                     FileByte = Nothing
                     Return Proceed
