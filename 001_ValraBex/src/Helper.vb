@@ -56,8 +56,7 @@ Public Class Helper
 #Region " Typy rozmów "
 
     ''' <summary>
-    ''' The values are explicit and 13 is unassigned. The key is passed with each numeric code to
-    ''' SoftFunctions.SI.
+    ''' The key is passed with each numeric code to SoftFunctions.SI.
     ''' </summary>
     Public Enum Messkeys As Short
         Help = 0 '(Processor Gotowy)

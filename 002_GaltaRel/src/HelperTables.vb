@@ -4,8 +4,6 @@
 ''' Rows.Add can be cast to their row class.
 ''' </summary>
 Public Class HelperTables
-    Inherits Data.DataSet
-
     Public Class ActionStatusDataTable
         Inherits Data.DataTable
         Public Sub New()

@@ -1,5 +1,3 @@
-Imports System.Runtime.InteropServices
-Imports System.Text
 ''' <summary>
 ''' Win32 shell declarations shared by the file, folder, search and archive classes. Inheritable,
 ''' so a class that inherits it reaches the members unqualified.
@@ -105,12 +103,10 @@ Public Class SystemCommons
     <Flags()>
     Public Enum SFGAO As Integer
         FOLDER = &H20000000
-        FILESYSTEM = &H40000000
     End Enum
 
     <Flags()>
     Public Enum SHGDN As Integer
-        NORMAL = &H0
         FORPARSING = &H8000
     End Enum
 

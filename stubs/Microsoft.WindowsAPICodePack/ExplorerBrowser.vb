@@ -1,6 +1,6 @@
 ' Stand-in for the Windows API Code Pack explorer browser: a UserControl that lists the folder it
-' navigates to in a ListView (a library file lists the contents of its folders), with a plain pane
-' of this machine's known folders, and raises the navigation and selection events.
+' navigates to in a ListView (a library file lists the contents of its folders), beside an empty
+' navigation pane that can be shown or hidden, and raises the navigation and selection events.
 Imports System.IO
 Imports System.Windows.Forms
 Imports Microsoft.WindowsAPICodePack.Shell
@@ -34,7 +34,7 @@ Namespace Microsoft.WindowsAPICodePack.Controls.WindowsForms
         Inherits UserControl
 
         Private ReadOnly list As New ListView With {.Dock = DockStyle.Fill, .View = View.Details, .FullRowSelect = True, .HideSelection = False}
-        Private ReadOnly tree As New TreeView With {.Dock = DockStyle.Left, .Width = 180, .HideSelection = False}
+        Private ReadOnly pane As New Panel With {.Dock = DockStyle.Left, .Width = 180}
         Private itemsOfView As New ShellObjectCollection(New ShellObject() {})
         Private selected As ShellObjectCollection
 
@@ -49,16 +49,12 @@ Namespace Microsoft.WindowsAPICodePack.Controls.WindowsForms
 
         Public Sub New()
             ContentOptions = New ExplorerBrowserContentOptions(list)
-            NavigationOptions = New ExplorerBrowserNavigationOptions(tree)
+            NavigationOptions = New ExplorerBrowserNavigationOptions(pane)
             list.Columns.Add("Name", 260)
             list.Columns.Add("Type", 120)
             list.Columns.Add("Size", 100, HorizontalAlignment.Right)
-            For Each k In New IKnownFolder() {KnownFolders.Desktop, KnownFolders.Documents, KnownFolders.Downloads, KnownFolders.Pictures, KnownFolders.Music, KnownFolders.Videos, KnownFolders.Libraries, KnownFolders.Computer}
-                If k.PathExists Then tree.Nodes.Add(New TreeNode(k.LocalizedName) With {.Tag = k})
-            Next
             Controls.Add(list)
-            Controls.Add(tree)
-            AddHandler tree.AfterSelect, Sub(s, e) Navigate(CType(e.Node.Tag, ShellObject))
+            Controls.Add(pane)
             AddHandler list.SelectedIndexChanged, AddressOf OnSelection
             AddHandler list.ItemActivate, AddressOf OnActivate
             AddHandler list.KeyDown, AddressOf OnKey
@@ -141,19 +137,14 @@ Namespace Microsoft.WindowsAPICodePack.Controls.WindowsForms
 
     Public Class ExplorerBrowserContentOptions
         Private ReadOnly list As ListView
-        Private mode As ExplorerBrowserViewMode
 
         Friend Sub New(list As ListView)
             Me.list = list
         End Sub
 
         ' Thumbnail shows large icons here.
-        Public Property ViewMode As ExplorerBrowserViewMode
-            Get
-                Return mode
-            End Get
+        Public WriteOnly Property ViewMode As ExplorerBrowserViewMode
             Set(value As ExplorerBrowserViewMode)
-                mode = value
                 list.View = {View.Details, View.LargeIcon, View.List, View.SmallIcon, View.LargeIcon, View.Tile}(value)
             End Set
         End Property
@@ -169,19 +160,14 @@ Namespace Microsoft.WindowsAPICodePack.Controls.WindowsForms
 
     Public Class ExplorerBrowserPaneVisibility
         Private ReadOnly pane As Control
-        Private state As PaneVisibilityState
 
         Friend Sub New(pane As Control)
             Me.pane = pane
         End Sub
 
-        ' Shows or hides the pane of known folders.
-        Public Property Navigation As PaneVisibilityState
-            Get
-                Return state
-            End Get
+        ' Shows or hides the navigation pane.
+        Public WriteOnly Property Navigation As PaneVisibilityState
             Set(value As PaneVisibilityState)
-                state = value
                 pane.Visible = (value = PaneVisibilityState.Show)
             End Set
         End Property

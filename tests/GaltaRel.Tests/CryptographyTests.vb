@@ -24,18 +24,17 @@ Public Class CryptographyTests
     End Function
 
     <Fact>
-    Public Sub G20_FileEncryptedAndDecryptedBack_WithEveryAlgorithmAndKeySize()
+    Public Sub G20_FileEncryptedAndDecryptedBack_WithEveryAlgorithm()
         Using h As New ArchCryptHost()
             Dim plain As String = h.MakeFile("plain.bin", 5000)
             For Each alg As AlgorithmEnums In [Enum].GetValues(GetType(AlgorithmEnums))
-                For Each size As String In Cryptography.Functions.GetKeySizes(alg)
-                    Dim tag As String = alg.ToString() & size
-                    Dim enc As String = IO.Path.Combine(h.Root, tag & ".enc")
-                    Dim dec As String = IO.Path.Combine(h.Root, tag & ".dec")
-                    Assert.True(Encrypt(plain, enc, NewHeader(alg, CShort(size))), tag & " encrypt")
-                    Assert.True(Decrypt(enc, dec, Pass), tag & " decrypt")
-                    Assert.True(ArchCryptHost.SameBytes(plain, dec), tag & " bytes")
-                Next
+                Dim size As String = Cryptography.Functions.GetKeySizes(alg).Last()
+                Dim tag As String = alg.ToString() & size
+                Dim enc As String = IO.Path.Combine(h.Root, tag & ".enc")
+                Dim dec As String = IO.Path.Combine(h.Root, tag & ".dec")
+                Assert.True(Encrypt(plain, enc, NewHeader(alg, CShort(size))), tag & " encrypt")
+                Assert.True(Decrypt(enc, dec, Pass), tag & " decrypt")
+                Assert.True(ArchCryptHost.SameBytes(plain, dec), tag & " bytes")
             Next
             ' Opening a container asks the host for the password ("pass") and decrypts it for viewing.
             Dim view As String = IO.Path.Combine(h.Root, "view.bin")

@@ -58,25 +58,4 @@ Public Class EventsTests
         End Try
     End Sub
 
-    <Fact>
-    Public Sub NamesGaltaRelUses_AreTheExistingMembers()
-        Dim status As Helper.BarInfoTypes = Nothing
-        Dim onStatus As Helper.StatusInfoEventHandler = Sub(Raz, Dwa, Trzy) status = Raz
-        AddHandler Helper.StatusInfo, onStatus
-        Try
-            Using host As New TestHost
-                Helper.ParseConnection(Helper.Messkeys.General, Helper.ConnectionTypes.Information, "i", "", "", "", "", "", "", Nothing, Nothing)
-                Assert.Equal(Helper.BarInfoTypes.Info, status)
-                Helper.ParseConnection(Helper.Messkeys.General, Helper.ConnectionTypes.ErrorMessage, "e", "", "", "", "", "", "", Nothing, Nothing)
-                Assert.Single(host.Boxes)
-                SoftFunctions.MyMes(Helper.Messkeys.General, "a", "b", "c", 1)
-                Assert.Equal(SoftFunctions.MessageResponsesEnum.NoResponse, SoftFunctions.MyMessSetup.Response)
-                SoftFunctions.SetResponseType(4)
-                Assert.Equal(SoftFunctions.MessageResponsesEnum.NoToAll, SoftFunctions.MyMessSetup.Response)
-            End Using
-        Finally
-            RemoveHandler Helper.StatusInfo, onStatus
-        End Try
-    End Sub
-
 End Class

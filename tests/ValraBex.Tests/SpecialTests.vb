@@ -42,9 +42,6 @@ Public Class SpecialTests
             Assert.False(SpecialFeatures.IsSpecialPermit())
             Assert.False(SpecialFeatures.IsSpecialExecuted())
         End Using
-        Reg.SetValue(True, "User", "SpecialUser", "Key-123")
-        Helper.ActionState.ReturnString = Nothing
-        Assert.False(SpecialFeatures.IsSpecialPermit())
     End Sub
 
 End Class

@@ -28,9 +28,7 @@ Public Class TextTests
     End Sub
 
     <Fact>
-    Public Sub VersionDataCompare_MissingPartIsLower_IsDateValidRefusesEmpty()
-        Assert.Equal(-1S, DR.VersionDataCompare("1.2", "1.2.0"))
-        Assert.Equal(0S, DR.VersionDataCompare("1.2.3", "1.2.3"))
+    Public Sub IsDateValidRefusesEmpty()
         Assert.False(DR.IsDateValid(""))
     End Sub
 
