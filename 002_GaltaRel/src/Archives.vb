@@ -867,15 +867,16 @@ EndPoint:
     ''' unless hidden files are included, and its date and size are within the set limits.
     ''' </summary>
     Public Shared Function FilterFilesForCompression(ByVal FilePath As String, ByVal FileItem As Helper.ShellFileInfo) As Boolean
-        Dim O As Archive.ArchHelper.ArchOptions = Archive.ArchHelper.OPT
-        Dim FI As New FileInfo(FilePath)
-        If O.ExcludeFilesUseCM AndAlso MatchesMask(FI.Name, O.ExcludeFilesDataCM) Then Return False
-        If O.ExcludeAttrUseCM AndAlso MatchesAttribute(FI.Attributes, O.ExcludeAttrDataCM) Then Return False
-        If Not O.IncludeHiddenCM AndAlso (FI.Attributes And FileAttributes.Hidden) <> 0 Then Return False
-        If O.BeforeDateUseCM AndAlso DateOfType(FI, O.BeforeDateTypeCM) < O.BeforeDateDataCM Then Return False
-        If O.AfterDateUseCM AndAlso DateOfType(FI, O.AfterDateTypeCM) > O.AfterDateDataCM Then Return False
-        If O.SizeLargerUseCM AndAlso FI.Length > O.SizeLargerDataCM * UnitBytes(O.SizeLargerTypeCM) Then Return False
-        If O.SizeSmallerUseCM AndAlso FI.Length < O.SizeSmallerDataCM * UnitBytes(O.SizeSmallerTypeCM) Then Return False
+        On Error Resume Next
+        Dim ArchOpt As Archive.ArchHelper.ArchOptions = Archive.ArchHelper.OPT
+        Dim FileInf As New FileInfo(FilePath)
+        If ArchOpt.ExcludeFilesUseCM AndAlso MatchesMask(FileInf.Name, ArchOpt.ExcludeFilesDataCM) Then Return False
+        If ArchOpt.ExcludeAttrUseCM AndAlso MatchesAttribute(FileInf.Attributes, ArchOpt.ExcludeAttrDataCM) Then Return False
+        If Not ArchOpt.IncludeHiddenCM AndAlso (FileInf.Attributes And FileAttributes.Hidden) <> 0 Then Return False
+        If ArchOpt.BeforeDateUseCM AndAlso DateOfType(FileInf, ArchOpt.BeforeDateTypeCM) < ArchOpt.BeforeDateDataCM Then Return False
+        If ArchOpt.AfterDateUseCM AndAlso DateOfType(FileInf, ArchOpt.AfterDateTypeCM) > ArchOpt.AfterDateDataCM Then Return False
+        If ArchOpt.SizeLargerUseCM AndAlso FileInf.Length > ArchOpt.SizeLargerDataCM * UnitBytes(ArchOpt.SizeLargerTypeCM) Then Return False
+        If ArchOpt.SizeSmallerUseCM AndAlso FileInf.Length < ArchOpt.SizeSmallerDataCM * UnitBytes(ArchOpt.SizeSmallerTypeCM) Then Return False
         Return True
     End Function
     ''' <summary>
@@ -884,15 +885,16 @@ EndPoint:
     ''' older than an existing TargetPath is skipped. UseFilters False passes every entry.
     ''' </summary>
     Public Shared Function FilterFilesForDeCompression(ByVal EntryName As String, ByVal TargetPath As String, ByVal EntryDate As Date, ByVal Attributes As Integer, ByVal Size As Long, ByVal UseFilters As Boolean) As Boolean
-        Dim O As Archive.ArchHelper.ArchOptions = Archive.ArchHelper.OPT
+        On Error Resume Next
+        Dim ArchOpt As Archive.ArchHelper.ArchOptions = Archive.ArchHelper.OPT
         If Not UseFilters Then Return True
-        If O.ExcludeFilesUseDE AndAlso MatchesMask(Path.GetFileName(EntryName), O.ExcludeFilesDataDE) Then Return False
-        If O.ExcludeAttrUseDE AndAlso Attributes <> -1 AndAlso MatchesAttribute(CType(Attributes And &HFFFF, FileAttributes), O.ExcludeAttrDataDE) Then Return False
-        If O.BeforeDateUseDE AndAlso EntryDate < O.BeforeDateDataDE Then Return False
-        If O.AfterDateUseDE AndAlso EntryDate > O.AfterDateDataDE Then Return False
-        If O.SizeLargerUseDE AndAlso Size > O.SizeLargerDataDE * UnitBytes(O.SizeLargerTypeDE) Then Return False
-        If O.SizeSmallerUseDE AndAlso Size < O.SizeSmallerDataDE * UnitBytes(O.SizeSmallerTypeDE) Then Return False
-        If O.SkipIfOlderDE AndAlso File.Exists(TargetPath) AndAlso EntryDate < File.GetLastWriteTime(TargetPath) Then Return False
+        If ArchOpt.ExcludeFilesUseDE AndAlso MatchesMask(Path.GetFileName(EntryName), ArchOpt.ExcludeFilesDataDE) Then Return False
+        If ArchOpt.ExcludeAttrUseDE AndAlso Attributes <> -1 AndAlso MatchesAttribute(CType(Attributes And &HFFFF, FileAttributes), ArchOpt.ExcludeAttrDataDE) Then Return False
+        If ArchOpt.BeforeDateUseDE AndAlso EntryDate < ArchOpt.BeforeDateDataDE Then Return False
+        If ArchOpt.AfterDateUseDE AndAlso EntryDate > ArchOpt.AfterDateDataDE Then Return False
+        If ArchOpt.SizeLargerUseDE AndAlso Size > ArchOpt.SizeLargerDataDE * UnitBytes(ArchOpt.SizeLargerTypeDE) Then Return False
+        If ArchOpt.SizeSmallerUseDE AndAlso Size < ArchOpt.SizeSmallerDataDE * UnitBytes(ArchOpt.SizeSmallerTypeDE) Then Return False
+        If ArchOpt.SkipIfOlderDE AndAlso File.Exists(TargetPath) AndAlso EntryDate < File.GetLastWriteTime(TargetPath) Then Return False
         Return True
     End Function
     ''' <summary>
