@@ -54,7 +54,7 @@ Public Class FTPServer
     Private buffer() As Byte = New Byte((BLOCK_SIZE - 1)) {}
     Private ASCII As Encoding = Encoding.ASCII
     ''' <summary>
-    ''' Tried in order and the first pattern that matches anything is used for the whole listing.
+    ''' Joined into one pattern, so each listing line is read by the first of them that fits it.
     ''' The first five read Unix-style lines, with a year or an hh:mm time; the last reads lines
     ''' like "03-15-21 02:30PM &lt;DIR&gt; name".
     ''' </summary>
@@ -248,16 +248,7 @@ Public Class FTPServer
     Private Function GetMatchingRegex(ByVal line As String) As MatchCollection
         On Error Resume Next
 
-        Dim i As Integer = 0
-        Dim rx As Regex
-        For i = i To Me.ParseFormats.Length - 1
-            rx = New Regex(Me.ParseFormats(i))
-            Dim matches As MatchCollection = rx.Matches(line)
-            If (matches.Count > 0) Then
-                Return matches
-            End If
-        Next i
-        Return Nothing
+        Return New Regex(String.Join("|", Me.ParseFormats)).Matches(line)
     End Function
 
 #End Region
@@ -615,9 +606,9 @@ LoginFailed:
         If [resume] Then
             Try
                 SetBinaryMode(True)
-                ' A -1 from GetFileSize fails the offset > 0 test below, so the whole file is
+                ' A -1 from GetFileSize fails the offset > 0 tests below, so the whole file is
                 ' sent.
-                offset = GetFileSize(fileName)
+                offset = GetFileSize(System.IO.Path.GetFileName(fileName))
             Catch ex As Exception
                 offset = 0
             End Try
@@ -637,7 +628,7 @@ LoginFailed:
         End If
 
         input = New FileStream(fileName, FileMode.Open)
-        If offset <> 0 Then
+        If offset > 0 Then
             ' Skips the part the server already has, so the local and remote positions match after
             ' REST.
             input.Seek(offset, SeekOrigin.Begin)

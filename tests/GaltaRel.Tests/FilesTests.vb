@@ -62,6 +62,17 @@ Public Class FilesTests
     End Sub
 
     <Fact>
+    Public Sub AsyncDeleteAndCopyOfAMissingFile_StillReportTheirCompletionAsFailed()
+        Using h As New FileJobsHost
+            Dim missing = IO.Path.Combine(h.Folder, "missing.txt")
+            Assert.True(Files.Action.PribenixShellDelete(missing, FileIO.RecycleOption.DeletePermanently, False, True))
+            Assert.Equal("Action|12|FileDelete|True", h.WaitFor("FileDelete"))
+            Assert.True(Files.Action.PribenixShellCopyMove(missing, IO.Path.Combine(h.Folder, "dest"), Files.Action.pribenixCopyMethod.sCopy, False, False, True))
+            Assert.Equal("Action|12|FileCopy|True", h.WaitFor("FileCopy"))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub PasteCopyRenamesOnCollisionWhilePlainCopyOverwrites()
         Using h As New FileJobsHost
             Dim a = h.MakeFile("a.txt", 10), dest = IO.Path.Combine(h.Folder, "dest")
@@ -156,6 +167,23 @@ Public Class FilesTests
     End Sub
 
     <Fact>
+    Public Sub G4_NewFileWithATakenName_ShowsTheShippedEnglishText()
+        Dim language = ValraBex.Helper.MyLang
+        ValraBex.Helper.MyLang = "English"
+        Try
+            Using h As New FileJobsHost
+                Dim taken = h.MakeFile("note.txt")
+                h.InputAnswer = "note.txt"
+                h.AnswerBoxes(DialogResult.OK)
+                Files.Action.CreateNewFile(h.Folder)
+                Assert.Equal({"A file with this name already exists:" & vbCr & taken & vbCr}, h.Boxes)
+            End Using
+        Finally
+            ValraBex.Helper.MyLang = language
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub G5_ShortcutCreatedEditedReadBackAndResolved()
         Using h As New FileJobsHost
             Dim target = h.MakeFile("tool.exe"), link = IO.Path.Combine(h.Folder, "links", "tool.lnk")
@@ -170,6 +198,18 @@ Public Class FilesTests
             Assert.Equal({"Edited", "-x", "CTRL+ALT+K"}, {Files.Info.FII.Description, Files.Info.FII.AttributesDesc, Files.Info.FII.Hotkey})
             Assert.Equal(target, Files.Info.IfLink(target))
             Assert.False(Files.Info.FII.LinkFile)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub EditShortCut_WithoutANewTargetKeepsTheLinksOwn()
+        Using h As New FileJobsHost
+            Dim target = h.MakeFile("tool.exe"), link = IO.Path.Combine(h.Folder, "tool.lnk")
+            Assert.True(New Files.Action().CreateShortCut("My tool", target, link, "", "", ""))
+            Call New Files.Info().GetLinkInfo(link)
+            Assert.True(New Files.Action().EditShortCut(link, "Edited"))
+            Assert.Equal(target, Files.Info.IfLink(link, True))
+            Assert.Equal("Edited", Files.Info.FII.Description)
         End Using
     End Sub
 
@@ -198,6 +238,16 @@ Public Class FilesTests
             Call New Files.Action().SplitFile(src, seg, parts)
             Dim sizes = IO.Directory.GetFiles(parts).OrderBy(Function(p) p).Select(Function(p) New IO.FileInfo(p).Length).ToArray()
             Assert.Equal({seg, seg, 524288L}, sizes)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub SplitFile_ExactMultipleOfThePartSizeWritesNoEmptyPart()
+        Using h As New FileJobsHost
+            Dim src = h.MakeFile("even.bin", 4096), parts = IO.Path.Combine(h.Folder, "parts")
+            IO.Directory.CreateDirectory(parts)
+            Call New Files.Action().SplitFile(src, 2048, parts)
+            Assert.Equal(2, IO.Directory.GetFiles(parts).Length)
         End Using
     End Sub
 
@@ -233,6 +283,19 @@ Public Class FilesTests
             Assert.True(Files.Info.IfWebPath("http://x"))
             Assert.False(Files.Info.IfWebPath("C:\a\www.x"))
         End Using
+    End Sub
+
+    <Fact>
+    Public Sub OneFileInfo_MissingFileFailsWithWarning56()
+        Using h As New FileJobsHost
+            Assert.False(Files.Info.OneFileInfo(IO.Path.Combine(h.Folder, "missing.txt"), 0))
+            Assert.NotNull(h.WaitFor("Warning|56", 0))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub IfWebPath_KnowsHttps()
+        Assert.True(Files.Info.IfWebPath("https://host/x"))
     End Sub
 
     <Fact>
@@ -278,7 +341,7 @@ Public Class FilesTests
             Assert.Equal(IO.Path.Combine(h.Folder, "Photos (2)"), Files.MiscFileRoutines.IncDirName(photos))
             Dim fresh = IO.Path.Combine(h.Folder, "new.txt")
             Assert.Equal(fresh, Files.MiscFileRoutines.IncFileName(fresh))
-            Assert.Equal({"", "home", "cat", "", "c.txt"}, Files.MiscFileRoutines.ParsePath("home/cat/c.txt", False).Cast(Of String).ToArray())
+            Assert.Equal({"/", "home", "cat", "", "c.txt"}, Files.MiscFileRoutines.ParsePath("/home/cat/c.txt", False).Cast(Of String).ToArray())
             Assert.Equal("/home/dog/c.txt", Files.MiscFileRoutines.ReplaceInPath("/home/cat/c.txt", "cat", "dog").ReturnString)
 
             ValraBex.Helper.SoftPath = h.Folder
