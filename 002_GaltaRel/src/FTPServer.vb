@@ -751,7 +751,7 @@ LoginFailed:
         Me.mes = Me.Pending.Substring(0, lineEnd)
         Me.Pending = Me.Pending.Substring(lineEnd + 1)
         ' A dash after the three-digit code marks a multi-line reply that is still going, so the
-        ' next call reads more data onto mes until a line with a space there arrives.
+        ' next line is read in its place until a line with a space there arrives.
         If Not Me.mes.Substring(3, 1).Equals(" ") Then
             Return Me.ReadReplyLine
         End If

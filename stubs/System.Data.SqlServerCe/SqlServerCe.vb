@@ -38,32 +38,21 @@ Namespace System.Data.SqlServerCe
     Public Class SqlCeCommand
         Implements IDisposable
         Private ReadOnly Inner As New SqliteCommand
-        Private vConnection As SqlCeConnection
         Public ReadOnly Property Parameters As New SqlCeParameterCollection(Inner.Parameters)
 
-        Public Property Connection As SqlCeConnection
-            Get
-                Return vConnection
-            End Get
+        Public WriteOnly Property Connection As SqlCeConnection
             Set(value As SqlCeConnection)
-                vConnection = value
                 Inner.Connection = value.Inner
             End Set
         End Property
 
-        Public Property CommandType As CommandType
-            Get
-                Return Inner.CommandType
-            End Get
+        Public WriteOnly Property CommandType As CommandType
             Set(value As CommandType)
                 Inner.CommandType = value
             End Set
         End Property
 
-        Public Property CommandText As String
-            Get
-                Return Inner.CommandText
-            End Get
+        Public WriteOnly Property CommandText As String
             Set(value As String)
                 Inner.CommandText = value
             End Set
@@ -125,10 +114,7 @@ Namespace System.Data.SqlServerCe
             Me.Inner = inner
         End Sub
 
-        Public Property Value As Object
-            Get
-                Return Inner.Value
-            End Get
+        Public WriteOnly Property Value As Object
             Set(value As Object)
                 Inner.Value = value
             End Set

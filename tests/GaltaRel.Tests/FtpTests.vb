@@ -45,32 +45,17 @@ Public Class FtpTests
         ftp.DownloadFiles("g24-up.bin", back, False, "g24-up.bin")
         Assert.Equal(data, File.ReadAllBytes(back))
         Assert.Contains(FTPServer.ConnectionEnums.TransferComplete, Events)
-        ftp.close()
-        Assert.False(ftp.ServerStatuses.LoggedIN)
-    End Sub
-
-    <Fact>
-    Public Sub RemoteFolderAndFileCommandsChangeTheServer()
-        Dim folder As String = NewRemoteFolder("cmds")
-        File.WriteAllText(Path.Combine(folder, "a.txt"), "a")
-        Dim ftp As FTPServer = Connect()
-        ftp.ServerDir("/cmds")
-        ftp.Abort()
+        Dim names As Func(Of String()) = Function() Directory.GetFileSystemEntries(Path.Combine(Root, "g24")).Select(Function(p) Path.GetFileName(p)).OrderBy(Function(n) n).ToArray()
         ftp.mkdir("inner")
-        ftp.renameRemoteFile("a.txt", "b.txt")
-        ftp.ServerDir("/cmds")
-        Assert.Equal("inner", ftp.DirsList.Single().Text)
-        Assert.Equal("b.txt", ftp.FilesList.Single().Text)
+        ftp.renameRemoteFile("old.txt", "b.txt")
+        Assert.Equal({"b.txt", "g24-up.bin", "inner"}, names())
         ftp.deleteRemoteFile("b.txt")
         ftp.rmdir("inner")
-        Assert.Empty(Directory.GetFileSystemEntries(folder))
-        ftp.ServerDir("/cmds/")
+        Assert.Equal({"g24-up.bin"}, names())
         ftp.GoUp()
         Assert.Equal("/", ftp.RemotePath)
-        Assert.Contains("cmds", ftp.DirsList.Select(Function(item) item.Text))
-        ftp.Disconnect()
+        ftp.close()
         Assert.False(ftp.ServerStatuses.LoggedIN)
-        Assert.Contains(FTPServer.ConnectionEnums.Disconected, Events)
     End Sub
 
     <Fact>

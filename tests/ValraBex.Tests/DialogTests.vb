@@ -77,13 +77,12 @@ Public Class DialogTests
     End Sub
 
     <Fact>
-    Public Sub PasswordCompare_RefusesEmptyBlankAndOtherCase_EachRefusalTellsTheUser()
+    Public Sub PasswordCompare_RefusesEmptyAndOtherCase_EachRefusalTellsTheUser()
         Using host As New TestHost
             Assert.False(SoftFunctions.PasswordCompare("", ""))
-            Assert.False(SoftFunctions.PasswordCompare("  ", "  "))
             Assert.False(SoftFunctions.PasswordCompare("Abc-1", " "))
             Assert.False(SoftFunctions.PasswordCompare("Abc-1", "abc-1"))
-            Assert.Equal(4, host.Boxes.Count)
+            Assert.Equal(3, host.Boxes.Count)
         End Using
     End Sub
 

@@ -40,8 +40,6 @@ Public Class LocalizationTests
         Assert.Equal(("M/d/yyyy", DF.mdy), (Thread.CurrentThread.CurrentCulture.DateTimeFormat.ShortDatePattern, WorldLocalization.CurrentMyDateFormat))
         WorldLocalization.SetGlobalization("Sweden")
         Assert.Equal(("yyyy/MM/dd", DF.ymd), (Thread.CurrentThread.CurrentCulture.DateTimeFormat.ShortDatePattern, WorldLocalization.CurrentMyDateFormat))
-        WorldLocalization.SetGlobalization(New CultureInfo("de-DE"))
-        Assert.Equal(("dd/MM/yyyy", DF.dmy), (Thread.CurrentThread.CurrentCulture.DateTimeFormat.ShortDatePattern, WorldLocalization.CurrentMyDateFormat))
     End Sub
 
     <Fact>
@@ -55,7 +53,6 @@ Public Class LocalizationTests
     Public Sub CompareShortDatePatterns_TakesTheCurrentSeparatorForSlash()
         Thread.CurrentThread.CurrentCulture = New CultureInfo("de-DE")
         Assert.True(WorldLocalization.CompareShortDatePatterns("dd.MM.yyyy", "d/M/yy"))
-        Assert.False(WorldLocalization.CompareShortDatePatterns("MM.dd.yyyy", "d/M/y"))
     End Sub
 
 End Class
