@@ -1,8 +1,8 @@
 ''' <summary>
 ''' The host side of the archive and cryptography tests: a temporary folder, a registry branch of
 ''' its own (a fresh SoftName), and the answers a program gives through ValraBex.Helper.Connection
-''' ("passarch", "pass", "salt", "mymess"). A message box the library shows itself is closed from a
-''' timer with the next of BoxAnswers.
+''' ("passarch", "pass", "salt", "mymess"). A message box the library shows itself is closed by
+''' Boxes with the next of its Answers, Yes once they run out.
 ''' </summary>
 Friend NotInheritable Class ArchCryptHost
     Implements IDisposable
@@ -11,11 +11,8 @@ Friend NotInheritable Class ArchCryptHost
     Public ArchPassword As String = ""
     Public PassAnswer As String = ""
     Public MesAnswer As SoftFunctions.MessageResponsesEnum = SoftFunctions.MessageResponsesEnum.NotAnswered
-    ''' <summary>Answers for the library's own message boxes, in order; Yes once they run out.</summary>
-    Public ReadOnly BoxAnswers As New Queue(Of DialogResult)
-    Public BoxesShown As Integer
+    Public ReadOnly Boxes As New BoxCloser(DialogResult.Yes)
     Public ReadOnly Seen As New List(Of String)
-    Private WithEvents BoxTimer As System.Windows.Forms.Timer
     Private ReadOnly SoftNameBefore As String = ValraBex.Helper.SoftName
 
     Public Sub New()
@@ -37,13 +34,7 @@ Friend NotInheritable Class ArchCryptHost
     End Sub
 
     Public Function MakeFile(ByVal RelPath As String, ByVal Size As Integer, Optional ByVal Seed As Integer = 1) As String
-        Dim full As String = IO.Path.Combine(Root, RelPath)
-        IO.Directory.CreateDirectory(IO.Path.GetDirectoryName(full))
-        Dim data(Size - 1) As Byte
-        Dim rnd As New Random(Seed)
-        rnd.NextBytes(data)
-        IO.File.WriteAllBytes(full, data)
-        Return full
+        Return TestFiles.WriteFile(IO.Path.Combine(Root, RelPath), Size, Seed)
     End Function
 
     Public Function Dir(ByVal RelPath As String) As String
@@ -101,27 +92,11 @@ Friend NotInheritable Class ArchCryptHost
             Case "salt" : Cryptography.CryptographyHelper.SaltStr = StrReverse(P3) & "#salt"
             Case "mymess" : SoftFunctions.MyMessSetup.Response = MesAnswer
         End Select
-        ' SoftFunctions.Message tells the host (AddData 1) just before it shows its own MsgBox.
-        If ID = ValraBex.Helper.ConnectionTypes.OptMsgDlg AndAlso CInt(AddData) = 1 Then
-            BoxTimer = New System.Windows.Forms.Timer() With {.Interval = 200}
-            BoxTimer.Start()
-        End If
-    End Sub
-
-    Private Sub BoxTimer_Tick(ByVal sender As Object, ByVal e As EventArgs) Handles BoxTimer.Tick
-        For Each f As Form In Application.OpenForms.Cast(Of Form)().ToList()
-            If f.Modal Then
-                BoxTimer.Stop()
-                BoxesShown += 1
-                f.DialogResult = If(BoxAnswers.Count > 0, BoxAnswers.Dequeue(), DialogResult.Yes)
-                Exit For
-            End If
-        Next
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
         RemoveHandler ValraBex.Helper.Connection, AddressOf OnConnection
-        If BoxTimer IsNot Nothing Then BoxTimer.Dispose()
+        Boxes.Dispose()
         GaltaRel.Helper.cFilesCol.Clear()
         ValraBex.Helper.SoftName = SoftNameBefore
         Try

@@ -328,11 +328,11 @@ Public Class ArchiveTests
             Dim at As String = IO.Path.Combine(d, "t", "a.txt")
             IO.File.WriteAllText(at, "old")
 
-            h.BoxAnswers.Enqueue(DialogResult.No)
+            h.Boxes.Answers.Enqueue(DialogResult.No)
             Assert.False(ex.Unzip(zip, d), "No to the existing folder")
-            For Each answer In {DialogResult.Yes, DialogResult.No, DialogResult.Cancel} : h.BoxAnswers.Enqueue(answer) : Next
+            For Each answer In {DialogResult.Yes, DialogResult.No, DialogResult.Cancel} : h.Boxes.Answers.Enqueue(answer) : Next
             Assert.False(ex.Unzip(zip, d), "Cancel at sub/b.bin")
-            Assert.Equal(4, h.BoxesShown)
+            Assert.Equal(4, h.Boxes.Texts.Count)
             Assert.Equal("old", IO.File.ReadAllText(at))
             Assert.True(ArchCryptHost.SameBytes(a, IO.Path.Combine(d, "t", "a 2.txt")), "No keeps both")
             Assert.False(IO.File.Exists(IO.Path.Combine(d, "t", "sub", "b 2.bin")))

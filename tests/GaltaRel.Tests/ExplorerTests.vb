@@ -15,20 +15,13 @@ Public Class ExplorerTests
     Private ReadOnly Finished As New List(Of String)
     Private InputAnswer As String
     Private ReadOnly OnRequest As ValraBex.Helper.ConnectionEventHandler = AddressOf Answer
-    Private ReadOnly Boxes As New List(Of String)
-    Private ReadOnly BoxCloser As New Timer With {.Interval = 50}
+    Private ReadOnly Boxes As New BoxCloser
 
     Public Sub New()
         Directory.CreateDirectory(Path.Combine(Root, "sub"))
         File.WriteAllText(Path.Combine(Root, "a.txt"), "a")
         File.WriteAllText(Path.Combine(Root, "sub", "c.txt"), "c")
         AddHandler Browser.Connection, Sub(id, d1, d2) Said.Add(id.ToString & "|" & d1)
-        AddHandler BoxCloser.Tick, Sub()
-                                       For Each f In Application.OpenForms.OfType(Of Form).Where(Function(b) b.GetType().Name = "MessageBoxForm").ToArray()
-                                           Boxes.Add(f.Text) : f.DialogResult = DialogResult.OK
-                                       Next
-                                   End Sub
-        BoxCloser.Start()
         AddHandler ValraBex.Helper.Connection, OnRequest
         Host.Controls.Add(Browser)
         Host.Show()
@@ -37,7 +30,7 @@ Public Class ExplorerTests
 
     Public Sub Dispose() Implements IDisposable.Dispose
         RemoveHandler ValraBex.Helper.Connection, OnRequest
-        BoxCloser.Dispose()
+        Boxes.Dispose()
         Host.Dispose()
         Directory.Delete(Root, True)
     End Sub
@@ -87,7 +80,7 @@ Public Class ExplorerTests
         WaitFor(Function() Finished.Count = 1)
         Assert.Equal("a", File.ReadAllText(InRoot("New Folder", "b.txt")))
         Assert.True(File.Exists(InRoot("b.txt")))
-        Assert.Empty(Boxes)
+        Assert.Empty(Boxes.Texts)
     End Sub
 
     <Fact>

@@ -10,10 +10,7 @@ Public Class FileJobsHost
     Public ReadOnly Events As New List(Of String)
     Public InputAnswer As String
     Private ReadOnly OnConnection As ValraBex.Helper.ConnectionEventHandler = AddressOf Connection
-    Private WithEvents BoxCloser As Timer
-    Private BoxAnswer As DialogResult
-    Public BoxesClosed As Integer
-    Public ReadOnly Boxes As New List(Of String)
+    Public Boxes As BoxCloser
 
     Public Sub New()
         IO.Directory.CreateDirectory(Folder)
@@ -36,28 +33,12 @@ Public Class FileJobsHost
 
     ''' <summary>Path of a file in the test folder, written with the given bytes count.</summary>
     Public Function MakeFile(name As String, Optional size As Integer = 100) As String
-        Dim p = IO.Path.Combine(Folder, name)
-        IO.Directory.CreateDirectory(IO.Path.GetDirectoryName(p))
-        Dim data(size - 1) As Byte
-        For i = 0 To size - 1 : data(i) = CByte((i * 7 + name.Length) Mod 251) : Next
-        IO.File.WriteAllBytes(p, data)
-        Return p
+        Return TestFiles.WriteFile(IO.Path.Combine(Folder, name), size, name.Length)
     End Function
 
     ''' <summary>Every MsgBox the library shows from now on is answered with this result.</summary>
     Public Sub AnswerBoxes(answer As DialogResult)
-        BoxAnswer = answer
-        BoxCloser = New Timer With {.Interval = 200}
-        BoxCloser.Start()
-    End Sub
-
-    Private Sub BoxCloser_Tick(sender As Object, e As EventArgs) Handles BoxCloser.Tick
-        For Each f As Form In Application.OpenForms.Cast(Of Form).ToArray()
-            If Not f.Modal Then Continue For
-            ' Mono's message box keeps its text in a private field.
-            Boxes.Add(CStr(f.GetType().GetField("msgbox_text", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)?.GetValue(f)))
-            f.DialogResult = BoxAnswer : BoxesClosed += 1
-        Next
+        Boxes = New BoxCloser(answer)
     End Sub
 
     ''' <summary>Waits, pumping messages, until an event whose text contains what turns up.</summary>
@@ -76,7 +57,7 @@ Public Class FileJobsHost
 
     Public Sub Dispose() Implements IDisposable.Dispose
         RemoveHandler ValraBex.Helper.Connection, OnConnection
-        If BoxCloser IsNot Nothing Then BoxCloser.Dispose()
+        If Boxes IsNot Nothing Then Boxes.Dispose()
         GaltaRel.Helper.cFilesCol.Clear()
         GaltaRel.Helper.cFoldersCol.Clear()
         GaltaRel.Helper.ScanResponse = GaltaRel.Helper.ScanFilesResponse.Accepted

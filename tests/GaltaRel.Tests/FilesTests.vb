@@ -176,7 +176,7 @@ Public Class FilesTests
                 h.InputAnswer = "note.txt"
                 h.AnswerBoxes(DialogResult.OK)
                 Files.Action.CreateNewFile(h.Folder)
-                Assert.Equal({"A file with this name already exists:" & vbCr & taken & vbCr}, h.Boxes)
+                Assert.Equal({"A file with this name already exists:" & vbCr & taken & vbCr}, h.Boxes.Texts)
             End Using
         Finally
             ValraBex.Helper.MyLang = language
@@ -327,7 +327,7 @@ Public Class FilesTests
             h.AnswerBoxes(DialogResult.No)
             Assert.True(Files.Info.NoSystemFile(IO.FileAttributes.System))
             Assert.False(Files.Info.NoSystemFile(IO.FileAttributes.Normal))
-            Assert.Equal(1, h.BoxesClosed)
+            Assert.Equal(1, h.Boxes.Texts.Count)
         End Using
     End Sub
 
