@@ -231,23 +231,17 @@ Public Class FilesTests
     End Sub
 
     <Fact>
-    Public Sub SplitFile_PartsAboveOneMegabyteKeepTheSegmentSize()
+    Public Sub SplitFile_PartsAboveOneMegabyteKeepTheSegmentSize_ExactMultipleWritesNoEmptyPart()
         Using h As New FileJobsHost
-            Dim src = h.MakeFile("big.bin", 3670016), seg = 1572864L, parts = IO.Path.Combine(h.Folder, "parts")
-            IO.Directory.CreateDirectory(parts)
-            Call New Files.Action().SplitFile(src, seg, parts)
-            Dim sizes = IO.Directory.GetFiles(parts).OrderBy(Function(p) p).Select(Function(p) New IO.FileInfo(p).Length).ToArray()
-            Assert.Equal({seg, seg, 524288L}, sizes)
-        End Using
-    End Sub
-
-    <Fact>
-    Public Sub SplitFile_ExactMultipleOfThePartSizeWritesNoEmptyPart()
-        Using h As New FileJobsHost
-            Dim src = h.MakeFile("even.bin", 4096), parts = IO.Path.Combine(h.Folder, "parts")
-            IO.Directory.CreateDirectory(parts)
-            Call New Files.Action().SplitFile(src, 2048, parts)
-            Assert.Equal(2, IO.Directory.GetFiles(parts).Length)
+            Dim sizes As Func(Of String, Long, Long()) =
+                Function(src, seg)
+                    Dim parts = IO.Path.Combine(h.Folder, IO.Path.GetFileNameWithoutExtension(src))
+                    IO.Directory.CreateDirectory(parts)
+                    Call New Files.Action().SplitFile(src, seg, parts)
+                    Return IO.Directory.GetFiles(parts).OrderBy(Function(p) p).Select(Function(p) New IO.FileInfo(p).Length).ToArray()
+                End Function
+            Assert.Equal({1572864L, 1572864L, 524288L}, sizes(h.MakeFile("big.bin", 3670016), 1572864L))
+            Assert.Equal({2048L, 2048L}, sizes(h.MakeFile("even.bin", 4096), 2048L))
         End Using
     End Sub
 

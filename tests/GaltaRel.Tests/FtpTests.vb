@@ -75,24 +75,18 @@ Public Class FtpTests
     End Sub
 
     <Fact>
-    Public Sub LongListingIsReadWhole()
+    Public Sub LongListingAndOneMixingYearsAndTimesAreReadWhole()
         Dim folder As String = NewRemoteFolder("long")
         For i As Integer = 1 To 400
             File.WriteAllText(Path.Combine(folder, "file-with-a-rather-long-name-" & i & ".txt"), "x")
         Next
-        Dim ftp As FTPServer = Connect()
-        ftp.ServerDir("/long")
-        Assert.Equal(400, ftp.FilesList.Length)
-        ftp.close()
-    End Sub
-
-    <Fact>
-    Public Sub ListingMixingYearsAndTimesIsReadWhole()
-        Dim folder As String = NewRemoteFolder("mixed")
+        folder = NewRemoteFolder("mixed")
         File.WriteAllText(Path.Combine(folder, "old.txt"), "o")
         File.SetLastWriteTime(Path.Combine(folder, "old.txt"), New DateTime(2020, 1, 2))
         File.WriteAllText(Path.Combine(folder, "new.txt"), "n")
         Dim ftp As FTPServer = Connect()
+        ftp.ServerDir("/long")
+        Assert.Equal(400, ftp.FilesList.Length)
         ftp.ServerDir("/mixed")
         Assert.Equal({"new.txt", "old.txt"}, ftp.FilesList.Select(Function(item) item.Text).OrderBy(Function(n) n))
         ftp.close()
