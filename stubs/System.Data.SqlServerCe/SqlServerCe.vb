@@ -1,6 +1,7 @@
 ' Stand-in for SQL Server Compact (System.Data.SqlServerCe), which no registry serves here.
 ' Only the members DB.CE calls; each hands on to SQLite through Mono.Data.Sqlite, so the
-' statements run against a real database file named by the connection string's Data Source.
+' statements run against a real database file named by the connection string's Data Source,
+' which must exist, as SQL Server Compact opens no missing file.
 Imports System.Data
 Imports Mono.Data.Sqlite
 
@@ -16,7 +17,7 @@ Namespace System.Data.SqlServerCe
             Set(value As String)
                 Dim dataDir = TryCast(AppDomain.CurrentDomain.GetData("DataDirectory"), String)
                 If dataDir IsNot Nothing Then value = value.Replace("|DataDirectory|", dataDir.TrimEnd("\"c, "/"c) & "/")
-                Inner.ConnectionString = value
+                Inner.ConnectionString = value & ";FailIfMissing=True"
             End Set
         End Property
 

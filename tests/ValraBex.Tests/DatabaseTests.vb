@@ -21,6 +21,7 @@ Public Class DatabaseTests
 
     <Fact>
     Public Sub V16_CeTablesCountedUpdatedAndDeleted()
+        IO.File.Create(File).Dispose()
         Assert.True(DB.CE.DBFunc.OpenMyConnection(Connection))
         Assert.True(DB.CE.DBFunc.OpenMyConnectionOnDemand(Connection))
         Run("CREATE TABLE Songs (Id INTEGER, Title TEXT, Plays INTEGER)")
@@ -47,11 +48,12 @@ Public Class DatabaseTests
 
     <Fact>
     Public Sub DbErrors_ReturnFailure_AndRaiseConnectionForTheHost()
+        IO.File.Create(File).Dispose()
         Using host As New TestHost
             Assert.True(DB.CE.DBFunc.OpenMyConnection(Connection))
             Assert.Equal(-1, DB.CE.DBFunc.RowsCount("Missing"))
             Dim exe As New DB.CE.DBExe
-            Assert.False(exe.OpenMyConnection("Data Source=" & IO.Path.Combine(File, "no", "such.sdf")))
+            Assert.False(exe.OpenMyConnection("Data Source=" & File & ".absent.sdf"))
             exe.MyConnection = DB.CE.DBFunc.MyConnection
             Assert.Equal(-1, exe.DeleteFromTable("Missing", "Id", "1"))
             Assert.False(exe.DeleteTable("Missing", True))
