@@ -233,7 +233,13 @@ Public Class CryptographyTests
             Assert.True(Cryptography.Cryptography.FileEncrypting(plain, Pass, True, FileProcessingMethod.FileToArray, "", Nothing, True).Succes, "FileToArray")
             Assert.True(Cryptography.Cryptography.DataDecrypting(FileByte, Pass, FileProcessingMethod.DataToArray), "DataDecrypting")
             Assert.Equal(IO.File.ReadAllBytes(plain), FileByte)
-            Assert.True(Cryptography.Cryptography.FileEncrypting(plain, Pass, True, FileProcessingMethod.FileToText, "", Nothing, True).Succes, "FileToText")
+            Dim asText As ValraBex.Helper.ActionResults = Cryptography.Cryptography.FileEncrypting(plain, Pass, True, FileProcessingMethod.FileToText, "", Nothing, True)
+            Assert.True(asText.Succes, "FileToText")
+            ' The text holds the container byte for byte, so the text decryption reads it back.
+            Assert.True(Cryptography.Cryptography.TextDecrypting(asText.ReturnString, Pass, FileProcessingMethod.DataToArray), "TextDecrypting")
+            Assert.Equal(IO.File.ReadAllBytes(plain), FileByte)
+            Assert.True(Cryptography.Cryptography.TextDecrypting(asText.ReturnString, Pass, FileProcessingMethod.DataToFile, IO.Path.Combine(h.Root, "fromtext.bin")), "TextDecrypting to file")
+            Assert.True(ArchCryptHost.SameBytes(plain, IO.Path.Combine(h.Root, "fromtext_DECRYPTED.bin")))
             Dim hd As HeaderInfo = NewHeader(AlgorithmEnums.AES, 128)
             hd.Expire = True
             hd.ExpireDate = Today.AddDays(-1).ToShortDateString()

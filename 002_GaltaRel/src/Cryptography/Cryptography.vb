@@ -111,12 +111,13 @@ Public Class Cryptography
                 Proceed = CryptInstance.CryptographyFileToFile(vFile, vPass, CryptoStreamMode.Write, False, NewHeader,
                                                                 RedirectPath, False)
             Case FileProcessingMethod.FileToText
-                ' The encrypted bytes arrive in the shared FileByte and are returned as UTF-8
-                ' text. The buffer is then cleared so the next call starts empty.
+                ' The encrypted bytes arrive in the shared FileByte and are returned as Latin-1
+                ' text, one character per byte, as TextDecrypting reads them back. The buffer is
+                ' then cleared so the next call starts empty.
                 Dim ProceedToConvert = CryptInstance.EncryptFileToArray(vFile, vPass, NewHeader)
                 If ProceedToConvert.Succes Then
                     Proceed.Succes = True
-                    Proceed.ReturnString = System.Text.Encoding.UTF8.GetString(FileByte)
+                    Proceed.ReturnString = System.Text.Encoding.GetEncoding(28591).GetString(FileByte)
                     FileByte = Nothing
                     Return Proceed
                 Else

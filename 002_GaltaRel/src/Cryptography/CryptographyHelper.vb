@@ -319,7 +319,7 @@ Public MustInherit Class CryptographyHelper
         Dim Result As HeaderInfo = New CryptographyHelper.HeaderInfo
 
         'create byte array of string
-        Dim TextStringByte() As Byte = System.Text.Encoding.UTF8.GetBytes(TextString)
+        Dim TextStringByte() As Byte = System.Text.Encoding.GetEncoding(28591).GetBytes(TextString)
 
         'read 500 bytes only
         Dim vFileByte(0 To 501 - 1) As Byte

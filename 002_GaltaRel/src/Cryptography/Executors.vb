@@ -386,7 +386,7 @@ BrakPrzetwarzania:
     ''' <returns>Byte encrypted/decrypted </returns>
     Friend Function CryptographyArrayToArray(ByVal TextToProcess As String, ByRef TargetArray() As Byte, ByVal Pass As String, ByVal Tryb As Security.Cryptography.CryptoStreamMode, ByVal DoCheckHeader As Boolean, ByRef vHeader As HeaderInfo, Optional ByVal RedirectPath As String = "") As Boolean
         On Error Resume Next
-        Dim b() As Byte = System.Text.Encoding.UTF8.GetBytes(TextToProcess)
+        Dim b() As Byte = If(Tryb = CryptoStreamMode.Read, System.Text.Encoding.GetEncoding(28591), System.Text.Encoding.UTF8).GetBytes(TextToProcess)
         Return CryptographyArrayToArray(b, Pass, Tryb, DoCheckHeader, vHeader, RedirectPath)
     End Function
     ''' <summary>
@@ -889,7 +889,7 @@ BrakPrzetwarzania:
     End Function
     Public Function DecryptArrayToFile(ByVal TeksToDncrypt As String, ByVal FileToWrite As String, ByVal Pass As String, ByVal DoCheckHeader As Boolean, ByRef vHeader As HeaderInfo, Optional ByVal RedirectPath As String = "") As Boolean
         On Error Resume Next
-        Dim b() As Byte = System.Text.Encoding.UTF8.GetBytes(TeksToDncrypt)
+        Dim b() As Byte = System.Text.Encoding.GetEncoding(28591).GetBytes(TeksToDncrypt)
         Return DecryptArrayToFile(b, FileToWrite, Pass, DoCheckHeader, vHeader, RedirectPath)
     End Function
     Friend Function CryptographyFileToFile(ByVal FileToEncrypt As String, ByVal Pass As String, ByVal Tryb As Security.Cryptography.CryptoStreamMode, ByVal DoCheckHeader As Boolean, ByRef vHeader As HeaderInfo, ByVal RedirectPath As String, ByVal OnlyForViewing As Boolean) As ActionResults
