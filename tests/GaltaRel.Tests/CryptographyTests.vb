@@ -141,6 +141,14 @@ Public Class CryptographyTests
                 Assert.Equal(kv.Value, Cryptography.Functions.GetTextHash("abc", AlgorithmEnums.AES, kv.Key))
                 Assert.Equal(kv.Key, Cryptography.Functions.ConvertToHash(kv.Key.ToString()))
             Next
+            ' A character the ANSI code page of a double-byte culture holds in two bytes.
+            Dim culture As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
+            Try
+                Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("ja-JP")
+                Assert.Equal("00110af8b4393ef3f72c50be5b332bec", Cryptography.Functions.GetTextHash("日本語", AlgorithmEnums.AES, HASHEnums.MD5))
+            Finally
+                Threading.Thread.CurrentThread.CurrentCulture = culture
+            End Try
             Assert.Equal("352441C2", Cryptography.Functions.GetCRC32(f))
             Assert.Equal("352441C2", Cryptography.Functions.GetFileHash(f, AlgorithmEnums.AES, HASHEnums.CRC32))
             Assert.Equal(HASHEnums.CRC32, Cryptography.Functions.ConvertToHash("CRC32"))

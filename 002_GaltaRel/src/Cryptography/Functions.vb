@@ -211,7 +211,7 @@ Public Class Functions
         Dim SearchCryptoKeyArrayUB As Integer = SearchCryptoKeyArray.GetUpperBound(0)
         Dim SearchCryptoKeyArrayByte(0 To SearchCryptoKeyArrayUB) As Byte
         For X As Integer = 0 To SearchCryptoKeyArray.GetUpperBound(0)
-            SearchCryptoKeyArrayByte(X) = CByte(Asc(SearchCryptoKeyArray(X)))
+            SearchCryptoKeyArrayByte(X) = CByte(Asc(SearchCryptoKeyArray(X)) And &HFF)
         Next
         Dim inputPathAraay() As Byte = System.Text.Encoding.UTF8.GetBytes(TextToGetFrom)
 
