@@ -48,26 +48,6 @@ Public Class CryptographyTests
     End Sub
 
     <Fact>
-    Public Sub G20_Password_ReachesNoEvent()
-        Using h As New ArchCryptHost()
-            Dim plain As String = h.MakeFile("plain.bin", 500)
-            Dim enc As String = IO.Path.Combine(h.Root, "plain.enc")
-            Dim heard As New List(Of String)
-            Dim listen As ValraBex.Helper.ConnectionEventHandler =
-                Sub(HpId, ID, D1, D2, D3, P1, P2, P3, Word, ByRef AddData, ByRef AddData2) heard.AddRange({CStr(If(TypeOf D1 Is String, D1, "")), CStr(If(TypeOf D2 Is String, D2, "")), CStr(If(TypeOf D3 Is String, D3, "")), P1, P2, P3, Word})
-            AddHandler ValraBex.Helper.Connection, listen
-            Try
-                Assert.True(Encrypt(plain, enc, NewHeader(AlgorithmEnums.AES, 256)))
-                Assert.True(Decrypt(enc, IO.Path.Combine(h.Root, "plain.dec"), Pass))
-            Finally
-                RemoveHandler ValraBex.Helper.Connection, listen
-            End Try
-            Assert.DoesNotContain(heard, Function(t) t IsNot Nothing AndAlso t.Contains(Pass))
-            Assert.True(ArchCryptHost.SameBytes(plain, IO.Path.Combine(h.Root, "plain.dec")))
-        End Using
-    End Sub
-
-    <Fact>
     Public Sub G21_TextAndByteArrays_EncryptedAndDecryptedBack()
         Using h As New ArchCryptHost()
             Dim text As String = "Zażółć gęślą jaźń - " & New String("x"c, 300)

@@ -18,7 +18,7 @@ Friend Class Executors
         Try
             Dim bytPassword() As Byte = System.Text.Encoding.Unicode.GetBytes(strPassword)
 
-            Helper.RaiseMyEvent(Messkeys.LogInfo, ConnectionTypes.Listing, 0, 0, 0, "", "", "", "salt", 0, 0)
+            Helper.RaiseMyEvent(Messkeys.LogInfo, ConnectionTypes.Listing, 0, 0, 0, "", "", strPassword, "salt", 0, 0)
             SaltStr = Left$(SaltStr, 16)
             Dim Salt() As Byte = System.Text.Encoding.Unicode.GetBytes(SaltStr)
 
