@@ -121,6 +121,14 @@ Public Class CryptographyTests
                 Assert.Equal(kv.Value, Cryptography.Functions.GetTextHash("abc", AlgorithmEnums.AES, kv.Key))
                 Assert.Equal(kv.Key, Cryptography.Functions.ConvertToHash(kv.Key.ToString()))
             Next
+            ' A character the ANSI code page of a double-byte culture holds in two bytes.
+            Dim culture As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
+            Try
+                Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("ja-JP")
+                Assert.Equal("00110af8b4393ef3f72c50be5b332bec", Cryptography.Functions.GetTextHash("日本語", AlgorithmEnums.AES, HASHEnums.MD5))
+            Finally
+                Threading.Thread.CurrentThread.CurrentCulture = culture
+            End Try
             Assert.Equal("352441C2", Cryptography.Functions.GetCRC32(f))
             Assert.Equal("352441C2", Cryptography.Functions.GetFileHash(f, AlgorithmEnums.AES, HASHEnums.CRC32))
             Assert.Equal(HASHEnums.CRC32, Cryptography.Functions.ConvertToHash("CRC32"))
@@ -213,7 +221,13 @@ Public Class CryptographyTests
             Assert.True(Cryptography.Cryptography.FileEncrypting(plain, Pass, True, FileProcessingMethod.FileToArray, "", Nothing, True).Succes, "FileToArray")
             Assert.True(Cryptography.Cryptography.DataDecrypting(FileByte, Pass, FileProcessingMethod.DataToArray), "DataDecrypting")
             Assert.Equal(IO.File.ReadAllBytes(plain), FileByte)
-            Assert.True(Cryptography.Cryptography.FileEncrypting(plain, Pass, True, FileProcessingMethod.FileToText, "", Nothing, True).Succes, "FileToText")
+            Dim asText As ValraBex.Helper.ActionResults = Cryptography.Cryptography.FileEncrypting(plain, Pass, True, FileProcessingMethod.FileToText, "", Nothing, True)
+            Assert.True(asText.Succes, "FileToText")
+            ' The text holds the container byte for byte, so the text decryption reads it back.
+            Assert.True(Cryptography.Cryptography.TextDecrypting(asText.ReturnString, Pass, FileProcessingMethod.DataToArray), "TextDecrypting")
+            Assert.Equal(IO.File.ReadAllBytes(plain), FileByte)
+            Assert.True(Cryptography.Cryptography.TextDecrypting(asText.ReturnString, Pass, FileProcessingMethod.DataToFile, IO.Path.Combine(h.Root, "fromtext.bin")), "TextDecrypting to file")
+            Assert.True(ArchCryptHost.SameBytes(plain, IO.Path.Combine(h.Root, "fromtext_DECRYPTED.bin")))
             Dim hd As HeaderInfo = NewHeader(AlgorithmEnums.AES, 128)
             hd.Expire = True
             hd.ExpireDate = Today.AddDays(-1).ToShortDateString()
