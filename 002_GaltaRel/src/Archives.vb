@@ -819,7 +819,7 @@ EndPoint:
             Argl.Name = SrcEntry
             TarOS.PutNextEntry(Argl)
 
-            Dim SrcFileStream As New FileStream(CStr(Helper.cFilesCol(i)), FileMode.Open)
+            Dim SrcFileStream As New FileStream(CStr(Helper.cFilesCol(i)), FileMode.Open, FileAccess.Read)
             Dim Lenght As Integer = CInt(SrcFileStream.Length - 1)
 
             ' Same 20 MiB threshold and 1 MiB chunks as for ZIP. The bytes written must total

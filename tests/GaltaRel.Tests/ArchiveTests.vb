@@ -63,7 +63,10 @@ Public Class ArchiveTests
             ArchCryptHost.SelectNames(subDir, a, b)
             arc.CreateZipArchive(base, o("arc.zip"))
             ArchCryptHost.SelectNames(a, b)
-            arc.CreateTarArchive(base, o("arc.tar"))
+            ' A file another program holds open for reading is still packed.
+            Using held As New IO.FileStream(a, IO.FileMode.Open, IO.FileAccess.Read, IO.FileShare.Read)
+                arc.CreateTarArchive(base, o("arc.tar"))
+            End Using
             arc.CreateTarArchive(base.TrimEnd(IO.Path.DirectorySeparatorChar), o("nosep.tar"))
             ArchCryptHost.SelectNames(a)
             arc.CreateBZipArchive(base, o("arc.bz"))
@@ -214,7 +217,10 @@ Public Class ArchiveTests
 
             Dim ex As New Archive.Executors()
             ArchCryptHost.SelectNames(n, emptyDir)
-            Assert.True(ex.AddSingleFilesToZipArchive(edit, "", more & IO.Path.DirectorySeparatorChar, "in"))
+            ' A file another program holds open for reading is still added.
+            Using held As New IO.FileStream(n, IO.FileMode.Open, IO.FileAccess.Read, IO.FileShare.Read)
+                Assert.True(ex.AddSingleFilesToZipArchive(edit, "", more & IO.Path.DirectorySeparatorChar, "in"))
+            End Using
             ArchCryptHost.SelectNames("sub/b.bin", "sub/deep/")
             Assert.True(ex.UnzipSingleFilesToArchive(t & ".zip", edit, "", "", "sub", "copied"))
             Assert.True(ex.CreateFolderZipArchive(edit, "", "in", "made"))

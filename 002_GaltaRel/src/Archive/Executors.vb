@@ -667,7 +667,7 @@ Public Class Executors : Inherits ArchHelper
                                 outZipFile.BeginUpdate()
                                 ' The whole source file is read into memory, so its length must
                                 ' fit a single byte array.
-                                Dim fs As New IO.FileStream(filePath, FileMode.Open)
+                                Dim fs As New IO.FileStream(filePath, FileMode.Open, FileAccess.Read)
                                 Dim SourceFileBytes(CInt(fs.Length - 1)) As Byte
                                 Dim i_a As Integer = fs.Read(SourceFileBytes, 0, SourceFileBytes.Length)
                                 fs.Close()
