@@ -223,6 +223,9 @@ Public Class ArchiveTests
             End Using
             ArchCryptHost.SelectNames("sub/b.bin", "sub/deep/")
             Assert.True(ex.UnzipSingleFilesToArchive(t & ".zip", edit, "", "", "sub", "copied"))
+            ' The target archive is closed afterwards, so it opens with no sharing.
+            Using New IO.FileStream(edit, IO.FileMode.Open, IO.FileAccess.ReadWrite, IO.FileShare.None)
+            End Using
             Assert.True(ex.CreateFolderZipArchive(edit, "", "in", "made"))
             ArchCryptHost.SelectNames("a.txt")
             Assert.True(ex.DeleteSingleFilesFromZipArchive(edit, "").Succes)

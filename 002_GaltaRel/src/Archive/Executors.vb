@@ -735,7 +735,7 @@ Public Class Executors : Inherits ArchHelper
         Dim outZipFile As New ICSharpCode.SharpZipLib.Zip.ZipFile(OutputZipFilePath)
         MyMessSetup.Response = MessageResponsesEnum.NoResponse
         Try
-            outZipFile.IsStreamOwner = False
+            outZipFile.IsStreamOwner = True
             Using s As New ICSharpCode.SharpZipLib.Zip.ZipInputStream(File.OpenRead(SourceZipFilePath))
                 s.Password = HasloSrc
                 RaiseMyEvent(ValraBex.Helper.Messkeys.Progress, ValraBex.Helper.ConnectionTypes.TaskStatus, 93, , , SourceZipFilePath)
