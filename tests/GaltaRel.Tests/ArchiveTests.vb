@@ -368,6 +368,11 @@ Public Class ArchiveTests
             h.MesAnswer = SoftFunctions.MessageResponsesEnum.Yes
             Assert.True(ex.UnzipSingleFiles(zip, d, "", False))
             Assert.True(ArchCryptHost.SameBytes(a, target), "Yes replaces")
+            ' With the overwrite option on, an existing file is replaced without a question.
+            h.SetOption("Archiver\ArchiveGeneral\GenDecompression", "Overwrite", "True")
+            IO.File.WriteAllText(target, "old")
+            Assert.True(ex.UnzipSingleFiles(zip, d, "", False))
+            Assert.True(ArchCryptHost.SameBytes(a, target), "the overwrite option replaces")
 
             ' Adding a file whose entry exists: No leaves the entry, Yes replaces it.
             Dim newer As String = h.Dir("newer")

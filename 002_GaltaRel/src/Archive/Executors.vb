@@ -1663,6 +1663,7 @@ Public Class Executors : Inherits ArchHelper
                         Exit Function
                     Case Else
                 End Select
+            Else : SeeIfTargetCanBeOverwritten.Succes = True
             End If
         Else : SeeIfTargetCanBeOverwritten.Succes = True
         End If
