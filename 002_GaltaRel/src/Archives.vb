@@ -93,7 +93,7 @@ Public Class Archives
                 Unzip(ArchiveFilePath, DestPath)
                 RaiseEvent Connection(Helper.ConnectionTypes.Finished, 84, 0, 0, ArchiveFilePath, 0)
 
-            Case ".bz", ".bzip2", ".bzip"
+            Case ".bz", ".bzip2", ".bzip", ".bz2"
                 Unbzip(ArchiveFilePath, DestinationFolder)
 
             Case ".gz", ".gzip"

@@ -247,6 +247,7 @@ Public Class ArchiveTests
 
             Assert.Equal(Archive.ArchHelper.ArchType.GZIP, Archive.ArchHelper.GetArchType("x.tar.gz"))
             Assert.Equal(Archive.ArchHelper.ArchType.BZIP2, Archive.ArchHelper.GetArchType("x.BZ"))
+            Assert.Equal(Archive.ArchHelper.ArchType.BZIP2, Archive.ArchHelper.GetArchType("x.tar.bz2"))
             Assert.Equal(Archive.ArchHelper.ArchType.TAR, Archive.ArchHelper.GetArchType("x.tar"))
         End Using
     End Sub

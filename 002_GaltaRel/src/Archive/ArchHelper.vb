@@ -150,7 +150,7 @@ Public MustInherit Class ArchHelper
             Case ".zip" : Return ArchType.ZIP
             Case ".tar" : Return ArchType.TAR
             Case ".rar" : Return ArchType.RAR
-            Case ".bzip2", ".bzip", ".bz" : Return ArchType.BZIP2
+            Case ".bzip2", ".bzip", ".bz", ".bz2" : Return ArchType.BZIP2
             Case ".gzip", ".gz" : Return ArchType.GZIP
             ' With no match nothing is returned, so the function yields the enum's zero value,
             ' ZIP. DefaultArch is never returned from here.
