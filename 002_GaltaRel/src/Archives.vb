@@ -93,7 +93,7 @@ Public Class Archives
                 Unzip(ArchiveFilePath, DestPath)
                 RaiseEvent Connection(Helper.ConnectionTypes.Finished, 84, 0, 0, ArchiveFilePath, 0)
 
-            Case ".bz", ".bzip2", ".bzip"
+            Case ".bz", ".bzip2", ".bzip", ".bz2"
                 Unbzip(ArchiveFilePath, DestinationFolder)
 
             Case ".gz", ".gzip"
@@ -819,7 +819,7 @@ EndPoint:
             Argl.Name = SrcEntry
             TarOS.PutNextEntry(Argl)
 
-            Dim SrcFileStream As New FileStream(CStr(Helper.cFilesCol(i)), FileMode.Open)
+            Dim SrcFileStream As New FileStream(CStr(Helper.cFilesCol(i)), FileMode.Open, FileAccess.Read)
             Dim Lenght As Integer = CInt(SrcFileStream.Length - 1)
 
             ' Same 20 MiB threshold and 1 MiB chunks as for ZIP. The bytes written must total

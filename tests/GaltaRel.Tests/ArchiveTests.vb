@@ -63,7 +63,10 @@ Public Class ArchiveTests
             ArchCryptHost.SelectNames(subDir, a, b)
             arc.CreateZipArchive(base, o("arc.zip"))
             ArchCryptHost.SelectNames(a, b)
-            arc.CreateTarArchive(base, o("arc.tar"))
+            ' A file another program holds open for reading is still packed.
+            Using held As New IO.FileStream(a, IO.FileMode.Open, IO.FileAccess.Read, IO.FileShare.Read)
+                arc.CreateTarArchive(base, o("arc.tar"))
+            End Using
             arc.CreateTarArchive(base.TrimEnd(IO.Path.DirectorySeparatorChar), o("nosep.tar"))
             ArchCryptHost.SelectNames(a)
             arc.CreateBZipArchive(base, o("arc.bz"))
@@ -214,9 +217,15 @@ Public Class ArchiveTests
 
             Dim ex As New Archive.Executors()
             ArchCryptHost.SelectNames(n, emptyDir)
-            Assert.True(ex.AddSingleFilesToZipArchive(edit, "", more & IO.Path.DirectorySeparatorChar, "in"))
+            ' A file another program holds open for reading is still added.
+            Using held As New IO.FileStream(n, IO.FileMode.Open, IO.FileAccess.Read, IO.FileShare.Read)
+                Assert.True(ex.AddSingleFilesToZipArchive(edit, "", more & IO.Path.DirectorySeparatorChar, "in"))
+            End Using
             ArchCryptHost.SelectNames("sub/b.bin", "sub/deep/")
             Assert.True(ex.UnzipSingleFilesToArchive(t & ".zip", edit, "", "", "sub", "copied"))
+            ' The target archive is closed afterwards, so it opens with no sharing.
+            Using New IO.FileStream(edit, IO.FileMode.Open, IO.FileAccess.ReadWrite, IO.FileShare.None)
+            End Using
             Assert.True(ex.CreateFolderZipArchive(edit, "", "in", "made"))
             ArchCryptHost.SelectNames("a.txt")
             Assert.True(ex.DeleteSingleFilesFromZipArchive(edit, "").Succes)
@@ -238,6 +247,7 @@ Public Class ArchiveTests
 
             Assert.Equal(Archive.ArchHelper.ArchType.GZIP, Archive.ArchHelper.GetArchType("x.tar.gz"))
             Assert.Equal(Archive.ArchHelper.ArchType.BZIP2, Archive.ArchHelper.GetArchType("x.BZ"))
+            Assert.Equal(Archive.ArchHelper.ArchType.BZIP2, Archive.ArchHelper.GetArchType("x.tar.bz2"))
             Assert.Equal(Archive.ArchHelper.ArchType.TAR, Archive.ArchHelper.GetArchType("x.tar"))
         End Using
     End Sub
@@ -359,6 +369,11 @@ Public Class ArchiveTests
             h.MesAnswer = SoftFunctions.MessageResponsesEnum.Yes
             Assert.True(ex.UnzipSingleFiles(zip, d, "", False))
             Assert.True(ArchCryptHost.SameBytes(a, target), "Yes replaces")
+            ' With the overwrite option on, an existing file is replaced without a question.
+            h.SetOption("Archiver\ArchiveGeneral\GenDecompression", "Overwrite", "True")
+            IO.File.WriteAllText(target, "old")
+            Assert.True(ex.UnzipSingleFiles(zip, d, "", False))
+            Assert.True(ArchCryptHost.SameBytes(a, target), "the overwrite option replaces")
 
             ' Adding a file whose entry exists: No leaves the entry, Yes replaces it.
             Dim newer As String = h.Dir("newer")

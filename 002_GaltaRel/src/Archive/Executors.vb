@@ -667,7 +667,7 @@ Public Class Executors : Inherits ArchHelper
                                 outZipFile.BeginUpdate()
                                 ' The whole source file is read into memory, so its length must
                                 ' fit a single byte array.
-                                Dim fs As New IO.FileStream(filePath, FileMode.Open)
+                                Dim fs As New IO.FileStream(filePath, FileMode.Open, FileAccess.Read)
                                 Dim SourceFileBytes(CInt(fs.Length - 1)) As Byte
                                 Dim i_a As Integer = fs.Read(SourceFileBytes, 0, SourceFileBytes.Length)
                                 fs.Close()
@@ -735,7 +735,7 @@ Public Class Executors : Inherits ArchHelper
         Dim outZipFile As New ICSharpCode.SharpZipLib.Zip.ZipFile(OutputZipFilePath)
         MyMessSetup.Response = MessageResponsesEnum.NoResponse
         Try
-            outZipFile.IsStreamOwner = False
+            outZipFile.IsStreamOwner = True
             Using s As New ICSharpCode.SharpZipLib.Zip.ZipInputStream(File.OpenRead(SourceZipFilePath))
                 s.Password = HasloSrc
                 RaiseMyEvent(ValraBex.Helper.Messkeys.Progress, ValraBex.Helper.ConnectionTypes.TaskStatus, 93, , , SourceZipFilePath)
@@ -1663,6 +1663,7 @@ Public Class Executors : Inherits ArchHelper
                         Exit Function
                     Case Else
                 End Select
+            Else : SeeIfTargetCanBeOverwritten.Succes = True
             End If
         Else : SeeIfTargetCanBeOverwritten.Succes = True
         End If
