@@ -204,7 +204,7 @@ Public Class Explorer
                     Dim Stemp As String
                     Stemp = explorerBrowser.SelectedItems.Item(i).ParsingName
                     If My.Computer.FileSystem.DirectoryExists(Stemp) Then
-                        If InStr(".zip" & ".tar", explorerBrowser.SelectedItems(i).Properties.System.FileExtension.Value.ToLower, CompareMethod.Text) > 0 Then
+                        If System.IO.Path.HasExtension(Stemp) AndAlso InStr(".zip" & ".tar", explorerBrowser.SelectedItems(i).Properties.System.FileExtension.Value.ToLower, CompareMethod.Text) > 0 Then
                             RaiseEvent Connection(Connections.CheckMojeStart, explorerBrowser.SelectedItems(i).ParsingName, 0)
                         Else
                             LoadingFilesContents(Stemp)
@@ -317,7 +317,10 @@ Public Class Explorer
                     Files.Action.PribenixShellCopyMove(True, SpecPath, Files.Action.pribenixCopyMethod.sMove, True, False, True, True)
                 End If
             Case BrowserActions.EraseFolder
+                ' A host that declines the confirmation sets ScanResponse to Aborted in its handler.
+                ScanResponse = ScanFilesResponse.Accepted
                 RaiseEvent Informacja(BarInfoTypes.Confirmation, SI(ValraBex.Helper.Messkeys.Operations, 93), "")
+                If ScanResponse = ScanFilesResponse.Aborted Then Exit Select
                 ' Only files found under selected folders are collected. Files selected directly,
                 ' and the folders themselves, are not in cFilesCol.
                 GetAllOnlyFilesToCollectionRecurse(True, True)
@@ -452,9 +455,13 @@ Public Class Explorer
                         RaiseEvent Informacja(BarInfoTypes.Information, "", "")
                         Exit Sub
                     End If
-                    ' More than 100 selected items raises a Confirmation event. Execution
-                    ' continues after the event returns, and nothing here reads a reply.
-                    If explorerBrowser.SelectedItems.Count > 100 Then RaiseEvent Informacja(BarInfoTypes.Confirmation, SI(ValraBex.Helper.Messkeys.Operations, 24), Nothing)
+                    ' More than 100 selected items raises a Confirmation event. A host that
+                    ' declines sets ScanResponse to Aborted in its handler, and nothing is deleted.
+                    If explorerBrowser.SelectedItems.Count > 100 Then
+                        ScanResponse = ScanFilesResponse.Accepted
+                        RaiseEvent Informacja(BarInfoTypes.Confirmation, SI(ValraBex.Helper.Messkeys.Operations, 24), Nothing)
+                        If ScanResponse = ScanFilesResponse.Aborted Then Exit Sub
+                    End If
                     ' Only items that CheckActionStatus accepts for sDelete are collected.
                     ' ActionLogTable is cleared first, so the row check below sees only rows added
                     ' since that clear.
@@ -1068,11 +1075,11 @@ Tu:     RaiseEvent Connection(Connections.ProgresOff, "", 0)
             If ScanResponse = ScanFilesResponse.Aborted Then Exit Sub
 
             If IsFolder(explorerBrowser.SelectedItems.Item(i).ParsingName) Then
-                ' The second argument is False for folders and True for items IsFolder rejects;
-                ' handlers of ListFiles must read it that way.
-                RaiseEvent ListFiles(explorerBrowser.SelectedItems.Item(i).ParsingName, False)
-            Else
+                ' The second argument is True for folders and False for items IsFolder rejects,
+                ' as ListingFiles gives False for files.
                 RaiseEvent ListFiles(explorerBrowser.SelectedItems.Item(i).ParsingName, True)
+            Else
+                RaiseEvent ListFiles(explorerBrowser.SelectedItems.Item(i).ParsingName, False)
             End If
         Next
     End Sub

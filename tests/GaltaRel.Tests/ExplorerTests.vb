@@ -84,18 +84,18 @@ Public Class ExplorerTests
     End Sub
 
     <Fact>
-    Public Sub Run_OpensADottedFolderAndALinkedFolderInPlace_HandsAFileToTheHost()
+    Public Sub Run_OpensAPlainADottedAndALinkedFolderInPlace_HandsAFileToTheHost()
         Directory.CreateDirectory(InRoot("v1.2"))
         SelectItems("sub")
         Browser.SpecialActions(BrowserActions.Shortcut)
         Browser.SpecialActions(BrowserActions.Refresh)
         Said.Clear()
-        For Each name In {"v1.2", "sub - Shortcut.lnk", "a.txt"}
+        For Each name In {"sub", "v1.2", "sub - Shortcut.lnk", "a.txt"}
             Browser.SpecialActions(BrowserActions.Dir, Root)
             SelectItems(name)
             Browser.SpecialActions(BrowserActions.Run)
         Next
-        Assert.Equal({"AfterFolderChanged|" & InRoot("v1.2"), "AfterFolderChanged|" & InRoot("sub"), "CheckMojeStart|" & InRoot("a.txt")},
+        Assert.Equal({"AfterFolderChanged|" & InRoot("sub"), "AfterFolderChanged|" & InRoot("v1.2"), "AfterFolderChanged|" & InRoot("sub"), "CheckMojeStart|" & InRoot("a.txt")},
                      Said.Where(Function(s) (s.StartsWith("After") OrElse s.StartsWith("Check")) AndAlso s <> "AfterFolderChanged|" & Root))
     End Sub
 
@@ -111,6 +111,30 @@ Public Class ExplorerTests
         Assert.Equal({InRoot("a.txt"), InRoot("to", "a.txt"), InRoot("to", "sub", "c.txt")},
                      Directory.GetFiles(Root, "*", SearchOption.AllDirectories).OrderBy(Function(f) f, StringComparer.Ordinal))
         Assert.True(Directory.Exists(InRoot("sub")))
+    End Sub
+
+    <Fact>
+    Public Sub EraseFolderAndDeleteOfOver100Items_DeclinedAtTheConfirmation_GoNoFurther()
+        Dim decline = True
+        AddHandler Browser.Informacja, Sub(kind, two, three) If decline AndAlso kind = ValraBex.Helper.BarInfoTypes.Confirmation Then GaltaRel.Helper.ScanResponse = GaltaRel.Helper.ScanFilesResponse.Aborted
+        WriteFile(InRoot("sub2", "e.txt"), 1, 0)
+        Dim many = Enumerable.Range(1, 101).Select(Function(n) "m" & n).ToArray()
+        For Each name In many : File.WriteAllText(InRoot(name), "m") : Next
+        Browser.SpecialActions(BrowserActions.Refresh)
+        SelectItems(many)
+        Said.Clear()
+        Browser.SpecialActions(BrowserActions.Delete)
+        ' Nothing is gathered for deleting (here every item would be refused anyway: no ACLs).
+        Assert.Empty(Said)
+        SelectItems("sub")
+        Browser.SpecialActions(BrowserActions.EraseFolder)
+        ' An accepted erase of another folder: once it is reported, the declined one would have been too.
+        decline = False
+        SelectItems("sub2")
+        Browser.SpecialActions(BrowserActions.EraseFolder)
+        WaitFor(Function() Finished.Count = 1)
+        Assert.Equal({"FileDelete"}, Finished)
+        Assert.Equal({False, True}, {File.Exists(InRoot("sub2", "e.txt")), File.Exists(InRoot("sub", "c.txt"))})
     End Sub
 
     <Fact>
@@ -130,12 +154,15 @@ Public Class ExplorerTests
     End Sub
 
     <Fact>
-    Public Sub ListingFiles_GivesTheFilesOfSelectedFoldersAndSelectedFilesThemselves()
+    Public Sub ListingFiles_GivesTheFilesOfSelectedFoldersAndSelectedFiles_ListingFolderItemsTheItemsWithIsFolder()
         Dim listed As New List(Of String)
         AddHandler Browser.ListFiles, Sub(name, isFolder) listed.Add(name & "|" & isFolder)
         SelectItems("sub", "a.txt")
         Browser.ListingFiles(True)
         Assert.Equal({InRoot("sub", "c.txt") & "|False", InRoot("a.txt") & "|False"}, listed)
+        listed.Clear()
+        Browser.ListingFolderItems(True)
+        Assert.Equal({InRoot("sub") & "|True", InRoot("a.txt") & "|False"}, listed)
     End Sub
 
     <Fact>
