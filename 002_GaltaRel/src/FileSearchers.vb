@@ -370,7 +370,7 @@ Public Class FileSearchers
                     ' entered even when their names do not match the pattern.
                     hSearch = FindFirstFileW(Folder & "*.*", wfd)
                     If hSearch > 0 Then
-                        Do While FindNextFile(hSearch, wfd)
+                        Do
                             RaiseMyEvent(Messkeys.EventMessage, ConnectionTypes.Texts, 0, 0, 0, "", "", "", "", 0, 0)
                             If ScanResponse = ScanFilesResponse.Aborted Then
                                 Exit Do
@@ -385,7 +385,7 @@ Public Class FileSearchers
                                     End If
                                 End If
                             End If
-                        Loop
+                        Loop While FindNextFile(hSearch, wfd)
                         If ScanResponse = ScanFilesResponse.Aborted Then
                             GoTo AbortSearch
                         End If
@@ -459,7 +459,7 @@ AbortSearch:
             hSearch = FindFirstFileW(Folder & "*.*", wfd)
             'get all folders
             If hSearch > 0 Then
-                Do While FindNextFile(hSearch, wfd)
+                Do
                     RaiseMyEvent(Messkeys.EventMessage, ConnectionTypes.Texts, 0, 0, 0, "", "", "", "", 0, 0)
                     If ScanResponse = ScanFilesResponse.Aborted Then
                         Exit Do
@@ -474,7 +474,7 @@ AbortSearch:
                             End If
                         End If
                     End If
-                Loop
+                Loop While FindNextFile(hSearch, wfd)
 
                 If ScanResponse = ScanFilesResponse.Aborted Then
                     GoTo AbortSearch
@@ -550,7 +550,7 @@ AbortSearch:
             hSearch = FindFirstFileW(Folder & "*.*", wfd)
             'get all folders
             If hSearch > 0 Then
-                Do While FindNextFile(hSearch, wfd)
+                Do
                     RaiseMyEvent(Messkeys.EventMessage, ConnectionTypes.Texts, 0, 0, 0, "", "", "", "", 0, 0)
                     If ScanResponse = ScanFilesResponse.Aborted Then
                         Exit Do
@@ -565,7 +565,7 @@ AbortSearch:
                             End If
                         End If
                     End If
-                Loop
+                Loop While FindNextFile(hSearch, wfd)
 
                 If ScanResponse = ScanFilesResponse.Aborted Then
                     GoTo AbortSearch
@@ -650,7 +650,7 @@ AbortSearch:
         If m_bIncludeSubfolders Then
             hSearch = FindFirstFileW(Folder & "*.*", wfd)
             If hSearch > 0 Then
-                Do While FindNextFile(hSearch, wfd)
+                Do
                     RaiseMyEvent(Messkeys.EventMessage, ConnectionTypes.Texts, 0, 0, 0, "", "", "", "", 0, 0)
                     If ScanResponse = ScanFilesResponse.Aborted Then
                         Exit Do
@@ -664,7 +664,7 @@ AbortSearch:
                             End If
                         End If
                     End If
-                Loop
+                Loop While FindNextFile(hSearch, wfd)
 
                 If ScanResponse = ScanFilesResponse.Aborted Then
                     GoTo AbortSearch
@@ -686,9 +686,9 @@ AbortSearch:
         Dim sFileName As String
         Dim wfd As New SystemCommons.WIN32_FIND_DATA
         ' Stripping "*" turns "*.txt" into ".txt" and "*.*" into "", which every name contains.
-        ' That text is then matched by String.Contains, which is ordinal and case-sensitive and
-        ' ignores Option Compare Text. Anything that is a folder or fails the test goes to
-        ' cFoldersCol, so that list is not folders only.
+        ' That text is then matched by String.Contains with both sides lowercased, so ".TXT"
+        ' matches ".txt". Anything that is a folder or fails the test goes to cFoldersCol, so that
+        ' list is not folders only.
         sFileNamePattern = Replace(Replace(m_sFilePattern, "*.*", "*"), "*", "")
         Folder = AddSlash(Folder)
         hSearch = FindFirstFileW(Folder & m_sFilePattern, wfd)
@@ -699,7 +699,7 @@ AbortSearch:
                 'do nothing
             Else
                 vExto = Path.GetExtension(sFileName)
-                If IsFolder(Folder & sFileName) = False And sFileName.Contains(sFileNamePattern) Then
+                If IsFolder(Folder & sFileName) = False And LCase(sFileName).Contains(LCase(sFileNamePattern)) Then
                     cFilesCol.Add(Folder & sFileName)
                 Else
                     cFoldersCol.Add(Folder & sFileName)
@@ -719,7 +719,7 @@ AbortSearch:
                         'do nothing
                     Else
                         vExto = Path.GetExtension(sFileName)
-                        If IsFolder(Folder & sFileName) = False And sFileName.Contains(sFileNamePattern) Then
+                        If IsFolder(Folder & sFileName) = False And LCase(sFileName).Contains(LCase(sFileNamePattern)) Then
                             cFilesCol.Add(Folder & sFileName)
                         Else
                             cFoldersCol.Add(Folder & sFileName)
@@ -742,7 +742,7 @@ AbortSearch:
         If m_bIncludeSubfolders Then
             hSearch = FindFirstFileW(Folder & "*.*", wfd)
             If hSearch > 0 Then
-                Do While FindNextFile(hSearch, wfd)
+                Do
                     RaiseMyEvent(Messkeys.EventMessage, ConnectionTypes.Texts, 0, 0, 0, "", "", "", "", 0, 0)
                     If ScanResponse = ScanFilesResponse.Aborted Then
                         Exit Do
@@ -756,7 +756,7 @@ AbortSearch:
                             End If
                         End If
                     End If
-                Loop
+                Loop While FindNextFile(hSearch, wfd)
 
                 If ScanResponse = ScanFilesResponse.Aborted Then
                     GoTo AbortSearch
@@ -829,7 +829,7 @@ AbortSearch:
         If m_bIncludeSubfolders Then
             hSearch = FindFirstFileW(Folder & "*.*", wfd)
             If hSearch > 0 Then
-                Do While FindNextFile(hSearch, wfd)
+                Do
                     RaiseMyEvent(Messkeys.EventMessage, ConnectionTypes.Texts, 0, 0, 0, "", "", "", "", 0, 0)
                     If ScanResponse = ScanFilesResponse.Aborted Then
                         Exit Do
@@ -843,7 +843,7 @@ AbortSearch:
                             End If
                         End If
                     End If
-                Loop
+                Loop While FindNextFile(hSearch, wfd)
 
                 If ScanResponse = ScanFilesResponse.Aborted Then
                     GoTo AbortSearch
@@ -914,7 +914,7 @@ AbortSearch:
         If m_bIncludeSubfolders Then
             hSearch = FindFirstFileW(Folder & "*.*", wfd)
             If hSearch > 0 Then
-                Do While FindNextFile(hSearch, wfd)
+                Do
                     RaiseMyEvent(Messkeys.EventMessage, ConnectionTypes.Texts, 0, 0, 0, "", "", "", "", 0, 0)
                     If ScanResponse = ScanFilesResponse.Aborted Then
                         Exit Do
@@ -928,7 +928,7 @@ AbortSearch:
                             End If
                         End If
                     End If
-                Loop
+                Loop While FindNextFile(hSearch, wfd)
 
                 If ScanResponse = ScanFilesResponse.Aborted Then
                     GoTo AbortSearch
@@ -1004,7 +1004,7 @@ AbortSearch:
         If m_bIncludeSubfolders Then
             hSearch = FindFirstFileW(Folder & "*.*", wfd)
             If hSearch > 0 Then
-                Do While FindNextFile(hSearch, wfd)
+                Do
                     RaiseMyEvent(Messkeys.EventMessage, ConnectionTypes.Texts, 0, 0, 0, "", "", "", "", 0, 0)
                     If ScanResponse = ScanFilesResponse.Aborted Then
                         Exit Do
@@ -1018,7 +1018,7 @@ AbortSearch:
                             End If
                         End If
                     End If
-                Loop
+                Loop While FindNextFile(hSearch, wfd)
 
                 If ScanResponse = ScanFilesResponse.Aborted Then
                     GoTo AbortSearch
@@ -1112,7 +1112,7 @@ AbortSearch:
         If m_bIncludeSubfolders Then
             hSearch = FindFirstFileW(Folder & "*.*", wfd)
             If hSearch > 0 Then
-                Do While FindNextFile(hSearch, wfd)
+                Do
                     RaiseMyEvent(Messkeys.EventMessage, ConnectionTypes.Texts, 0, 0, 0, "", "", "", "", 0, 0)
                     If ScanResponse = ScanFilesResponse.Aborted Then
                         Exit Do
@@ -1126,7 +1126,7 @@ AbortSearch:
                             End If
                         End If
                     End If
-                Loop
+                Loop While FindNextFile(hSearch, wfd)
 
                 If ScanResponse = ScanFilesResponse.Aborted Then
                     GoTo AbortSearch

@@ -108,6 +108,16 @@ Public Class SearchTests
     End Sub
 
     <Fact>
+    Public Sub DividedCollection_TakesAFileWhoseExtensionDiffersInCaseFromTheMaskAsAFile()
+        Using h As New FileJobsHost
+            h.MakeFile("A.TXT")
+            Run("*.txt", h.Folder, False, FileSearchers.EFileFinderOutputStyle.FillFilesFoldersDividedCollection)
+            Assert.Equal({"A.TXT"}, Names(GaltaRel.Helper.cFilesCol, h.Folder))
+            Assert.Empty(GaltaRel.Helper.cFoldersCol)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub SortAry_SortsTheFoundPathsThemselves()
         Using h As New FileJobsHost
             For Each p In {"c", "a", "b"} : GaltaRel.Helper.cFilesCol.Add(p) : Next
