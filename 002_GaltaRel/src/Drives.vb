@@ -132,6 +132,9 @@ Public Class Drives
                 DRW.TotalSizeB = dr.TotalSize
                 DRW.FreeSizeB = dr.TotalFreeSpace
                 DRW.UsedSizeB = DRW.TotalSizeB - DRW.FreeSizeB
+                DRW.IsReady = dr.IsReady
+                DRW.RootName = dr.RootDirectory.Root.Name
+                DRW.DriveLabel = dr.VolumeLabel
         End Select
 
         DRW.FreeSizeMBstr = Mathematic.CurrencyToString(True, DRW.FreeSizeB, Mathematic.CurrencyMethoda.MB, False)

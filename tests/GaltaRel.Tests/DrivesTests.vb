@@ -6,6 +6,7 @@ Public Class DrivesTests
         Assert.StartsWith(drive.Name, tmp)
         Assert.True(Drives.OneDriveInfo(tmp))
         Assert.Equal(drive.DriveType, Drives.DRW.DriveType)
+        Assert.Equal((True, drive.RootDirectory.Root.Name, drive.VolumeLabel), (Drives.DRW.IsReady, Drives.DRW.RootName, Drives.DRW.DriveLabel))
         Assert.Equal(CDec(drive.TotalSize), Drives.DRW.TotalSizeB)
         Assert.Equal(Drives.DRW.TotalSizeB - Drives.DRW.FreeSizeB, Drives.DRW.UsedSizeB)
         Assert.Equal(Drives.DRW.TotalSizeB / 1024 / 1024, Drives.DRW.TotalSizeMB)
