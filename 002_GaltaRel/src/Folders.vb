@@ -64,7 +64,7 @@ Partial Public Class Folders
             On Error Resume Next
             Dim vPath As New System.Text.StringBuilder(" ", 500)
             Dim ret As Integer = SHGetPathFromIDList(cID, vPath)
-            If ret = 0 Or vPath.Length > 0 Then GetPathFromIntPtr = vPath.ToString : Exit Function
+            If ret <> 0 And vPath.Length > 0 Then GetPathFromIntPtr = vPath.ToString : Exit Function
             GetPathFromIntPtr = ""
         End Function
 

@@ -18,4 +18,15 @@ Public Class FoldersTests
         Assert.Same(temp, Folders.ShellFolders.FindSpecFolder(temp.DisplayName))
     End Sub
 
+    <Fact>
+    Public Sub GetPathFromIntPtr_GivesTheFoldersPath_AndNothingForAFolderWithoutOne()
+        Dim pidl As IntPtr
+        Assert.Equal(0, Folders.ShellFolders.SHGetSpecialFolderLocation(IntPtr.Zero, SystemCommons.CSIDL.PERSONAL, pidl))
+        Assert.Equal(Environment.GetFolderPath(Environment.SpecialFolder.Personal), Folders.ShellFolders.GetPathFromIntPtr(pidl))
+        Runtime.InteropServices.Marshal.FreeCoTaskMem(pidl)
+        ' My Computer has no file-system path: its PIDL (none from the stand-in) gives no path.
+        Folders.ShellFolders.SHGetSpecialFolderLocation(IntPtr.Zero, SystemCommons.CSIDL.DRIVES, pidl)
+        Assert.Equal("", Folders.ShellFolders.GetPathFromIntPtr(pidl))
+    End Sub
+
 End Class
