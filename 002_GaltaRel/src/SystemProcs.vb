@@ -132,14 +132,14 @@ Public Class SystemProcs
             Return (DefineDosDevice(DDDREMOVEDEFINITION, Drive, Nothing) <> 0)
         End Function
         Private Declare Function DefineDosDevice Lib "kernel32" Alias "DefineDosDeviceA" (
-                                                                ByVal dwFlags As Long,
+                                                                ByVal dwFlags As Integer,
                                                                 ByVal lpDeviceName As String,
                                                                 Optional ByVal lpTargetPath As String = Nothing
-                                                                ) As Long
+                                                                ) As Integer
         Private Declare Function GetWindowText Lib "user32" Alias "GetWindowTextA" (
                                                                 ByVal hwnd As IntPtr,
                                                                 ByVal lpString As String,
-                                                                ByVal cch As Long
+                                                                ByVal cch As Integer
                                                                 ) As Integer
         Public Shared Function GetMyComputerText() As String
             Dim pidlMyComputer As IntPtr   'receives PIDL for My Computer
@@ -587,7 +587,7 @@ Public Class SystemProcs
                 SHGetFileInfo(FileName, 0, shfi, StructSize,
                               CInt(SHGFI.ICON Or SHGFI.LARGEICON Or SHGFI.USEFILEATTRIBUTES))
             End If
-            Dim I As Icon = Icon.FromHandle(shfi.hIcon)
+            Dim I As Icon = CType(Icon.FromHandle(shfi.hIcon).Clone(), Icon)
             GetDefaultIconFromFileAttr = I
             DestroyIcon(shfi.hIcon)
         End Function
@@ -897,6 +897,7 @@ Public Class SystemProcs
                     End If
                 Catch ex As Exception
                     Marshal.ReleaseComObject(desktop)
+                    Return rez
                 End Try
                 If (pidlParent <> IntPtr.Zero) Then
                     Dim folder As IShellFolder = Nothing
@@ -906,6 +907,7 @@ Public Class SystemProcs
                     Catch ex As Exception
                         Marshal.ReleaseComObject(desktop)
                         Allocator.Free(pidlParent)
+                        Return rez
                     End Try
                     If folder IsNot Nothing Then
                         Dim enu As IEnumIDList = Nothing
@@ -914,8 +916,10 @@ Public Class SystemProcs
                                                       SHCONTF.FOLDERS Or SHCONTF.NONFOLDERS,
                                                       enu)
                         Catch ex As Exception
+                            Marshal.ReleaseComObject(folder)
                             Marshal.ReleaseComObject(desktop)
                             Allocator.Free(pidlParent)
+                            Return rez
                         End Try
                         If enu IsNot Nothing Then
                             Dim n As Integer = 0
