@@ -41,6 +41,34 @@ Public Class SpecialTests
             Reg.SetValue(True, "User", "SpecialUser", "Nope-7")
             Assert.False(SpecialFeatures.IsSpecialPermit())
             Assert.False(SpecialFeatures.IsSpecialExecuted())
+            ' Only a whole entry of the host's list counts, in its own case.
+            Assert.False(SpecialFeatures.PassExist("Key"))
+            Assert.False(SpecialFeatures.PassExist("key-123"))
+            Reg.SetValue(True, "User", "SpecialUser", "123")
+            Assert.False(SpecialFeatures.IsSpecialPermit())
+            Reg.SetValue(True, "User", "SpecialUser", "KEY-123")
+            Assert.False(SpecialFeatures.IsSpecialPermit())
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub SpecialGate_AnswerOrStoredPasswordThatCannotBeHadDeniesAccess()
+        Helper.SoftName = "V18-failed"
+        Reg.SetValue(True, "User", "SpecialUser", "Key-123")
+        Using h = Host("Key-123")
+            Assert.True(SpecialFeatures.IsSpecialPermit())
+            Assert.True(SpecialFeatures.PassExist("Key-123"))
+            ' The stored value is no longer a text: the password read before must not be used.
+            Reg.SetValue(True, "User", "SpecialUser", New Byte() {1, 2}, Microsoft.Win32.RegistryValueKind.Binary)
+            Assert.False(SpecialFeatures.IsSpecialPermit())
+        End Using
+        ' No host answers now: the answer given to the checks before must not be used.
+        Reg.SetValue(True, "User", "SpecialUser", "Key-123")
+        Assert.False(SpecialFeatures.IsSpecialPermit())
+        Assert.False(SpecialFeatures.PassExist("Key-123"))
+        Using h As New TestHost With {.OnRequest = Sub(key, id, plain) Throw New InvalidOperationException("host failed")}
+            Assert.False(SpecialFeatures.IsSpecialPermit())
+            Assert.False(SpecialFeatures.PassExist("Key-123"))
         End Using
     End Sub
 
