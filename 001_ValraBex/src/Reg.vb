@@ -54,7 +54,7 @@ Public Class Reg
 
     Private Declare Function RegEnumKey Lib "advapi32.dll" Alias "RegEnumKeyA" (ByVal hKey As Integer, ByVal dwIndex As Integer, ByVal lpName As String, ByVal cbName As Integer) As Integer
     Private Declare Function RegEnumValue Lib "advapi32.dll" Alias "RegEnumValueA" (ByVal hKey As Integer, ByVal dwIndex As Integer, ByVal lpValueName As String, ByRef lpcbValueName As Integer, ByVal lpReserved As Integer, ByVal lpType As Integer, ByVal lpData As Integer, ByVal lpcbData As Integer) As Integer
-    Private Declare Function RegQueryInfoKey Lib "advapi32.dll" Alias "RegQueryInfoKeyA" (ByVal hKey As Integer, ByVal lpClass As String, ByRef lpcbClass As Integer, ByVal lpReserved As Integer, ByRef lpcSubKeys As Integer, ByRef lpcbMaxSubKeyLen As Integer, ByRef lpcbMaxClassLen As Integer, ByRef lpcValues As Integer, ByRef lpcbMaxValueNameLen As Integer, ByRef lpcbMaxValueLen As Integer, ByRef lpcbSecurityDescriptor As Integer, ByRef lpftLastWriteTime As Integer) As Integer
+    Private Declare Function RegQueryInfoKey Lib "advapi32.dll" Alias "RegQueryInfoKeyA" (ByVal hKey As Integer, ByVal lpClass As String, ByRef lpcbClass As Integer, ByVal lpReserved As Integer, ByRef lpcSubKeys As Integer, ByRef lpcbMaxSubKeyLen As Integer, ByRef lpcbMaxClassLen As Integer, ByRef lpcValues As Integer, ByRef lpcbMaxValueNameLen As Integer, ByRef lpcbMaxValueLen As Integer, ByRef lpcbSecurityDescriptor As Integer, ByRef lpftLastWriteTime As Long) As Integer
     Private Declare Function RegDeleteKey Lib "advapi32.dll" Alias "RegDeleteKeyA" (ByVal hKey As Integer, ByVal lpSubKey As String) As Integer
     Private Declare Function RegDeleteValue Lib "advapi32.dll" Alias "RegDeleteValueA" (ByVal hKey As Integer, ByVal lpValueName As String) As Integer
 
@@ -188,35 +188,34 @@ Public Class Reg
         Dim ActKey As String = ""
         Try
             If UsePreset Then
-                ActKey = "SOFTWARE\Ixvonix Software\" & Helper.SoftName & "\" & KeyName & "\" & ValueName
+                ActKey = "SOFTWARE\Ixvonix Software\" & Helper.SoftName & "\" & KeyName
             Else
-                ActKey = KeyName & "\" & ValueName
+                ActKey = KeyName
             End If
 
             Select Case m_RootKey
+                ' The key is opened with write rights and the value removed from it.
                 Case ERegRoot.eRegRoot_HKeyClassesRoot
-                    Registry.ClassesRoot.DeleteValue(ActKey)
+                    Registry.ClassesRoot.OpenSubKey(ActKey, True).DeleteValue(ValueName)
                 Case ERegRoot.eRegRoot_HKeyCurrentConfig
-                    Registry.CurrentConfig.DeleteValue(ActKey)
-                ' For these two roots the key is opened with write rights and the value removed
-                ' from it, using KeyName without the preset prefix.
+                    Registry.CurrentConfig.OpenSubKey(ActKey, True).DeleteValue(ValueName)
                 Case ERegRoot.eRegRoot_HKeyCurrentUser
-                    Dim ActReg = Registry.CurrentUser.OpenSubKey(KeyName, RegistryKeyPermissionCheck.ReadWriteSubTree, Security.AccessControl.RegistryRights.SetValue)
+                    Dim ActReg = Registry.CurrentUser.OpenSubKey(ActKey, RegistryKeyPermissionCheck.ReadWriteSubTree, Security.AccessControl.RegistryRights.SetValue)
                     ActReg.DeleteValue(ValueName)
                     ActReg.Close()
                 Case ERegRoot.eRegRoot_HKeyDynData
-                    Registry.PerformanceData.DeleteValue(ActKey)
+                    Registry.PerformanceData.OpenSubKey(ActKey, True).DeleteValue(ValueName)
                 Case ERegRoot.eRegRoot_HKeyLocalMachine
-                    Dim ActReg = Registry.LocalMachine.OpenSubKey(KeyName, RegistryKeyPermissionCheck.ReadWriteSubTree, Security.AccessControl.RegistryRights.SetValue)
+                    Dim ActReg = Registry.LocalMachine.OpenSubKey(ActKey, RegistryKeyPermissionCheck.ReadWriteSubTree, Security.AccessControl.RegistryRights.SetValue)
                     ActReg.DeleteValue(ValueName)
                     ActReg.Close()
                 Case ERegRoot.eRegRoot_HKeyUsers
-                    Registry.Users.DeleteValue(ActKey)
+                    Registry.Users.OpenSubKey(ActKey, True).DeleteValue(ValueName)
             End Select
         Catch ex As Exception
             ' ThrowError only chooses whether a message box is shown; the exception is never
             ' rethrown.
-            If ThrowError Then SoftFunctions.Message(Helper.Messkeys.FileManager, 146, ex.Message, ActKey, MsgBoxStyle.Critical, Helper.SoftName)
+            If ThrowError Then SoftFunctions.Message(Helper.Messkeys.FileManager, 146, ex.Message, ActKey & "\" & ValueName, MsgBoxStyle.Critical, Helper.SoftName)
             ' RetVal marks failure, so the function returns True on success and False after any
             ' exception.
             RetVal = True
@@ -404,18 +403,17 @@ Public Class Reg
         If UsePreset Then
             KeyName = "SOFTWARE\Ixvonix Software\" & Helper.SoftName & "\" & KeyName
         End If
-        ' Opening with write access means a key that exists but cannot be opened for writing
-        ' raises, the error is skipped and the result is False. Roots other than these three
-        ' always give False.
+        ' The key is opened for reading only, so a key the user may only read is found too.
+        ' Roots other than these three always give False.
         If KeyType = ERegRoot.eRegRoot_HKeyCurrentUser Then
             Dim currUserKey As Microsoft.Win32.RegistryKey
-            currUserKey = Registry.CurrentUser.OpenSubKey(KeyName, True) 'Gets the path and sets write permission to true
+            currUserKey = Registry.CurrentUser.OpenSubKey(KeyName) 'Gets the path, read only
             If currUserKey IsNot Nothing Then KeyExists = True Else KeyExists = False
         ElseIf KeyType = ERegRoot.eRegRoot_HKeyLocalMachine Then
-            Dim currUserKey As Microsoft.Win32.RegistryKey = Registry.LocalMachine.OpenSubKey(KeyName, True)
+            Dim currUserKey As Microsoft.Win32.RegistryKey = Registry.LocalMachine.OpenSubKey(KeyName)
             If currUserKey IsNot Nothing Then KeyExists = True Else KeyExists = False
         ElseIf KeyType = ERegRoot.eRegRoot_HKeyClassesRoot Then
-            Dim currUserKey As Microsoft.Win32.RegistryKey = Registry.ClassesRoot.OpenSubKey(KeyName, True)
+            Dim currUserKey As Microsoft.Win32.RegistryKey = Registry.ClassesRoot.OpenSubKey(KeyName)
             If currUserKey IsNot Nothing Then KeyExists = True Else KeyExists = False
         End If
     End Function
@@ -508,6 +506,8 @@ Public Class Reg
         Dim ActVal As String = """" & File & """ ""%1"""
         ActKey.SetValue("", ActVal)
         ActKey.Close()
+        ' Under On Error Resume Next a failed step leaves Err set, so only a full success is True.
+        AssociateFile = (Err.Number = 0)
     End Function
 
     ''' <summary>

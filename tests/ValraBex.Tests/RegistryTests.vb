@@ -47,6 +47,21 @@ Public Class RegistryTests
     End Sub
 
     <Fact>
+    Public Sub DeleteValue_RemovesTheValueUnderThePresetKeyAndUnderEachRoot()
+        Reg.RootKey = Root.eRegRoot_HKeyCurrentUser
+        Reg.SetValue(True, "Del", "Gone", "1")
+        Assert.True(Reg.DeleteValue(True, "Del", "Gone", False))
+        Assert.Null(Reg.GetValue(True, "Del", "Gone"))
+        Reg.RootKey = Root.eRegRoot_HKeyClassesRoot
+        Assert.True(Reg.CreateKey(False, ".v5del"))
+        Reg.SetValueOtherKeys(False, ".v5del", "Gone", "1")
+        Assert.Equal("1", Reg.GetValueOtherKeys(".v5del", "Gone"))
+        Assert.True(Reg.DeleteValue(False, ".v5del", "Gone", False))
+        Assert.Null(Reg.GetValueOtherKeys(".v5del", "Gone"))
+        Reg.RootKey = Root.eRegRoot_HKeyCurrentUser
+    End Sub
+
+    <Fact>
     Public Sub OtherKeys_MissingKeyGivesTheDefault_AndSetValueNeverCreatesTheKey()
         Reg.RootKey = Root.eRegRoot_HKeyCurrentUser
         Reg.SetValueOtherKeys(True, "Absent", "Name", "x")
@@ -56,7 +71,7 @@ Public Class RegistryTests
 
     <Fact>
     Public Sub V6_AssociateFile_TypeByExtension_RecheckReassociatesAfterOneYes()
-        Reg.AssociateFile(".v6a", "v6 files", "")
+        Assert.True(Reg.AssociateFile(".v6a", "v6 files", ""))
         SoftFunctions.SetAssociateFileType(".mp3", "/icons/a.ico")
         Reg.RootKey = Root.eRegRoot_HKeyClassesRoot
         Assert.Equal("ValraBex.v6a", Reg.GetValueOtherKeys(".v6a", ""))
