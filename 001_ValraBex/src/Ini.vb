@@ -156,20 +156,20 @@ Public Class Ini
 
         Dim result As [String] = ""
 
-        ' Entries come back null-separated, as in "a=1\0b=2\0", which becomes "a=1#b=2". The final
-        ' null is skipped so that no empty element is added at the end.
+        ' Entries come back null-separated, as in "a=1\0b=2\0", and are split on those nulls, so a
+        ' "#" or the section's name in a value is kept. The final null is skipped so that no empty
+        ' element is added at the end.
         For i As Integer = 0 To [return] - 1
             If returnedString(i) <> Chr(0) Then
                 result += returnedString(i)
             Else
                 If i <> ([return] - 1) Then
-                    result += "#"
+                    result += Chr(0)
                 End If
             End If
         Next
-        result = Replace(result, section, "")
         Dim iNISectionAry() As String
-        iNISectionAry = Regex.Split(result, "#")
+        iNISectionAry = Split(result, Chr(0))
 
 
         For i As Integer = 0 To iNISectionAry.Length - 1
@@ -202,13 +202,12 @@ Public Class Ini
                 result += returnedString(i)
             Else
                 If i <> ([return] - 1) Then
-                    result += "#"
+                    result += Chr(0)
                 End If
             End If
         Next
-        result = Replace(result, section, "")
         Dim iNISectionAry() As String
-        iNISectionAry = Regex.Split(result, "#")
+        iNISectionAry = Split(result, Chr(0))
 
         ' Unlike GetINISection, this keeps whole "key=value" entries.
         Return iNISectionAry

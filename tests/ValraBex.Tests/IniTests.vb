@@ -23,6 +23,11 @@ Public Class IniTests
         Assert.Null(Ini.GetINISection("Missing"))
         Assert.Equal("x", Ini.GetStrValue("Other", "Key"))
         Assert.Equal({"x", "Łódź"}, Ini.GetINISection("Other"))
+        ' Values keep a "#" and the section's own name.
+        Ini.SaveStrVal("Tag", "Title", "Tag #1")
+        Ini.SaveStrVal("Tag", "Tags", "a#b")
+        Assert.Equal({"Tag #1", "a#b"}, Ini.GetINISection("Tag"))
+        Assert.Equal({"Title=Tag #1", "Tags=a#b"}, Ini.GetINISectionCustom("Tag"))
     End Sub
 
     <Fact>
