@@ -300,7 +300,7 @@ Public Class WorldLocalization : Inherits Dates
             Case "China", "Chinese"
                 Return (New System.Globalization.CultureInfo("zh-CN"))
             Case "Norway"
-                Return (New System.Globalization.CultureInfo("se-NO"))
+                Return (New System.Globalization.CultureInfo("nb-NO"))
             Case "Sweden"
                 Return (New System.Globalization.CultureInfo("sv-SE"))
             Case "Ukraine"
@@ -441,11 +441,12 @@ Public Class WorldLocalization : Inherits Dates
     End Sub
 
     ''' <summary>
-    ''' Applies the installed Windows UI culture with the same steps as the other overloads.
+    ''' Applies the installed Windows UI culture with the same steps as the other overloads. The
+    ''' installed culture is read-only, so a writable copy of it is applied.
     ''' </summary>
     Public Shared Sub SetGlobalization(ByVal UseSystem As Boolean)
         On Error Resume Next
-        Dim Kulture As System.Globalization.CultureInfo = System.Globalization.CultureInfo.InstalledUICulture
+        Dim Kulture As System.Globalization.CultureInfo = System.Globalization.CultureInfo.InstalledUICulture.Clone()
         Threading.Thread.CurrentThread.CurrentCulture = Kulture
         Threading.Thread.CurrentThread.CurrentUICulture = Kulture
         SetMyDateFormat()
@@ -454,11 +455,11 @@ Public Class WorldLocalization : Inherits Dates
 
     Public Shared Sub SetGlobalization(ByVal Country As String)
         On Error Resume Next
-        ' GetCurrentCountryFormat returns Nothing when a culture constructor fails, so the
-        ' installed UI culture is the fallback here.
+        ' GetCurrentCountryFormat returns Nothing when a culture constructor fails, so a writable
+        ' copy of the installed UI culture is the fallback here.
         Dim Kulture As System.Globalization.CultureInfo = GetCurrentCountryFormat(Country)
         If Kulture Is Nothing Then
-            Kulture = System.Globalization.CultureInfo.InstalledUICulture
+            Kulture = System.Globalization.CultureInfo.InstalledUICulture.Clone()
         End If
         Threading.Thread.CurrentThread.CurrentCulture = Kulture
         Threading.Thread.CurrentThread.CurrentUICulture = Kulture

@@ -47,6 +47,7 @@ Public Class LocalizationTests
         Assert.Equal("en-US", WorldLocalization.GetCurrentCountryFormat("usa").Name)
         Assert.Equal("da-DK", WorldLocalization.GetCurrentCountryFormat("Danish").Name)
         Assert.Equal("en-US", WorldLocalization.GetCurrentCountryFormat("Atlantis").Name)
+        Assert.Equal("nb-NO", WorldLocalization.GetCurrentCountryFormat("Norway").Name)
     End Sub
 
     <Fact>
