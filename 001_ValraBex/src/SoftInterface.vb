@@ -151,10 +151,10 @@ Public Class SoftInterface
                 Next
             End If
         End If
-        ' Only the monitor's X offset is used; Y is fixed at 0. The size comes from the full
+        ' The window is placed at the monitor's X and Y offsets. The size comes from the full
         ' Bounds, not WorkingArea, so the taskbar area is covered too. The window is placed while
         ' hidden, and the Show call below displays it already in position.
-        SetWindowPos(GlbForm.Handle.ToInt32, hWnd_TOP, Monitor.Bounds.X, 0, _
+        SetWindowPos(GlbForm.Handle.ToInt32, hWnd_TOP, Monitor.Bounds.X, Monitor.Bounds.Y, _
                          Monitor.Bounds.Width, Monitor.Bounds.Height, SWP_HIDEWINDOW)
         GlbForm.Show()
         If MakeVisible Then GlbForm.Visible = True
@@ -184,11 +184,11 @@ Public Class SoftInterface
         On Error Resume Next
         ReadWindowLocation = New Rectangle
         ReadWindowLocation.X = Reg.GetValue(True, "Windows\" & GlbFormReadKeyName, "Left", Nothing)
-        ' Negative saved coordinates are raised to 0. A window saved at Left -1280 on a monitor
-        ' left of the primary comes back at X 0.
-        If ReadWindowLocation.X < 0 Then ReadWindowLocation.X = 0
+        ' Saved coordinates left of or above the desktop of all monitors are raised to its edge. A
+        ' window saved at Left -1280 on a monitor left of the primary comes back there.
+        If ReadWindowLocation.X < SystemInformation.VirtualScreen.X Then ReadWindowLocation.X = SystemInformation.VirtualScreen.X
         ReadWindowLocation.Y = Reg.GetValue(True, "Windows\" & GlbFormReadKeyName, "Top", Nothing)
-        If ReadWindowLocation.Y < 0 Then ReadWindowLocation.Y = 0
+        If ReadWindowLocation.Y < SystemInformation.VirtualScreen.Y Then ReadWindowLocation.Y = SystemInformation.VirtualScreen.Y
         ' Height and width go through Mathematic.InRange with 400 or 600 as the first argument and
         ' the working-area size of the chosen monitor as the last.
         ReadWindowLocation.Height = Mathematic.InRange(400, CLng(Reg.GetValue(True, "Windows\" & GlbFormReadKeyName, "Height", Nothing)), CLng(Boundsy.WorkingArea.Height))
