@@ -699,8 +699,7 @@ int RegEnumValueA(int h, int i, char *name, int *cch, void *reserved, void *type
 }
 
 /* Counts and longest names (in bytes, as the name buffers Mono hands over are UTF-8); the class
- * is empty. The longest value data and the last write time are not filled (the code passes a
- * 4-byte Integer where Windows writes an 8-byte FILETIME). */
+ * is empty. The longest value data and the last write time (an 8-byte FILETIME) are not filled. */
 int RegQueryInfoKeyA(int h, char *cls, int *ccls, void *reserved, int *nsub, int *maxsub, int *maxcls, int *nval, int *maxval, int *maxdata, int *sd, void *ft)
 {
     MonoObject *l[] = { names(h, "GetSubKeyNames"), names(h, "GetValueNames") };
