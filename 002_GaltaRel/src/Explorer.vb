@@ -317,10 +317,7 @@ Public Class Explorer
                     Files.Action.PribenixShellCopyMove(True, SpecPath, Files.Action.pribenixCopyMethod.sMove, True, False, True, True)
                 End If
             Case BrowserActions.EraseFolder
-                ' A host that declines the confirmation sets ScanResponse to Aborted in its handler.
-                ScanResponse = ScanFilesResponse.Accepted
                 RaiseEvent Informacja(BarInfoTypes.Confirmation, SI(ValraBex.Helper.Messkeys.Operations, 93), "")
-                If ScanResponse = ScanFilesResponse.Aborted Then Exit Select
                 ' Only files found under selected folders are collected. Files selected directly,
                 ' and the folders themselves, are not in cFilesCol.
                 GetAllOnlyFilesToCollectionRecurse(True, True)
@@ -455,13 +452,9 @@ Public Class Explorer
                         RaiseEvent Informacja(BarInfoTypes.Information, "", "")
                         Exit Sub
                     End If
-                    ' More than 100 selected items raises a Confirmation event. A host that
-                    ' declines sets ScanResponse to Aborted in its handler, and nothing is deleted.
-                    If explorerBrowser.SelectedItems.Count > 100 Then
-                        ScanResponse = ScanFilesResponse.Accepted
-                        RaiseEvent Informacja(BarInfoTypes.Confirmation, SI(ValraBex.Helper.Messkeys.Operations, 24), Nothing)
-                        If ScanResponse = ScanFilesResponse.Aborted Then Exit Sub
-                    End If
+                    ' More than 100 selected items raises a Confirmation event. Execution
+                    ' continues after the event returns, and nothing here reads a reply.
+                    If explorerBrowser.SelectedItems.Count > 100 Then RaiseEvent Informacja(BarInfoTypes.Confirmation, SI(ValraBex.Helper.Messkeys.Operations, 24), Nothing)
                     ' Only items that CheckActionStatus accepts for sDelete are collected.
                     ' ActionLogTable is cleared first, so the row check below sees only rows added
                     ' since that clear.

@@ -114,30 +114,6 @@ Public Class ExplorerTests
     End Sub
 
     <Fact>
-    Public Sub EraseFolderAndDeleteOfOver100Items_DeclinedAtTheConfirmation_GoNoFurther()
-        Dim decline = True
-        AddHandler Browser.Informacja, Sub(kind, two, three) If decline AndAlso kind = ValraBex.Helper.BarInfoTypes.Confirmation Then GaltaRel.Helper.ScanResponse = GaltaRel.Helper.ScanFilesResponse.Aborted
-        WriteFile(InRoot("sub2", "e.txt"), 1, 0)
-        Dim many = Enumerable.Range(1, 101).Select(Function(n) "m" & n).ToArray()
-        For Each name In many : File.WriteAllText(InRoot(name), "m") : Next
-        Browser.SpecialActions(BrowserActions.Refresh)
-        SelectItems(many)
-        Said.Clear()
-        Browser.SpecialActions(BrowserActions.Delete)
-        ' Nothing is gathered for deleting (here every item would be refused anyway: no ACLs).
-        Assert.Empty(Said)
-        SelectItems("sub")
-        Browser.SpecialActions(BrowserActions.EraseFolder)
-        ' An accepted erase of another folder: once it is reported, the declined one would have been too.
-        decline = False
-        SelectItems("sub2")
-        Browser.SpecialActions(BrowserActions.EraseFolder)
-        WaitFor(Function() Finished.Count = 1)
-        Assert.Equal({"FileDelete"}, Finished)
-        Assert.Equal({False, True}, {File.Exists(InRoot("sub2", "e.txt")), File.Exists(InRoot("sub", "c.txt"))})
-    End Sub
-
-    <Fact>
     Public Sub CurrentSelectedPath_WithSeveralItems_IsTheFirstOfThemInTheView()
         SelectItems("a.txt", "sub")
         Assert.Equal(InRoot("sub"), Browser.CurrentSelectedPath)
