@@ -148,17 +148,17 @@ Public Class Files
             bWorkerDelete(0) = New System.ComponentModel.BackgroundWorker
           Else
             For T = 0 To UBound(bWorkerDelete)
-              If bWorkerDelete(T).IsBusy Then ieCount += 1
+              If bWorkerDelete(T).IsBusy Then ieCount += 1 Else Exit For
             Next
-            ' The new slot index is the number of workers still busy. With three workers of
-            ' which two are busy, the new worker goes into slot 2. The same index selects the
-            ' SHFILEOPSTRUCT the worker reads, which is why FileOperationDelete is resized to
-            ' the same bound right after.
-            ReDim Preserve bWorkerDelete(ieCount)
+            ' The new slot is the first idle one, or a new one past the end when every worker is
+            ' busy; a busy worker keeps its slot. The same index selects the SHFILEOPSTRUCT the
+            ' worker reads, which is why FileOperationDelete is sized to the same bound right
+            ' after.
+            If ieCount > UBound(bWorkerDelete) Then ReDim Preserve bWorkerDelete(ieCount)
             bWorkerDelete(ieCount) = New System.ComponentModel.BackgroundWorker
           End If
 
-          ReDim Preserve FileOperationDelete(ieCount)
+          ReDim Preserve FileOperationDelete(UBound(bWorkerDelete))
 
         Else
           ieCount = 0
@@ -315,16 +315,16 @@ Public Class Files
             bWorker(0) = New System.ComponentModel.BackgroundWorker
           Else
             For T = 0 To UBound(bWorker)
-              If bWorker(T).IsBusy Then ieCount += 1
+              If bWorker(T).IsBusy Then ieCount += 1 Else Exit For
             Next
-            ' The new slot index is the number of workers still busy. With three workers of
-            ' which two are busy, the new worker goes into slot 2. FileOperationCopy is resized
-            ' to the same bound below so that the worker and its struct share an index.
-            ReDim Preserve bWorker(ieCount)
+            ' The new slot is the first idle one, or a new one past the end when every worker is
+            ' busy; a busy worker keeps its slot. FileOperationCopy is sized to the same bound
+            ' below so that the worker and its struct share an index.
+            If ieCount > UBound(bWorker) Then ReDim Preserve bWorker(ieCount)
             bWorker(ieCount) = New System.ComponentModel.BackgroundWorker
           End If
 
-          ReDim Preserve FileOperationCopy(ieCount)
+          ReDim Preserve FileOperationCopy(UBound(bWorker))
 
         Else
           ieCount = 0
@@ -913,8 +913,16 @@ ErrHandler:
             Exit For
           End If
         Next
+        TargetStream.Flush()
       Catch ex As Exception
         Failed = True
+        ' Close flushes what the target still buffers; when that cannot be written it throws
+        ' again, after the handle is closed.
+        Try
+          If SourceStream IsNot Nothing Then SourceStream.Close()
+          TargetStream.Close()
+        Catch
+        End Try
         Helper.RaiseMyEvent(ValraBex.Helper.Messkeys.FileTools, ValraBex.Helper.ConnectionTypes.Warning, 39, ex.Message, 0, "", "", "", "", 0, 0)
       Finally
         If Not Failed Then
@@ -923,7 +931,6 @@ ErrHandler:
         End If
       End Try
 
-      TargetStream.Flush()
       TargetStream.Close()
       TargetStream.Dispose()
     End Sub
@@ -1041,6 +1048,12 @@ ErrHandler:
         Next
       Catch ex As Exception
         Failed = True
+        ' Close flushes what the part still buffers; when that cannot be written it throws again,
+        ' after the handle is closed.
+        Try
+          If PartStream IsNot Nothing Then PartStream.Close()
+        Catch
+        End Try
         Helper.RaiseMyEvent(ValraBex.Helper.Messkeys.ActionError, ValraBex.Helper.ConnectionTypes.Warning, 39, ex.Message, 0, "", "", "", "", 0, 0)
       Finally
         If Not Failed Then
@@ -1315,6 +1328,13 @@ ErrHandler:
           End If
         End If
       Catch ex As Exception
+        ' Close flushes what the target still buffers; when that cannot be written it throws
+        ' again, after the handle is closed.
+        Try
+          If SourceStream IsNot Nothing Then SourceStream.Close()
+          If TargetStream IsNot Nothing Then TargetStream.Close()
+        Catch
+        End Try
         If ErrorMessages Then
           SoftFunctions.Message(ValraBex.Helper.Messkeys.ActionError, 112, ex.Message, 0, MsgBoxStyle.Critical, 0)
         End If

@@ -41,19 +41,39 @@ Public Class FileJobsHost
         Boxes = New BoxCloser(answer)
     End Sub
 
-    ''' <summary>Waits, pumping messages, until an event whose text contains what turns up.</summary>
-    Public Function WaitFor(what As String, Optional seconds As Integer = 20) As String
+    ''' <summary>Waits, pumping messages, until count events whose text contains what have turned up; gives the first.</summary>
+    Public Function WaitFor(what As String, Optional seconds As Integer = 20, Optional count As Integer = 1) As String
         Dim until = Now.AddSeconds(seconds)
         Do
             SyncLock Events
-                Dim hit = Events.FirstOrDefault(Function(s) s.Contains(what))
-                If hit IsNot Nothing Then Return hit
+                Dim hits = Events.Where(Function(s) s.Contains(what)).ToList()
+                If hits.Count >= count Then Return hits(0)
             End SyncLock
             Application.DoEvents()
             Threading.Thread.Sleep(20)
         Loop While Now < until
         Return Nothing
     End Function
+
+    <Runtime.InteropServices.DllImport("libc")>
+    Private Shared Function readlink(path As String, buf As Byte(), size As IntPtr) As IntPtr
+    End Function
+
+    ''' <summary>How many of this process's open handles are on the given file (read from /proc).</summary>
+    Public Shared Function OpenHandles(file As String) As Integer
+        Dim buf(4095) As Byte, n = 0
+        For Each fd In IO.Directory.GetFileSystemEntries("/proc/self/fd")
+            Dim len = readlink(fd, buf, New IntPtr(buf.Length)).ToInt32()
+            If len > 0 AndAlso System.Text.Encoding.UTF8.GetString(buf, 0, len).StartsWith(file) Then n += 1
+        Next
+        Return n
+    End Function
+
+    ''' <summary>Throws while this process still holds the file open (Mono keeps sharing between its own streams).</summary>
+    Public Shared Sub AssertNotOpen(file As String)
+        Using New IO.FileStream(file, IO.FileMode.Open, IO.FileAccess.ReadWrite, IO.FileShare.None)
+        End Using
+    End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
         RemoveHandler ValraBex.Helper.Connection, OnConnection

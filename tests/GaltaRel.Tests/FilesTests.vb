@@ -107,6 +107,43 @@ Public Class FilesTests
     End Sub
 
     <Fact>
+    Public Sub BinaryReadWrite_WriteErrorFailsAndLeavesTheSourceClosed()
+        Using h As New FileJobsHost
+            ' /dev/full refuses every write as a full disk does: a large block fails in the loop, a
+            ' small one when the target is flushed.
+            For Each size In {5000, 1000}
+                Dim src = h.MakeFile("src" & size & ".bin", size)
+                Assert.False(Files.Action.BinaryReadWrite(src, "/dev/full", False, False, False))
+                FileJobsHost.AssertNotOpen(src)
+                Assert.Equal(0, FileJobsHost.OpenHandles("/dev/full"))
+            Next
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub AsyncCopies_ANewJobTakesAnIdleSlotAndEveryJobReportsItsEnd()
+        Using h As New FileJobsHost
+            ' Each source is a FIFO, so its copy job runs until the test opens the FIFO for writing.
+            Dim fifo = Function(n As String)
+                           Dim p = IO.Path.Combine(h.Folder, n)
+                           Process.Start("mkfifo", "'" & p & "'").WaitForExit()
+                           Return p
+                       End Function
+            Dim copy = Sub(p As String) Assert.True(Files.Action.PribenixShellCopyMove(p, IO.Path.Combine(h.Folder, "dest"), Files.Action.pribenixCopyMethod.sCopy, False, False, True))
+            Dim release = Sub(p As String) Assert.True(Threading.Tasks.Task.Run(Sub() Call New IO.FileStream(p, IO.FileMode.Open, IO.FileAccess.Write).Dispose()).Wait(10000))
+            Dim f1 = fifo("f1"), f2 = fifo("f2"), f3 = fifo("f3"), f4 = fifo("f4")
+            copy(f1) : copy(f2)
+            release(f1) : Assert.NotNull(h.WaitFor("FileCopy", count:=1))
+            ' f2's job still runs; f3's and then f4's must not take its slot.
+            copy(f3)
+            release(f3) : Assert.NotNull(h.WaitFor("FileCopy", count:=2))
+            copy(f4)
+            release(f2) : Assert.NotNull(h.WaitFor("FileCopy", count:=3))
+            release(f4) : Assert.NotNull(h.WaitFor("FileCopy", count:=4))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub CheckActionStatusAndIsPermission_RefuseWithoutAclsAndLogTheItem()
         Using h As New FileJobsHost
             Dim f = h.MakeFile("f.txt"), ro = h.MakeFile("ro.txt")
@@ -227,6 +264,25 @@ Public Class FilesTests
             For Each p In written : GaltaRel.Helper.JustFilesTable.Rows.Add(p) : Next
             Call New Files.Action().JoinFiles("joined.bin", h.Folder)
             Assert.Equal(IO.File.ReadAllBytes(src), IO.File.ReadAllBytes(IO.Path.Combine(h.Folder, "joined.bin")))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub JoinFiles_FullDiskIsReportedAndLeavesEveryFileClosed()
+        Using h As New FileJobsHost
+            ' /dev/full refuses every write as a full disk does: a large part fails in the loop, a
+            ' small one when the target is flushed at the end.
+            Dim failures = 0
+            For Each size In {5000, 1000}
+                Dim part = h.MakeFile("part" & size & ".001", size)
+                GaltaRel.Helper.JustFilesTable.Clear()
+                GaltaRel.Helper.JustFilesTable.Rows.Add(part)
+                Call New Files.Action().JoinFiles("full", "/dev")
+                failures += 1
+                Assert.NotNull(h.WaitFor("Warning|39|", 0, failures))
+                FileJobsHost.AssertNotOpen(part)
+                Assert.Equal(0, FileJobsHost.OpenHandles("/dev/full"))
+            Next
         End Using
     End Sub
 
