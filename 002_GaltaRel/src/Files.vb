@@ -1036,7 +1036,8 @@ ErrHandler:
           PartStream.Dispose()
           Helper.RaiseMyEvent(ValraBex.Helper.Messkeys.ActionError, ValraBex.Helper.ConnectionTypes.Progress, Mathematic.PercentOf(Counter, PartsCount), 0, 0, "", "", "", "", 0, 0)
           Helper.RaiseMyEvent(ValraBex.Helper.Messkeys.FileTools, ValraBex.Helper.ConnectionTypes.Action, PartStream.Name, "", "", "", "", "", "UpdateFileInfo", 0, 0)
-          If EndReached Then
+          ' An abort stops before the next part; the parts written so far stay.
+          If EndReached Or Helper.ScanResponse = Helper.ScanFilesResponse.Aborted Then
             Exit For
           End If
           ' On removable targets the user is asked between parts. Cancel ends the split after
@@ -1426,7 +1427,7 @@ ErrHandler:
                 Writer.Write(Buffer, 0, BytesRead)
                 SoftFunctions.EventDo()
                 Helper.RaiseMyEvent(ValraBex.Helper.Messkeys.ActionError, ValraBex.Helper.ConnectionTypes.Progress, Percent, ShredStream.Length, 0, "", "", "", "", 0, 0)
-                If Helper.ScanResponse = Helper.ScanFilesResponse.Aborted Then Exit For
+                If Helper.ScanResponse = Helper.ScanFilesResponse.Aborted Then Exit Do
                 ' Progress spans both passes. For a 10 MB file, the halfway point of pass 2
                 ' gives (5 + 10) / 20 = 75 %.
                 Percent = CInt(Mathematic.PercentOfCurr(CDec(ShredStream.Position + ShredStream.Length * (Pass - 1)), CDec(ShredStream.Length * 2)))
@@ -1444,13 +1445,14 @@ ErrHandler:
                 SoftFunctions.EventDo()
                 Percent = CInt(Mathematic.PercentOfCurr(CDec(ShredStream.Position + ShredStream.Length * (Pass - 1)), CDec(ShredStream.Length * 2)))
                 Helper.RaiseMyEvent(ValraBex.Helper.Messkeys.ActionError, ValraBex.Helper.ConnectionTypes.Progress, Percent, ShredStream.Length, 0, "", "", "", "", 0, 0)
-                If Helper.ScanResponse = Helper.ScanFilesResponse.Aborted Then Exit For
+                If Helper.ScanResponse = Helper.ScanFilesResponse.Aborted Then Exit Do
               Loop
           End Select
           Writer.Flush()
           Writer.Close()
           ShredStream.Close()
           ShredStream.Dispose()
+          If Helper.ScanResponse = Helper.ScanFilesResponse.Aborted Then Exit For
         Next
 
         ' Deletion is permanent and happens after both passes. A file that does not exist skips
@@ -1870,8 +1872,8 @@ SkipIfFolder:
         ' Invoke the FileStream class to open file1 and file2.
         If SourceFiles <> TargetFile Then
           If File.Exists(SourceFiles) AndAlso File.Exists(TargetFile) Then
-            myFileStream1 = New FileStream(SourceFiles, FileMode.Open)
-            myFileStream2 = New FileStream(TargetFile, FileMode.Open)
+            myFileStream1 = New FileStream(SourceFiles, FileMode.Open, FileAccess.Read, FileShare.ReadWrite)
+            myFileStream2 = New FileStream(TargetFile, FileMode.Open, FileAccess.Read, FileShare.ReadWrite)
 
             ' If the files are different lengths then the contents are
             ' also different, and there is no need for a byte comparison.
@@ -1922,6 +1924,8 @@ SkipIfFolder:
         End If
 
       Catch ex As Exception
+        If myFileStream1 IsNot Nothing Then myFileStream1.Close()
+        If myFileStream2 IsNot Nothing Then myFileStream2.Close()
         Declarations.Tempstring = ex.Message
         Return False
       End Try

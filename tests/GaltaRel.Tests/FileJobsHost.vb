@@ -9,6 +9,8 @@ Public Class FileJobsHost
     Public ReadOnly Folder As String = IO.Path.Combine(IO.Path.GetTempPath(), "gr-files-" & Guid.NewGuid().ToString("N"))
     Public ReadOnly Events As New List(Of String)
     Public InputAnswer As String
+    ''' <summary>When a raised event's text contains this, the host answers with an abort (ScanResponse).</summary>
+    Public AbortOn As String
     Private ReadOnly OnConnection As ValraBex.Helper.ConnectionEventHandler = AddressOf Connection
     Public Boxes As BoxCloser
 
@@ -26,8 +28,10 @@ Public Class FileJobsHost
             SoftFunctions.InputDialogSet.Accepted = InputAnswer IsNot Nothing
             SoftFunctions.InputDialogSet.UserAnswer = InputAnswer
         End If
+        Dim text = ID.ToString & "|" & CStr(D1) & "|" & Plain & "|" & CStr(AddData)
+        If AbortOn IsNot Nothing AndAlso text.Contains(AbortOn) Then GaltaRel.Helper.ScanResponse = GaltaRel.Helper.ScanFilesResponse.Aborted
         SyncLock Events
-            Events.Add(ID.ToString & "|" & CStr(D1) & "|" & Plain & "|" & CStr(AddData))
+            Events.Add(text)
         End SyncLock
     End Sub
 

@@ -302,6 +302,40 @@ Public Class FilesTests
     End Sub
 
     <Fact>
+    Public Sub UserAbort_EndsTheSplitAfterThePartAndTheShredClosesItsFile()
+        Using h As New FileJobsHost
+            Dim src = h.MakeFile("data.bin", 5000), parts = IO.Path.Combine(h.Folder, "parts")
+            IO.Directory.CreateDirectory(parts)
+            h.AbortOn = "Files|36|"
+            Call New Files.Action().SplitFile(src, 2048, parts)
+            Assert.Equal({2048L}, IO.Directory.GetFiles(parts).Select(Function(p) New IO.FileInfo(p).Length).ToArray())
+
+            GaltaRel.Helper.ScanResponse = GaltaRel.Helper.ScanFilesResponse.Accepted
+            h.AbortOn = "Progres|"
+            Dim s = h.MakeFile("s.dat", 3000)
+            Call New Files.Action().Shred(s, False, False)
+            Assert.Equal(0, FileJobsHost.OpenHandles(s))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub CompareFilesContents_ReadsReadOnlyAndOpenFiles_AndLeavesNoneOpen()
+        Using h As New FileJobsHost
+            Dim f = h.MakeFile("a.txt", 1536), same = IO.Path.Combine(h.Folder, "same.txt")
+            IO.File.Copy(f, same)
+            IO.File.SetAttributes(same, IO.FileAttributes.ReadOnly)
+            Assert.True(Files.Info.CompareFilesContents(f, same, True))
+            Using held As New IO.FileStream(f, IO.FileMode.Open, IO.FileAccess.Read, IO.FileShare.Read)
+                Assert.True(Files.Info.CompareFilesContents(f, same, True))
+            End Using
+            Using locked As New IO.FileStream(same, IO.FileMode.Open, IO.FileAccess.Read, IO.FileShare.None)
+                Assert.False(Files.Info.CompareFilesContents(f, same, True))
+            End Using
+            FileJobsHost.AssertNotOpen(f)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub G7_FileInformationAndChecks()
         Using h As New FileJobsHost
             Dim f = h.MakeFile("doc.txt", 1536), same = IO.Path.Combine(h.Folder, "same.txt")
