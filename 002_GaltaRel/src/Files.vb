@@ -747,7 +747,7 @@ ErrHandler:
 
         If Hotkey > "" Then oldpath.Hotkey = Hotkey Else oldpath.Hotkey = Info.FII.Hotkey
         If WorkingDirectory > "" Then oldpath.WorkingDirectory = WorkingDirectory Else oldpath.WorkingDirectory = Info.FII.WorkingDirectory
-        If WorkingDirectory = "" Then oldpath.WorkingDirectory = Path.GetDirectoryName(oldpath.TargetPath) 'DESTDIRECT
+        If oldpath.WorkingDirectory = "" Then oldpath.WorkingDirectory = Path.GetDirectoryName(oldpath.TargetPath) 'DESTDIRECT
 
         oldpath.Save()
         Return True
@@ -1260,6 +1260,8 @@ ErrHandler:
               DestInfo.Delete()
             Else
               Proceed = False
+              ' Without the table the refusal is told by returning False, as below.
+              If Not FeedToActionTable Then Failed = True
             End If
           End If
         End If

@@ -93,6 +93,8 @@ Public Class FilesTests
             Dim src = h.MakeFile("src.bin", 300), target = h.MakeFile("target.bin", 10)
             IO.File.SetAttributes(target, IO.FileAttributes.ReadOnly)
             Dim rows = Files.Action.ActionLogTable.Rows.Count
+            Assert.False(Files.Action.BinaryReadWrite(src, target, False, False, False))
+            Assert.Equal(rows, Files.Action.ActionLogTable.Rows.Count)
             Assert.True(Files.Action.BinaryReadWrite(src, target, False, False, True))
             Assert.Equal(10, New IO.FileInfo(target).Length)
             Assert.Equal(rows + 1, Files.Action.ActionLogTable.Rows.Count)
@@ -242,11 +244,14 @@ Public Class FilesTests
     Public Sub EditShortCut_WithoutANewTargetKeepsTheLinksOwn()
         Using h As New FileJobsHost
             Dim target = h.MakeFile("tool.exe"), link = IO.Path.Combine(h.Folder, "tool.lnk")
+            Dim work = IO.Path.Combine(h.Folder, "work")
             Assert.True(New Files.Action().CreateShortCut("My tool", target, link, "", "", ""))
+            Call New Files.Info().GetLinkInfo(link)
+            Assert.True(New Files.Action().EditShortCut(link, WorkingDirectory:=work))
             Call New Files.Info().GetLinkInfo(link)
             Assert.True(New Files.Action().EditShortCut(link, "Edited"))
             Assert.Equal(target, Files.Info.IfLink(link, True))
-            Assert.Equal("Edited", Files.Info.FII.Description)
+            Assert.Equal({"Edited", work}, {Files.Info.FII.Description, Files.Info.FII.WorkingDirectory})
         End Using
     End Sub
 
