@@ -82,8 +82,8 @@ Public Class Files
       If KillHiddenEtc Then 'remove hidden filesystem attributes so file is deletable
         Dim fa As FileAttributes = My.Computer.FileSystem.GetFileInfo(FileSpec).Attributes
 
-        If fa = FileAttributes.Hidden Or fa = FileAttributes.ReadOnly Or
-          fa = FileAttributes.Encrypted Or fa = FileAttributes.System Then
+        If (fa And (FileAttributes.Hidden Or FileAttributes.ReadOnly Or
+          FileAttributes.Encrypted Or FileAttributes.System)) <> 0 Then
           My.Computer.FileSystem.GetFileInfo(FileSpec).Attributes = FileAttributes.Archive
         End If
 
