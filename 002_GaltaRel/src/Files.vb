@@ -82,8 +82,8 @@ Public Class Files
       If KillHiddenEtc Then 'remove hidden filesystem attributes so file is deletable
         Dim fa As FileAttributes = My.Computer.FileSystem.GetFileInfo(FileSpec).Attributes
 
-        If fa = FileAttributes.Hidden Or fa = FileAttributes.ReadOnly Or
-          fa = FileAttributes.Encrypted Or fa = FileAttributes.System Then
+        If (fa And (FileAttributes.Hidden Or FileAttributes.ReadOnly Or
+          FileAttributes.Encrypted Or FileAttributes.System)) <> 0 Then
           My.Computer.FileSystem.GetFileInfo(FileSpec).Attributes = FileAttributes.Archive
         End If
 
@@ -148,17 +148,17 @@ Public Class Files
             bWorkerDelete(0) = New System.ComponentModel.BackgroundWorker
           Else
             For T = 0 To UBound(bWorkerDelete)
-              If bWorkerDelete(T).IsBusy Then ieCount += 1
+              If bWorkerDelete(T).IsBusy Then ieCount += 1 Else Exit For
             Next
-            ' The new slot index is the number of workers still busy. With three workers of
-            ' which two are busy, the new worker goes into slot 2. The same index selects the
-            ' SHFILEOPSTRUCT the worker reads, which is why FileOperationDelete is resized to
-            ' the same bound right after.
-            ReDim Preserve bWorkerDelete(ieCount)
+            ' The new slot is the first idle one, or a new one past the end when every worker is
+            ' busy; a busy worker keeps its slot. The same index selects the SHFILEOPSTRUCT the
+            ' worker reads, which is why FileOperationDelete is sized to the same bound right
+            ' after.
+            If ieCount > UBound(bWorkerDelete) Then ReDim Preserve bWorkerDelete(ieCount)
             bWorkerDelete(ieCount) = New System.ComponentModel.BackgroundWorker
           End If
 
-          ReDim Preserve FileOperationDelete(ieCount)
+          ReDim Preserve FileOperationDelete(UBound(bWorkerDelete))
 
         Else
           ieCount = 0
@@ -315,16 +315,16 @@ Public Class Files
             bWorker(0) = New System.ComponentModel.BackgroundWorker
           Else
             For T = 0 To UBound(bWorker)
-              If bWorker(T).IsBusy Then ieCount += 1
+              If bWorker(T).IsBusy Then ieCount += 1 Else Exit For
             Next
-            ' The new slot index is the number of workers still busy. With three workers of
-            ' which two are busy, the new worker goes into slot 2. FileOperationCopy is resized
-            ' to the same bound below so that the worker and its struct share an index.
-            ReDim Preserve bWorker(ieCount)
+            ' The new slot is the first idle one, or a new one past the end when every worker is
+            ' busy; a busy worker keeps its slot. FileOperationCopy is sized to the same bound
+            ' below so that the worker and its struct share an index.
+            If ieCount > UBound(bWorker) Then ReDim Preserve bWorker(ieCount)
             bWorker(ieCount) = New System.ComponentModel.BackgroundWorker
           End If
 
-          ReDim Preserve FileOperationCopy(ieCount)
+          ReDim Preserve FileOperationCopy(UBound(bWorker))
 
         Else
           ieCount = 0
@@ -747,7 +747,7 @@ ErrHandler:
 
         If Hotkey > "" Then oldpath.Hotkey = Hotkey Else oldpath.Hotkey = Info.FII.Hotkey
         If WorkingDirectory > "" Then oldpath.WorkingDirectory = WorkingDirectory Else oldpath.WorkingDirectory = Info.FII.WorkingDirectory
-        If WorkingDirectory = "" Then oldpath.WorkingDirectory = Path.GetDirectoryName(oldpath.TargetPath) 'DESTDIRECT
+        If oldpath.WorkingDirectory = "" Then oldpath.WorkingDirectory = Path.GetDirectoryName(oldpath.TargetPath) 'DESTDIRECT
 
         oldpath.Save()
         Return True
@@ -913,8 +913,16 @@ ErrHandler:
             Exit For
           End If
         Next
+        TargetStream.Flush()
       Catch ex As Exception
         Failed = True
+        ' Close flushes what the target still buffers; when that cannot be written it throws
+        ' again, after the handle is closed.
+        Try
+          If SourceStream IsNot Nothing Then SourceStream.Close()
+          TargetStream.Close()
+        Catch
+        End Try
         Helper.RaiseMyEvent(ValraBex.Helper.Messkeys.FileTools, ValraBex.Helper.ConnectionTypes.Warning, 39, ex.Message, 0, "", "", "", "", 0, 0)
       Finally
         If Not Failed Then
@@ -923,7 +931,6 @@ ErrHandler:
         End If
       End Try
 
-      TargetStream.Flush()
       TargetStream.Close()
       TargetStream.Dispose()
     End Sub
@@ -1029,7 +1036,8 @@ ErrHandler:
           PartStream.Dispose()
           Helper.RaiseMyEvent(ValraBex.Helper.Messkeys.ActionError, ValraBex.Helper.ConnectionTypes.Progress, Mathematic.PercentOf(Counter, PartsCount), 0, 0, "", "", "", "", 0, 0)
           Helper.RaiseMyEvent(ValraBex.Helper.Messkeys.FileTools, ValraBex.Helper.ConnectionTypes.Action, PartStream.Name, "", "", "", "", "", "UpdateFileInfo", 0, 0)
-          If EndReached Then
+          ' An abort stops before the next part; the parts written so far stay.
+          If EndReached Or Helper.ScanResponse = Helper.ScanFilesResponse.Aborted Then
             Exit For
           End If
           ' On removable targets the user is asked between parts. Cancel ends the split after
@@ -1041,6 +1049,12 @@ ErrHandler:
         Next
       Catch ex As Exception
         Failed = True
+        ' Close flushes what the part still buffers; when that cannot be written it throws again,
+        ' after the handle is closed.
+        Try
+          If PartStream IsNot Nothing Then PartStream.Close()
+        Catch
+        End Try
         Helper.RaiseMyEvent(ValraBex.Helper.Messkeys.ActionError, ValraBex.Helper.ConnectionTypes.Warning, 39, ex.Message, 0, "", "", "", "", 0, 0)
       Finally
         If Not Failed Then
@@ -1246,6 +1260,8 @@ ErrHandler:
               DestInfo.Delete()
             Else
               Proceed = False
+              ' Without the table the refusal is told by returning False, as below.
+              If Not FeedToActionTable Then Failed = True
             End If
           End If
         End If
@@ -1315,6 +1331,13 @@ ErrHandler:
           End If
         End If
       Catch ex As Exception
+        ' Close flushes what the target still buffers; when that cannot be written it throws
+        ' again, after the handle is closed.
+        Try
+          If SourceStream IsNot Nothing Then SourceStream.Close()
+          If TargetStream IsNot Nothing Then TargetStream.Close()
+        Catch
+        End Try
         If ErrorMessages Then
           SoftFunctions.Message(ValraBex.Helper.Messkeys.ActionError, 112, ex.Message, 0, MsgBoxStyle.Critical, 0)
         End If
@@ -1406,7 +1429,7 @@ ErrHandler:
                 Writer.Write(Buffer, 0, BytesRead)
                 SoftFunctions.EventDo()
                 Helper.RaiseMyEvent(ValraBex.Helper.Messkeys.ActionError, ValraBex.Helper.ConnectionTypes.Progress, Percent, ShredStream.Length, 0, "", "", "", "", 0, 0)
-                If Helper.ScanResponse = Helper.ScanFilesResponse.Aborted Then Exit For
+                If Helper.ScanResponse = Helper.ScanFilesResponse.Aborted Then Exit Do
                 ' Progress spans both passes. For a 10 MB file, the halfway point of pass 2
                 ' gives (5 + 10) / 20 = 75 %.
                 Percent = CInt(Mathematic.PercentOfCurr(CDec(ShredStream.Position + ShredStream.Length * (Pass - 1)), CDec(ShredStream.Length * 2)))
@@ -1424,13 +1447,14 @@ ErrHandler:
                 SoftFunctions.EventDo()
                 Percent = CInt(Mathematic.PercentOfCurr(CDec(ShredStream.Position + ShredStream.Length * (Pass - 1)), CDec(ShredStream.Length * 2)))
                 Helper.RaiseMyEvent(ValraBex.Helper.Messkeys.ActionError, ValraBex.Helper.ConnectionTypes.Progress, Percent, ShredStream.Length, 0, "", "", "", "", 0, 0)
-                If Helper.ScanResponse = Helper.ScanFilesResponse.Aborted Then Exit For
+                If Helper.ScanResponse = Helper.ScanFilesResponse.Aborted Then Exit Do
               Loop
           End Select
           Writer.Flush()
           Writer.Close()
           ShredStream.Close()
           ShredStream.Dispose()
+          If Helper.ScanResponse = Helper.ScanFilesResponse.Aborted Then Exit For
         Next
 
         ' Deletion is permanent and happens after both passes. A file that does not exist skips
@@ -1850,8 +1874,8 @@ SkipIfFolder:
         ' Invoke the FileStream class to open file1 and file2.
         If SourceFiles <> TargetFile Then
           If File.Exists(SourceFiles) AndAlso File.Exists(TargetFile) Then
-            myFileStream1 = New FileStream(SourceFiles, FileMode.Open)
-            myFileStream2 = New FileStream(TargetFile, FileMode.Open)
+            myFileStream1 = New FileStream(SourceFiles, FileMode.Open, FileAccess.Read, FileShare.ReadWrite)
+            myFileStream2 = New FileStream(TargetFile, FileMode.Open, FileAccess.Read, FileShare.ReadWrite)
 
             ' If the files are different lengths then the contents are
             ' also different, and there is no need for a byte comparison.
@@ -1902,6 +1926,8 @@ SkipIfFolder:
         End If
 
       Catch ex As Exception
+        If myFileStream1 IsNot Nothing Then myFileStream1.Close()
+        If myFileStream2 IsNot Nothing Then myFileStream2.Close()
         Declarations.Tempstring = ex.Message
         Return False
       End Try

@@ -93,6 +93,8 @@ Public Class FilesTests
             Dim src = h.MakeFile("src.bin", 300), target = h.MakeFile("target.bin", 10)
             IO.File.SetAttributes(target, IO.FileAttributes.ReadOnly)
             Dim rows = Files.Action.ActionLogTable.Rows.Count
+            Assert.False(Files.Action.BinaryReadWrite(src, target, False, False, False))
+            Assert.Equal(rows, Files.Action.ActionLogTable.Rows.Count)
             Assert.True(Files.Action.BinaryReadWrite(src, target, False, False, True))
             Assert.Equal(10, New IO.FileInfo(target).Length)
             Assert.Equal(rows + 1, Files.Action.ActionLogTable.Rows.Count)
@@ -103,6 +105,43 @@ Public Class FilesTests
             Assert.True(Files.Action.BinaryReadWrite(src, target, False, True, True))
             Assert.Equal(IO.File.ReadAllBytes(src), IO.File.ReadAllBytes(target))
             Assert.True(New IO.FileInfo(target).IsReadOnly)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub BinaryReadWrite_WriteErrorFailsAndLeavesTheSourceClosed()
+        Using h As New FileJobsHost
+            ' /dev/full refuses every write as a full disk does: a large block fails in the loop, a
+            ' small one when the target is flushed.
+            For Each size In {5000, 1000}
+                Dim src = h.MakeFile("src" & size & ".bin", size)
+                Assert.False(Files.Action.BinaryReadWrite(src, "/dev/full", False, False, False))
+                FileJobsHost.AssertNotOpen(src)
+                Assert.Equal(0, FileJobsHost.OpenHandles("/dev/full"))
+            Next
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub AsyncCopies_ANewJobTakesAnIdleSlotAndEveryJobReportsItsEnd()
+        Using h As New FileJobsHost
+            ' Each source is a FIFO, so its copy job runs until the test opens the FIFO for writing.
+            Dim fifo = Function(n As String)
+                           Dim p = IO.Path.Combine(h.Folder, n)
+                           Process.Start("mkfifo", "'" & p & "'").WaitForExit()
+                           Return p
+                       End Function
+            Dim copy = Sub(p As String) Assert.True(Files.Action.PribenixShellCopyMove(p, IO.Path.Combine(h.Folder, "dest"), Files.Action.pribenixCopyMethod.sCopy, False, False, True))
+            Dim release = Sub(p As String) Assert.True(Threading.Tasks.Task.Run(Sub() Call New IO.FileStream(p, IO.FileMode.Open, IO.FileAccess.Write).Dispose()).Wait(10000))
+            Dim f1 = fifo("f1"), f2 = fifo("f2"), f3 = fifo("f3"), f4 = fifo("f4")
+            copy(f1) : copy(f2)
+            release(f1) : Assert.NotNull(h.WaitFor("FileCopy", count:=1))
+            ' f2's job still runs; f3's and then f4's must not take its slot.
+            copy(f3)
+            release(f3) : Assert.NotNull(h.WaitFor("FileCopy", count:=2))
+            copy(f4)
+            release(f2) : Assert.NotNull(h.WaitFor("FileCopy", count:=3))
+            release(f4) : Assert.NotNull(h.WaitFor("FileCopy", count:=4))
         End Using
     End Sub
 
@@ -205,11 +244,14 @@ Public Class FilesTests
     Public Sub EditShortCut_WithoutANewTargetKeepsTheLinksOwn()
         Using h As New FileJobsHost
             Dim target = h.MakeFile("tool.exe"), link = IO.Path.Combine(h.Folder, "tool.lnk")
+            Dim work = IO.Path.Combine(h.Folder, "work")
             Assert.True(New Files.Action().CreateShortCut("My tool", target, link, "", "", ""))
+            Call New Files.Info().GetLinkInfo(link)
+            Assert.True(New Files.Action().EditShortCut(link, WorkingDirectory:=work))
             Call New Files.Info().GetLinkInfo(link)
             Assert.True(New Files.Action().EditShortCut(link, "Edited"))
             Assert.Equal(target, Files.Info.IfLink(link, True))
-            Assert.Equal("Edited", Files.Info.FII.Description)
+            Assert.Equal({"Edited", work}, {Files.Info.FII.Description, Files.Info.FII.WorkingDirectory})
         End Using
     End Sub
 
@@ -231,6 +273,25 @@ Public Class FilesTests
     End Sub
 
     <Fact>
+    Public Sub JoinFiles_FullDiskIsReportedAndLeavesEveryFileClosed()
+        Using h As New FileJobsHost
+            ' /dev/full refuses every write as a full disk does: a large part fails in the loop, a
+            ' small one when the target is flushed at the end.
+            Dim failures = 0
+            For Each size In {5000, 1000}
+                Dim part = h.MakeFile("part" & size & ".001", size)
+                GaltaRel.Helper.JustFilesTable.Clear()
+                GaltaRel.Helper.JustFilesTable.Rows.Add(part)
+                Call New Files.Action().JoinFiles("full", "/dev")
+                failures += 1
+                Assert.NotNull(h.WaitFor("Warning|39|", 0, failures))
+                FileJobsHost.AssertNotOpen(part)
+                Assert.Equal(0, FileJobsHost.OpenHandles("/dev/full"))
+            Next
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub SplitFile_PartsAboveOneMegabyteKeepTheSegmentSize_ExactMultipleWritesNoEmptyPart()
         Using h As New FileJobsHost
             Dim sizes As Func(Of String, Long, Long()) =
@@ -242,6 +303,40 @@ Public Class FilesTests
                 End Function
             Assert.Equal({1572864L, 1572864L, 524288L}, sizes(h.MakeFile("big.bin", 3670016), 1572864L))
             Assert.Equal({2048L, 2048L}, sizes(h.MakeFile("even.bin", 4096), 2048L))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub UserAbort_EndsTheSplitAfterThePartAndTheShredClosesItsFile()
+        Using h As New FileJobsHost
+            Dim src = h.MakeFile("data.bin", 5000), parts = IO.Path.Combine(h.Folder, "parts")
+            IO.Directory.CreateDirectory(parts)
+            h.AbortOn = "Files|36|"
+            Call New Files.Action().SplitFile(src, 2048, parts)
+            Assert.Equal({2048L}, IO.Directory.GetFiles(parts).Select(Function(p) New IO.FileInfo(p).Length).ToArray())
+
+            GaltaRel.Helper.ScanResponse = GaltaRel.Helper.ScanFilesResponse.Accepted
+            h.AbortOn = "Progres|"
+            Dim s = h.MakeFile("s.dat", 3000)
+            Call New Files.Action().Shred(s, False, False)
+            Assert.Equal(0, FileJobsHost.OpenHandles(s))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub CompareFilesContents_ReadsReadOnlyAndOpenFiles_AndLeavesNoneOpen()
+        Using h As New FileJobsHost
+            Dim f = h.MakeFile("a.txt", 1536), same = IO.Path.Combine(h.Folder, "same.txt")
+            IO.File.Copy(f, same)
+            IO.File.SetAttributes(same, IO.FileAttributes.ReadOnly)
+            Assert.True(Files.Info.CompareFilesContents(f, same, True))
+            Using held As New IO.FileStream(f, IO.FileMode.Open, IO.FileAccess.Read, IO.FileShare.Read)
+                Assert.True(Files.Info.CompareFilesContents(f, same, True))
+            End Using
+            Using locked As New IO.FileStream(same, IO.FileMode.Open, IO.FileAccess.Read, IO.FileShare.None)
+                Assert.False(Files.Info.CompareFilesContents(f, same, True))
+            End Using
+            FileJobsHost.AssertNotOpen(f)
         End Using
     End Sub
 
