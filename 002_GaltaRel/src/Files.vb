@@ -1965,7 +1965,7 @@ ErrorHandel:
       On Error Resume Next
       Declarations.Tempstring = Right(ifPath, 5)
       Select Case LCase(Path.GetExtension(ifPath))
-        Case ".zip", ".cab", ".rar", ".tar", ".bz", ".tib", ".gz", ".bzip", ".bzip2", ".gzip"
+        Case ".zip", ".cab", ".rar", ".tar", ".bz", ".bz2", ".tib", ".gz", ".bzip", ".bzip2", ".gzip"
           Return True
 
       End Select

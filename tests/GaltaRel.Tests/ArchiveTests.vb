@@ -118,11 +118,13 @@ Public Class ArchiveTests
             Assert.True(arc.DecompressEntireArchive(t & ".zip", x("arc")))
             Assert.True(arc.DecompressEntireArchive(t & ".tar", x("arc")))
             Assert.True(arc.DecompressEntireArchive(t & ".bz", x("arc")))
+            Assert.True(arc.DecompressEntireArchive(t & ".bz2", x("arcbz2")))
             Assert.True(arc.DecompressEntireArchive(t & ".gz", x("arc")))
             Assert.True(ArchCryptHost.SameBytes(a, IO.Path.Combine(x("arc"), "t", "a.txt")), "Archives zip a.txt")
             Assert.True(ArchCryptHost.SameBytes(b, IO.Path.Combine(x("arc"), "t", "sub", "b.bin")), "Archives zip sub/b.bin")
             Assert.True(ArchCryptHost.SameBytes(b, IO.Path.Combine(x("arc"), "sub", "b.bin")), "Archives tar sub/b.bin")
             Assert.True(ArchCryptHost.SameBytes(a, IO.Path.Combine(x("arc"), "t.bz_extracted")), "Archives bz")
+            Assert.True(ArchCryptHost.SameBytes(a, IO.Path.Combine(x("arcbz2"), "t.bz_extracted")), "Archives bz2")
             Assert.True(ArchCryptHost.SameBytes(a, IO.Path.Combine(x("arc"), "t.gz_extracted")), "Archives gz")
 
             ' Selected entries: the rows of the listing the user picked.
