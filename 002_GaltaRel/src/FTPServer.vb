@@ -478,10 +478,10 @@ LoginFailed:
     ''' then starts from its current length.
     ''' </summary>
     Public Sub DownloadFiles(ByVal remFileName As String, ByVal locFileName As String, ByVal ResumeTransfer As Boolean, ByVal CurrentFile As String)
+        Dim output As FileStream = Nothing
         Try
             Dim dataSocket As Socket
             Dim offset As Long
-            Dim output As FileStream
             Dim str As Stream
             Dim fPosition As Long
 
@@ -504,11 +504,12 @@ LoginFailed:
                 offset = output.Length
                 If (offset > 0) Then
                     ' REST is sent only for a non-empty local file. If the server does not answer
-                    ' 350, the transfer restarts from offset 0.
+                    ' 350, the transfer restarts from offset 0 into the emptied local file.
                     Me.SendCommand(("REST " & offset))
                     If (Me.retValue <> 350) Then
                         Helper.RaiseMyEvent(19, 3, 25, 0, 0, "", "", "", Reply.Substring(4), 0, 0)
                         offset = 0
+                        output.SetLength(0)
                     End If
                 End If
                 If (offset > 0) Then
@@ -517,7 +518,8 @@ LoginFailed:
             End If
             Me.SendCommand(("RETR " & remFileName))
             If ((Me.retValue <> &H96) And (Me.retValue <> &H7D)) Then
-
+                output.Close()
+                dataSocket.Close()
                 RaiseEvent Connection(ConnectionEnums.ErrorOcurredStop, 0)
                 Helper.RaiseMyEvent(19, 3, 25, 0, 0, "", "", "", Reply.Substring(4), 0, 0)
                 Return
@@ -540,7 +542,8 @@ LoginFailed:
                         End If
                     Loop
                 Catch ex As SocketException
-
+                    output.Close()
+                    dataSocket.Close()
                     RaiseEvent Connection(ConnectionEnums.ErrorOcurredStop, 0)
 
                     Helper.RaiseMyEvent(19, 3, 25, 0, 0, "", "", "", ex.Message, 0, 0)
@@ -561,6 +564,9 @@ LoginFailed:
             End If
         Catch ex As Exception
             Dim Error_Message As String = ex.Message
+            If output IsNot Nothing Then output.Close()
+            RaiseEvent Connection(ConnectionEnums.ErrorOcurredStop, 0)
+            Helper.RaiseMyEvent(19, 3, 25, 0, 0, "", "", "", Error_Message, 0, 0)
         End Try
     End Sub
     'get file size
@@ -602,10 +608,10 @@ LoginFailed:
         End If
         dataSocket = createDataSocket()
         offset = 0
+        SetBinaryMode(True)
 
         If [resume] Then
             Try
-                SetBinaryMode(True)
                 ' A -1 from GetFileSize fails the offset > 0 tests below, so the whole file is
                 ' sent.
                 offset = GetFileSize(System.IO.Path.GetFileName(fileName))
@@ -625,9 +631,11 @@ LoginFailed:
         SendCommand("STOR " & System.IO.Path.GetFileName(fileName))
         If retValue <> 125 And retValue <> 150 Then
             Helper.RaiseMyEvent(19, 3, 1, 0, 0, "", "", "", Reply.Substring(4), 0, 0)
+            dataSocket.Close()
+            Return
         End If
 
-        input = New FileStream(fileName, FileMode.Open)
+        input = New FileStream(fileName, FileMode.Open, FileAccess.Read)
         If offset > 0 Then
             ' Skips the part the server already has, so the local and remote positions match after
             ' REST.

@@ -30,13 +30,19 @@ Public Class FtpTests
         Dim local As String = Path.Combine(Path.GetTempPath(), "g24-up.bin")
         Dim data(3000) As Byte
         Call New Random(24).NextBytes(data)
+        ' A CR LF pair, which an ASCII-type transfer would store as LF alone.
+        data(1000) = 13
+        data(1001) = 10
         File.WriteAllBytes(local, data)
 
         Dim ftp As FTPServer = Connect()
         Assert.True(ftp.ServerStatuses.LoggedIN)
         ftp.ServerDir("/g24")
         Assert.Equal("old.txt", ftp.FilesList.Single().Text)
-        ftp.upload(local)
+        ' The local file may be open elsewhere for reading while it is uploaded.
+        Using File.OpenRead(local)
+            ftp.upload(local)
+        End Using
         Assert.Equal(data, File.ReadAllBytes(Path.Combine(Root, "g24", "g24-up.bin")))
         ftp.SetBinaryMode(True)
         Assert.Equal(3001L, ftp.GetFileSize("g24-up.bin"))
@@ -120,7 +126,8 @@ Public Class FtpTests
             Assert.Contains(FTPServer.ConnectionEnums.ErrorOcurredStop, Events)
             Assert.Contains(reported, Function(r) r.StartsWith("19/3/"))
 
-            NewRemoteFolder("errs")
+            File.WriteAllText(Path.Combine(NewRemoteFolder("errs"), "two.txt"), "ab")
+            Directory.CreateDirectory(Path.Combine(Root, "errs", "taken"))
             Dim ftp As FTPServer = Connect()
             ftp.ServerDir("/errs")
             reported.Clear()
@@ -133,6 +140,23 @@ Public Class FtpTests
             ftp.DownloadFiles("missing.txt", Path.Combine(Path.GetTempPath(), "missing.txt"), False, "missing.txt")
             Assert.Equal(FTPServer.ConnectionEnums.ErrorOcurredStop, Assert.Single(Events))
             Assert.Contains(reported, Function(r) r.StartsWith("19/3/"))
+            ' The refused download leaves the local file closed.
+            File.WriteAllText(Path.Combine(Path.GetTempPath(), "missing.txt"), "")
+
+            Events.Clear()
+            reported.Clear()
+            ftp.DownloadFiles("two.txt", Path.Combine(Path.GetTempPath(), "no-such-folder", "two.txt"), False, "two.txt")
+            Assert.Equal(FTPServer.ConnectionEnums.ErrorOcurredStop, Assert.Single(Events))
+            Assert.Contains(reported, Function(r) r.StartsWith("19/3/"))
+
+            ' STOR onto a remote folder's name is refused; the file is not sent and the next
+            ' command reads its own reply.
+            reported.Clear()
+            Dim taken As String = Path.Combine(Path.GetTempPath(), "taken")
+            File.WriteAllText(taken, "data")
+            ftp.upload(taken)
+            Assert.Contains(reported, Function(r) r.StartsWith("19/3/"))
+            Assert.Equal(2L, ftp.GetFileSize("two.txt"))
             ftp.close()
         Finally
             RemoveHandler ValraBex.Helper.Connection, onConnection
