@@ -84,6 +84,7 @@ Public Class FTPServer
 
             sEvents = New SocketAsyncEventArgs 'Inicjuje zmienna do przechwytywania eventów
 
+            sHandler = AddressOf FTPServer_Completed
             AddHandler sEvents.Completed, sHandler
 
         Catch ex As Exception
@@ -391,9 +392,10 @@ LoginFailed:
 
                     Stan = False
 
-                    Me.ServerSocket.ConnectAsync(sEvents)
+                    Stan = Me.ServerSocket.ConnectAsync(sEvents)
 
                     If Stan = False Then
+                        If sEvents.SocketError <> SocketError.Success Then Throw New SocketException(sEvents.SocketError)
                         RaiseEvent Connection(ConnectionEnums.Connected, 0)
                         ConnectionEstablished()
                     End If
@@ -838,6 +840,11 @@ LoginFailed:
                 RaiseEvent Connection(ConnectionEnums.Disconected, 0)
                 ServerStatuses.LoggedIN = False
             Case SocketAsyncOperation.Connect ' Nawiązywanie połączenia
+                If e.SocketError <> SocketError.Success Then
+                    RaiseEvent Connection(ConnectionEnums.ErrorOcurredStop, 0)
+                    Helper.RaiseMyEvent(19, 3, 1, 0, 0, "", "", "", e.SocketError.ToString, 0, 0)
+                    Exit Sub
+                End If
                 RaiseEvent Connection(ConnectionEnums.Connected, 0)
                 ConnectionEstablished()
             Case SocketAsyncOperation.Send ' Wysłanie

@@ -6,9 +6,14 @@ Public Class FtpTests
     Private ReadOnly Root As String = Environment.GetEnvironmentVariable("FTP_ROOT")
     Private ReadOnly Events As New List(Of FTPServer.ConnectionEnums)
 
-    Private Function Connect(Optional password As String = "secret") As FTPServer
+    Private Function Connect(Optional password As String = "secret", Optional mode As FTPServer.ConnectionModeEnums = FTPServer.ConnectionModeEnums.Synch) As FTPServer
         Dim ftp As New FTPServer
-        AddHandler ftp.Connection, Sub(ID, Dane) Events.Add(ID)
+        AddHandler ftp.Connection, Sub(ID, Dane)
+                                       SyncLock Events
+                                           Events.Add(ID)
+                                       End SyncLock
+                                   End Sub
+        ftp.ServerStatuses.ConnectionMode = mode
         ftp.RemoteHost = "127.0.0.1"
         ftp.RemotePort = CInt(Environment.GetEnvironmentVariable("FTP_PORT"))
         ftp.RemoteUser = "tester"
@@ -158,6 +163,35 @@ Public Class FtpTests
             Assert.Contains(reported, Function(r) r.StartsWith("19/3/"))
             Assert.Equal(2L, ftp.GetFileSize("two.txt"))
             ftp.close()
+        Finally
+            RemoveHandler ValraBex.Helper.Connection, onConnection
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub AsynchConnectSendsUserOnceConnectedAndDisconnects()
+        Dim reported As New List(Of String)
+        Dim onConnection As ValraBex.Helper.ConnectionEventHandler =
+            Sub(HpId, ID, D1, D2, D3, P1, P2, P3, Plain, ByRef AddData, ByRef AddData2)
+                SyncLock reported
+                    reported.Add(HpId & "/" & ID & "/" & D1)
+                End SyncLock
+            End Sub
+        AddHandler ValraBex.Helper.Connection, onConnection
+        Try
+            Dim ftp As FTPServer = Connect(mode:=FTPServer.ConnectionModeEnums.Asynch)
+            ' The send of USER completes (19/4/24) only on a connected socket.
+            Assert.True(Threading.SpinWait.SpinUntil(Function() reported.Contains("19/4/24"), 10000))
+            Assert.Equal(FTPServer.ConnectionEnums.Connected, Assert.Single(Events))
+            ftp.Disconnect()
+            Assert.True(Threading.SpinWait.SpinUntil(Function() Events.Contains(FTPServer.ConnectionEnums.Disconected), 10000))
+
+            ' Nothing listens on port 1, so the connect fails and is reported as an error.
+            Events.Clear()
+            ftp.RemotePort = 1
+            ftp.ConnectToServer()
+            Assert.True(Threading.SpinWait.SpinUntil(Function() Events.Count > 0, 10000))
+            Assert.Equal(FTPServer.ConnectionEnums.ErrorOcurredStop, Assert.Single(Events))
         Finally
             RemoveHandler ValraBex.Helper.Connection, onConnection
         End Try
