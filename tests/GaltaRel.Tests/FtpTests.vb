@@ -6,9 +6,14 @@ Public Class FtpTests
     Private ReadOnly Root As String = Environment.GetEnvironmentVariable("FTP_ROOT")
     Private ReadOnly Events As New List(Of FTPServer.ConnectionEnums)
 
-    Private Function Connect(Optional password As String = "secret") As FTPServer
+    Private Function Connect(Optional password As String = "secret", Optional mode As FTPServer.ConnectionModeEnums = FTPServer.ConnectionModeEnums.Synch) As FTPServer
         Dim ftp As New FTPServer
-        AddHandler ftp.Connection, Sub(ID, Dane) Events.Add(ID)
+        AddHandler ftp.Connection, Sub(ID, Dane)
+                                       SyncLock Events
+                                           Events.Add(ID)
+                                       End SyncLock
+                                   End Sub
+        ftp.ServerStatuses.ConnectionMode = mode
         ftp.RemoteHost = "127.0.0.1"
         ftp.RemotePort = CInt(Environment.GetEnvironmentVariable("FTP_PORT"))
         ftp.RemoteUser = "tester"
@@ -30,13 +35,19 @@ Public Class FtpTests
         Dim local As String = Path.Combine(Path.GetTempPath(), "g24-up.bin")
         Dim data(3000) As Byte
         Call New Random(24).NextBytes(data)
+        ' A CR LF pair, which an ASCII-type transfer would store as LF alone.
+        data(1000) = 13
+        data(1001) = 10
         File.WriteAllBytes(local, data)
 
         Dim ftp As FTPServer = Connect()
         Assert.True(ftp.ServerStatuses.LoggedIN)
         ftp.ServerDir("/g24")
         Assert.Equal("old.txt", ftp.FilesList.Single().Text)
-        ftp.upload(local)
+        ' The local file may be open elsewhere for reading while it is uploaded.
+        Using File.OpenRead(local)
+            ftp.upload(local)
+        End Using
         Assert.Equal(data, File.ReadAllBytes(Path.Combine(Root, "g24", "g24-up.bin")))
         ftp.SetBinaryMode(True)
         Assert.Equal(3001L, ftp.GetFileSize("g24-up.bin"))
@@ -120,7 +131,8 @@ Public Class FtpTests
             Assert.Contains(FTPServer.ConnectionEnums.ErrorOcurredStop, Events)
             Assert.Contains(reported, Function(r) r.StartsWith("19/3/"))
 
-            NewRemoteFolder("errs")
+            File.WriteAllText(Path.Combine(NewRemoteFolder("errs"), "two.txt"), "ab")
+            Directory.CreateDirectory(Path.Combine(Root, "errs", "taken"))
             Dim ftp As FTPServer = Connect()
             ftp.ServerDir("/errs")
             reported.Clear()
@@ -133,7 +145,53 @@ Public Class FtpTests
             ftp.DownloadFiles("missing.txt", Path.Combine(Path.GetTempPath(), "missing.txt"), False, "missing.txt")
             Assert.Equal(FTPServer.ConnectionEnums.ErrorOcurredStop, Assert.Single(Events))
             Assert.Contains(reported, Function(r) r.StartsWith("19/3/"))
+            ' The refused download leaves the local file closed.
+            File.WriteAllText(Path.Combine(Path.GetTempPath(), "missing.txt"), "")
+
+            Events.Clear()
+            reported.Clear()
+            ftp.DownloadFiles("two.txt", Path.Combine(Path.GetTempPath(), "no-such-folder", "two.txt"), False, "two.txt")
+            Assert.Equal(FTPServer.ConnectionEnums.ErrorOcurredStop, Assert.Single(Events))
+            Assert.Contains(reported, Function(r) r.StartsWith("19/3/"))
+
+            ' STOR onto a remote folder's name is refused; the file is not sent and the next
+            ' command reads its own reply.
+            reported.Clear()
+            Dim taken As String = Path.Combine(Path.GetTempPath(), "taken")
+            File.WriteAllText(taken, "data")
+            ftp.upload(taken)
+            Assert.Contains(reported, Function(r) r.StartsWith("19/3/"))
+            Assert.Equal(2L, ftp.GetFileSize("two.txt"))
             ftp.close()
+        Finally
+            RemoveHandler ValraBex.Helper.Connection, onConnection
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub AsynchConnectSendsUserOnceConnectedAndDisconnects()
+        Dim reported As New List(Of String)
+        Dim onConnection As ValraBex.Helper.ConnectionEventHandler =
+            Sub(HpId, ID, D1, D2, D3, P1, P2, P3, Plain, ByRef AddData, ByRef AddData2)
+                SyncLock reported
+                    reported.Add(HpId & "/" & ID & "/" & D1)
+                End SyncLock
+            End Sub
+        AddHandler ValraBex.Helper.Connection, onConnection
+        Try
+            Dim ftp As FTPServer = Connect(mode:=FTPServer.ConnectionModeEnums.Asynch)
+            ' The send of USER completes (19/4/24) only on a connected socket.
+            Assert.True(Threading.SpinWait.SpinUntil(Function() reported.Contains("19/4/24"), 10000))
+            Assert.Equal(FTPServer.ConnectionEnums.Connected, Assert.Single(Events))
+            ftp.Disconnect()
+            Assert.True(Threading.SpinWait.SpinUntil(Function() Events.Contains(FTPServer.ConnectionEnums.Disconected), 10000))
+
+            ' Nothing listens on port 1, so the connect fails and is reported as an error.
+            Events.Clear()
+            ftp.RemotePort = 1
+            ftp.ConnectToServer()
+            Assert.True(Threading.SpinWait.SpinUntil(Function() Events.Count > 0, 10000))
+            Assert.Equal(FTPServer.ConnectionEnums.ErrorOcurredStop, Assert.Single(Events))
         Finally
             RemoveHandler ValraBex.Helper.Connection, onConnection
         End Try
