@@ -96,7 +96,7 @@ Public Class SearchTests
     End Sub
 
     <Fact>
-    Public Sub AllFilesMask_TakesAFileWithoutExtensionAsAFile()
+    Public Sub Masks_TakeAFileWithoutExtensionOrInAnotherCaseAsAFile()
         Using h As New FileJobsHost
             h.MakeFile("notes")
             Run("*.*", h.Folder, False, FileSearchers.EFileFinderOutputStyle.FillFilesOnlyCollection)
@@ -104,12 +104,7 @@ Public Class SearchTests
             Run("*.*", h.Folder, False, FileSearchers.EFileFinderOutputStyle.FillFilesFoldersDividedCollection)
             Assert.Equal({"notes"}, Names(GaltaRel.Helper.cFilesCol, h.Folder))
             Assert.Empty(GaltaRel.Helper.cFoldersCol)
-        End Using
-    End Sub
-
-    <Fact>
-    Public Sub DividedCollection_TakesAFileWhoseExtensionDiffersInCaseFromTheMaskAsAFile()
-        Using h As New FileJobsHost
+            ' A mask matches a name whose extension differs in case.
             h.MakeFile("A.TXT")
             Run("*.txt", h.Folder, False, FileSearchers.EFileFinderOutputStyle.FillFilesFoldersDividedCollection)
             Assert.Equal({"A.TXT"}, Names(GaltaRel.Helper.cFilesCol, h.Folder))
