@@ -113,10 +113,9 @@ Public Class Ini
         WritePrivateProfileString(Section, Key, sData, m_sFile)
 
         'Flush
-        Dim InstantMe As String = Nothing
         ' Passing Nothing for section, key and value makes Windows flush its cached copy of the
         ' file to disk, so the value just written is stored before the call returns.
-        WritePrivateProfileString(InstantMe, InstantMe, InstantMe, m_sFile)
+        WritePrivateProfileString(Nothing, Nothing, Nothing, m_sFile)
     End Sub
 
     'Save a string value to the Section/Key in INI file
@@ -126,10 +125,9 @@ Public Class Ini
         WritePrivateProfileString(Section, Key, sText, m_sFile)
 
         'Flush
-        Dim InstantMe As String = Nothing
         ' Passing Nothing for section, key and value makes Windows flush its cached copy of the
         ' file to disk.
-        WritePrivateProfileString(InstantMe, InstantMe, InstantMe, m_sFile)
+        WritePrivateProfileString(Nothing, Nothing, Nothing, m_sFile)
     End Sub
 
     Private Sub Class_Initialization()
