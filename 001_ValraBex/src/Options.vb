@@ -17,7 +17,7 @@ Public Class Options
     Public Shared UserAudios() As String
     Public Shared UserVideos() As String
     Private Shared bBrowser_AudioTips As Boolean
-    Private Shared BytStatusSuperTips As Boolean
+    Private Shared bStatusSuperTips As Boolean
     Private Shared BolListArchivesAsFiles As Boolean
     Public Shared Alpha As GridAlphaSstyles
     Public Shared SoftFont As Font
@@ -25,7 +25,7 @@ Public Class Options
     Private Shared SlidIntreval As Int16
     Private Shared bOpenEncrypted As Boolean
     Private Shared vLyricsTypes As TimelineTypes
-    Private Shared bRenderedThumbnails As String
+    Private Shared sRenderedThumbnails As String
 
     Public Shared Property TimelineUse() As TimelineTypes
         Get
@@ -45,10 +45,10 @@ Public Class Options
     End Property
     Public Shared Property RenderedThumbnails() As String
         Get
-            Return bRenderedThumbnails
+            Return sRenderedThumbnails
         End Get
         Set(ByVal value As String)
-            bRenderedThumbnails = value
+            sRenderedThumbnails = value
         End Set
     End Property
 
@@ -65,11 +65,11 @@ Public Class Options
     Public Shared Property StatusSuperTips() As Boolean
         Get
             On Error Resume Next
-            Return BytStatusSuperTips
+            Return bStatusSuperTips
         End Get
         Set(value As Boolean)
             On Error Resume Next
-            BytStatusSuperTips = value
+            bStatusSuperTips = value
         End Set
     End Property
     Public Shared Property BrowserAudioTips() As Boolean
@@ -116,15 +116,15 @@ Public Class Options
     ''' <remarks>Pages: 0 = GridView, 1 = OtherPages, 2 = Metro</remarks>
     Public Shared Function PagesPic(ByVal Pages1 As Byte, ByVal CurrSkinName As String) As Image
         On Error Resume Next
-        Dim vUown As Boolean
+        Dim vUseOwn As Boolean
         Select Case Pages1
             Case 0
                 '#########################################
                 '### user's own background for Gridview###
                 '### Options first
                 '#########################################
-                vUown = Reg.GetValue(True, "Options\GridView", "UseGridPic", 0)
-                If vUown = True Then 'load with first
+                vUseOwn = Reg.GetValue(True, "Options\GridView", "UseGridPic", 0)
+                If vUseOwn = True Then 'load with first
                     ' Skin keys use underscores in place of spaces, so "Dark Blue" is looked up
                     ' under Backgrounds\Dark_Blue. The skin-specific picture is tried first and
                     ' the general GridView picture second.
@@ -139,8 +139,8 @@ Public Class Options
                 '#########################################
                 '### user's own background for all OtherPages
                 '#########################################
-                vUown = Reg.GetValue(True, "Options\OtherStyles", "UsePagesPic", 0)
-                If vUown = True Then 'load with first
+                vUseOwn = Reg.GetValue(True, "Options\OtherStyles", "UsePagesPic", 0)
+                If vUseOwn = True Then 'load with first
                     ' Unlike GetIMG, this path is used as stored, with no placeholder expansion
                     ' and no existence check.
                     Return Image.FromFile(Reg.GetValue(True, "Options\OtherStyles", "PagesPicPath", ""))
@@ -161,22 +161,22 @@ Public Class Options
     ''' </summary>
     Private Shared Function GetIMG(ByVal RegKey As String, ByVal RegValue As String) As Image
         On Error Resume Next
-        Dim ths As String
-        ths = Reg.GetValue(True, RegKey, RegValue, Nothing)
-        If InStr(ths, "[Software Path]", CompareMethod.Text) > 0 Then
+        Dim vPath As String
+        vPath = Reg.GetValue(True, RegKey, RegValue, Nothing)
+        If InStr(vPath, "[Software Path]", CompareMethod.Text) > 0 Then
             ' "[Software Path]\x.png" becomes Textures\x.png under Helper.SoftPath. The folder
             ' part of the stored path is dropped.
-            ths = IO.Path.Combine(Helper.SoftPath, "Textures", IO.Path.GetFileName(Replace(ths, "\", "/")))
+            vPath = IO.Path.Combine(Helper.SoftPath, "Textures", IO.Path.GetFileName(Replace(vPath, "\", "/")))
         End If
-        If InStr(ths, "[My Documents]", CompareMethod.Text) > 0 Then
-            ths = IO.Path.Combine(My.Computer.FileSystem.SpecialDirectories.MyDocuments, IO.Path.GetFileName(Replace(ths, "\", "/")))
+        If InStr(vPath, "[My Documents]", CompareMethod.Text) > 0 Then
+            vPath = IO.Path.Combine(My.Computer.FileSystem.SpecialDirectories.MyDocuments, IO.Path.GetFileName(Replace(vPath, "\", "/")))
         End If
-        If InStr(ths, "[My Pictures]", CompareMethod.Text) > 0 Then
-            ths = IO.Path.Combine(My.Computer.FileSystem.SpecialDirectories.MyPictures, IO.Path.GetFileName(Replace(ths, "\", "/")))
+        If InStr(vPath, "[My Pictures]", CompareMethod.Text) > 0 Then
+            vPath = IO.Path.Combine(My.Computer.FileSystem.SpecialDirectories.MyPictures, IO.Path.GetFileName(Replace(vPath, "\", "/")))
         End If
-        If My.Computer.FileSystem.FileExists(ths) Then
+        If My.Computer.FileSystem.FileExists(vPath) Then
             ' Image.FromFile keeps the file open until the returned Image is disposed.
-            Return Image.FromFile(ths)
+            Return Image.FromFile(vPath)
         End If
         Return Nothing
     End Function
@@ -188,7 +188,7 @@ Public Class Options
         '##now get options settings...
         '#########################################
         Dim MyS As String
-        BytStatusSuperTips = Reg.GetValue(True, "Options\Program", "ShowSuperTips", False)
+        bStatusSuperTips = Reg.GetValue(True, "Options\Program", "ShowSuperTips", False)
         bBrowser_AudioTips = Reg.GetValue(True, "Options\Media", "ShowAudioTips", False)
         'Alphas
         Alpha.Empty = Reg.GetValue(True, "Options\GridView\Alpha", "AlphaEmpty", 255)
@@ -217,18 +217,18 @@ Public Class Options
         If Reg.GetValue(True, "Options\Playback", "TimelineMini", False) Then TimelineUse = TimelineUse Or TimelineTypes.Small
         If Reg.GetValue(True, "Options\Playback", "TimelineAuto", True) Then TimelineUse = TimelineUse Or TimelineTypes.Auto
         '##Thumbnail-Types
-        bRenderedThumbnails = ""
+        sRenderedThumbnails = ""
         ' This looks for the shell thumbnail-extractor handler registered for the extension under
         ' HKEY_CLASSES_ROOT. Found extensions are joined with no separator, for example
         ' ".flv.mp4".
         If Reg.KeyExists(False, ".flv\ShellEx\{BB2E617C-0920-11d1-9A0B-00C04FC2D6C1}", Reg.ERegRoot.eRegRoot_HKeyClassesRoot) Then
-            bRenderedThumbnails &= ".flv"
+            sRenderedThumbnails &= ".flv"
         End If
         If Reg.KeyExists(False, ".mp4\ShellEx\{BB2E617C-0920-11d1-9A0B-00C04FC2D6C1}", Reg.ERegRoot.eRegRoot_HKeyClassesRoot) Then
-            bRenderedThumbnails &= ".mp4"
+            sRenderedThumbnails &= ".mp4"
         End If
         If Reg.KeyExists(False, ".mov\ShellEx\{BB2E617C-0920-11d1-9A0B-00C04FC2D6C1}", Reg.ERegRoot.eRegRoot_HKeyClassesRoot) Then
-            bRenderedThumbnails &= ".mov"
+            sRenderedThumbnails &= ".mov"
         End If
 
         'my media-types
