@@ -273,26 +273,24 @@ Public Class Options
     Public Shared Sub SaveFont(ByVal MyFont As Font, ByVal KeyPath As String, ByVal ValuePath As String)
         On Error Resume Next
         Dim vText As String
-        Dim I As Font
-        vText = "Regular" : I = MyFont
-        If I.Bold = True Then vText = "Bold"
-        If I.Italic = True Then vText = "Italic"
+        vText = "Regular"
+        If MyFont.Bold = True Then vText = "Bold"
+        If MyFont.Italic = True Then vText = "Italic"
         ' The later checks override the earlier ones. A bold italic font ends as "Bold-Italic",
         ' and the Prop value reads for example "Bold-Italic,No Strikeout,Underline,12".
-        If I.Bold = True And I.Italic = True Then vText = "Bold-Italic"
-        If I.Strikeout = True Then
+        If MyFont.Bold = True And MyFont.Italic = True Then vText = "Bold-Italic"
+        If MyFont.Strikeout = True Then
             vText &= ",Strikeout"
         Else
             vText &= ",No Strikeout"
         End If
-        If I.Underline = True Then
+        If MyFont.Underline = True Then
             vText &= ",Underline"
         Else
             vText &= ",No Underline"
         End If
-        vText &= "," & I.Size
-        Reg.SetValue(True, KeyPath, ValuePath, I.Name, RegistryValueKind.String)
-        I = Nothing
+        vText &= "," & MyFont.Size
+        Reg.SetValue(True, KeyPath, ValuePath, MyFont.Name, RegistryValueKind.String)
         Reg.SetValue(True, KeyPath, ValuePath & "Prop", vText, RegistryValueKind.String)
     End Sub
     ''' <summary>
