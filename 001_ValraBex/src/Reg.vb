@@ -184,7 +184,7 @@ Public Class Reg
     End Sub
 
     Public Shared Function DeleteValue(ByRef UsePreset As Boolean, ByVal KeyName As String, ByVal ValueName As String, ByVal ThrowError As Boolean) As Boolean
-        Dim RetVal As Boolean = False
+        Dim Failed As Boolean = False
         Dim ActKey As String = ""
         Try
             If UsePreset Then
@@ -216,11 +216,11 @@ Public Class Reg
             ' ThrowError only chooses whether a message box is shown; the exception is never
             ' rethrown.
             If ThrowError Then SoftFunctions.Message(Helper.Messkeys.FileManager, 146, ex.Message, ActKey & "\" & ValueName, MsgBoxStyle.Critical, Helper.SoftName)
-            ' RetVal marks failure, so the function returns True on success and False after any
+            ' Failed is set only here, so the function returns True on success and False after any
             ' exception.
-            RetVal = True
+            Failed = True
         End Try
-        Return Not RetVal
+        Return Not Failed
     End Function
 
     '---------------------------GetAllSubKeys()---------------------------
