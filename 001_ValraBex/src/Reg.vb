@@ -316,7 +316,7 @@ Public Class Reg
                 If ValueLen = 0 Then ValueLen = 1
                 ' The zero arguments go as null pointers, so only the name is fetched, not its
                 ' type or data.
-                lRetVal = RegEnumValue(hKey, i, ValueName, ValueLen, ERROR_SUCCESS, ValueDataType, ERROR_SUCCESS, ERROR_SUCCESS)
+                lRetVal = RegEnumValue(hKey, i, ValueName, ValueLen, 0, ValueDataType, 0, 0)
                 'if an error - abort
                 If lRetVal = ERROR_SUCCESS Then
                     ' On return ValueLen holds the name length without the null.
