@@ -232,7 +232,7 @@ Public Class SoftFunctions
     Public Shared Function RecheckAssociations() As Boolean
         On Error Resume Next
         Dim ass As String
-        Dim BackupKey As Byte
+        Dim Confirmed As Byte
         Dim I As Integer
         Dim Supported() As String
 
@@ -243,7 +243,7 @@ Public Class SoftFunctions
         If Supported.Length = 0 Then
             Exit Function
         End If
-        BackupKey = 0
+        Confirmed = 0
         Reg.RootKey = Reg.ERegRoot.eRegRoot_HKeyClassesRoot
         For I = 0 To Supported.Length - 1
             If Supported(I) > "" Then
@@ -251,13 +251,13 @@ Public Class SoftFunctions
                 ass = CStr(Reg.GetValueOtherKeys(Supported(I), "", Nothing))
                 If InStr(ass, My.Application.Info.AssemblyName, CompareMethod.Text) = 0 Then
                     RecheckAssociations = False
-                    If BackupKey = 0 Then
+                    If Confirmed = 0 Then
                         If Message(Helper.Messkeys.General, 82, 83, 0, MsgBoxStyle.YesNo Or MsgBoxStyle.Critical Or MsgBoxStyle.Question, 0) = MsgBoxResult.No Then
                             Exit For
                         End If
-                        BackupKey = 1
+                        Confirmed = 1
                     End If
-                    If BackupKey = 1 Then
+                    If Confirmed = 1 Then
                         SetAssociateFileType(Supported(I), "")
                     End If
                 End If
