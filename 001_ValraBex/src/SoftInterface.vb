@@ -98,8 +98,8 @@ Public Class SoftInterface
             ' Processor ignores GetParentScreen when saving and when restoring.
             Case "Processor"
                 WindowPositions(GenForma, False, AllPositions)
-                Dim MonitorName As Screen = Screen.FromHandle(GenForma.Handle)
-                Reg.SetValue(True, "Windows\Processor", "Monitor", MonitorName.DeviceName)
+                Dim Monitor As Screen = Screen.FromHandle(GenForma.Handle)
+                Reg.SetValue(True, "Windows\Processor", "Monitor", Monitor.DeviceName)
             Case "GenOptions", "GenOptionsPlayers", "ArchiverOptions", _
                 "CopyMoveTo", "FloatBrowser", "DictionariesManager", _
                 "DailySchedulerWizard", "WeeklySchedulerWizard", _
@@ -180,7 +180,7 @@ Public Class SoftInterface
 
     End Property
 
-    Private Shared Function ReadWindowLocation(ByRef GlbFormReadKeyName As String, ByVal Boundsy As Screen) As Rectangle
+    Private Shared Function ReadWindowLocation(ByRef GlbFormReadKeyName As String, ByVal Monitor As Screen) As Rectangle
         On Error Resume Next
         ReadWindowLocation = New Rectangle
         ReadWindowLocation.X = Reg.GetValue(True, "Windows\" & GlbFormReadKeyName, "Left", Nothing)
@@ -191,8 +191,8 @@ Public Class SoftInterface
         If ReadWindowLocation.Y < SystemInformation.VirtualScreen.Y Then ReadWindowLocation.Y = SystemInformation.VirtualScreen.Y
         ' Height and width go through Mathematic.InRange with 400 or 600 as the first argument and
         ' the working-area size of the chosen monitor as the last.
-        ReadWindowLocation.Height = Mathematic.InRange(400, CLng(Reg.GetValue(True, "Windows\" & GlbFormReadKeyName, "Height", Nothing)), CLng(Boundsy.WorkingArea.Height))
-        ReadWindowLocation.Width = Mathematic.InRange(600, CLng(Reg.GetValue(True, "Windows\" & GlbFormReadKeyName, "Width", Nothing)), CLng(Boundsy.WorkingArea.Width))
+        ReadWindowLocation.Height = Mathematic.InRange(400, CLng(Reg.GetValue(True, "Windows\" & GlbFormReadKeyName, "Height", Nothing)), CLng(Monitor.WorkingArea.Height))
+        ReadWindowLocation.Width = Mathematic.InRange(600, CLng(Reg.GetValue(True, "Windows\" & GlbFormReadKeyName, "Width", Nothing)), CLng(Monitor.WorkingArea.Width))
     End Function
 
     ''' <summary>
@@ -225,16 +225,16 @@ Public Class SoftInterface
                 If GetParentScreen Then MonitorDelta = Screen.FromControl(GlbForm.ParentForm)
                 Dim GeneralMonitorIndex As Integer
 
-                Dim PlayerMonitor As String
+                Dim SavedMonitor As String
 
                 ' Per-monitor keys are used only when RememberMonitor is on and the form does not
                 ' follow its parent's screen.
                 If RememberMonitor And Not GetParentScreen Then
                     If Screen.AllScreens.Length > 1 Then
-                        PlayerMonitor = Reg.GetValue(True, "Windows\" & GlbFormName, "Monitor", "Primary")
-                        If PlayerMonitor > "" And PlayerMonitor <> "Primary" Then
+                        SavedMonitor = Reg.GetValue(True, "Windows\" & GlbFormName, "Monitor", "Primary")
+                        If SavedMonitor > "" And SavedMonitor <> "Primary" Then
                             For GeneralMonitorIndex = 0 To Screen.AllScreens.Length - 1
-                                If InStr(Screen.AllScreens(GeneralMonitorIndex).DeviceName, PlayerMonitor, CompareMethod.Text) > 0 Then
+                                If InStr(Screen.AllScreens(GeneralMonitorIndex).DeviceName, SavedMonitor, CompareMethod.Text) > 0 Then
                                     MonitorDelta = Screen.AllScreens(GeneralMonitorIndex)
                                     Exit For
                                 End If
