@@ -261,11 +261,11 @@ Public Class SoftInterface
 
                     If AllPos Then 'Wszystkie wlasiwoci
                         Select Case (GlbFormWinState)
-                            Case 0 'Normalna
+                            Case FormWindowState.Normal 'Normalna
                                 GlbForm.Activate()
                                 GlbForm.WindowState = FormWindowState.Normal
                                 GlbForm.SetBounds(Bounds.X, Bounds.Y, Bounds.Width, Bounds.Height)
-                            Case 1 'Zminimalizowana
+                            Case FormWindowState.Minimized 'Zminimalizowana
                                 GlbForm.Activate()
                                 ' On a secondary monitor the saved bounds are applied before
                                 ' minimizing, so the window restores onto that monitor.
@@ -274,7 +274,7 @@ Public Class SoftInterface
                                     GlbForm.WindowState = FormWindowState.Minimized
                                 End If
                                 GlbForm.WindowState = FormWindowState.Minimized
-                            Case 2 'Maksymalizowana
+                            Case FormWindowState.Maximized 'Maksymalizowana
                                 GlbForm.Activate()
                                 ' On a secondary monitor the form is sized to that monitor's full
                                 ' Bounds instead of being set to Maximized.
@@ -290,7 +290,7 @@ Public Class SoftInterface
                         ' applied.
                         GlbForm.Activate()
                         GlbForm.SetBounds(Bounds.X, Bounds.Y, 0, 0, BoundsSpecified.Location)
-                        If GlbFormWinState = 1 Then GlbForm.WindowState = FormWindowState.Minimized
+                        If GlbFormWinState = FormWindowState.Minimized Then GlbForm.WindowState = FormWindowState.Minimized
                     End If
                 Else 'Nie moge odczytac punktu zacieplenia
                     GlbForm.Activate()
