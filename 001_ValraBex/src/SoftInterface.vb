@@ -885,8 +885,7 @@ Public Class SoftInterface
         ' A missing entry means closed; the ContainsKey check avoids the exception the indexer
         ' would throw.
         If Not MyWindows.ContainsKey(Fokus) Then Return False
-        Dim setting As MyWindowsSetStruct = MyWindows(Fokus)
-        Return setting.Opened
+        Return MyWindows(Fokus).Opened
     End Function
 
 #End Region
