@@ -27,7 +27,7 @@ Public Class DB
                     MyConnection.Open()
                 Catch ex As Exception
                     OpenMyConnection = True
-                    RaiseMyEvent(2, 3, 103, ex.Message)
+                    RaiseMyEvent(Messkeys.General, ConnectionTypes.ErrorStop, 103, ex.Message)
                 End Try
                 OpenMyConnection = Not OpenMyConnection
             End Function
@@ -41,7 +41,7 @@ Public Class DB
                     End If
                 Catch ex As Exception
                     OpenMyConnectionOnDemand = True
-                    RaiseMyEvent(2, 3, 103, ex.Message)
+                    RaiseMyEvent(Messkeys.General, ConnectionTypes.ErrorStop, 103, ex.Message)
                 End Try
                 OpenMyConnectionOnDemand = Not OpenMyConnectionOnDemand
             End Function
@@ -59,7 +59,7 @@ Public Class DB
                     MySQLCommand.ExecuteNonQuery()
                 Catch ex As Exception
                     DeleteTable = True
-                    RaiseMyEvent(2, 3, SI(2) & " " & TableName, ex.Message)
+                    RaiseMyEvent(Messkeys.General, ConnectionTypes.ErrorStop, SI(2) & " " & TableName, ex.Message)
                 End Try
                 MySQLCommand.Dispose()
                 DeleteTable = Not DeleteTable
@@ -73,7 +73,7 @@ Public Class DB
                     DeleteTable = Not DeleteTable(TableName, True)
                 Catch ex As Exception
                     DeleteTable = True
-                    RaiseMyEvent(2, 3, SI(2) & " " & TableName, ex.Message)
+                    RaiseMyEvent(Messkeys.General, ConnectionTypes.ErrorStop, SI(2) & " " & TableName, ex.Message)
                 End Try
                 MyConnection.Close()
                 DeleteTable = Not DeleteTable
@@ -88,7 +88,7 @@ Public Class DB
                     DeleteFromTable = MySQLCommand.ExecuteNonQuery()
                 Catch ex As Exception
                     DeleteFromTable = -1
-                    RaiseMyEvent(2, 3, SI(2) & " " & TableName, ex.Message)
+                    RaiseMyEvent(Messkeys.General, ConnectionTypes.ErrorStop, SI(2) & " " & TableName, ex.Message)
                 End Try
                 MySQLCommand.Dispose()
             End Function
@@ -114,7 +114,7 @@ Public Class DB
                     DeleteFromTableMultiple = MySQLCommand.ExecuteNonQuery()
                 Catch ex As Exception
                     DeleteFromTableMultiple = -1
-                    RaiseMyEvent(2, 3, SI(2) & " " & TableName, ex.Message)
+                    RaiseMyEvent(Messkeys.General, ConnectionTypes.ErrorStop, SI(2) & " " & TableName, ex.Message)
                 End Try
                 MySQLCommand.Dispose()
             End Function
@@ -133,7 +133,7 @@ Public Class DB
                     DeleteFromTableTwo = MySQLCommand.ExecuteNonQuery()
                 Catch ex As Exception
                     DeleteFromTableTwo = -1
-                    RaiseMyEvent(2, 3, SI(2) & " " & TableName, ex.Message)
+                    RaiseMyEvent(Messkeys.General, ConnectionTypes.ErrorStop, SI(2) & " " & TableName, ex.Message)
                 End Try
                 MySQLCommand.Dispose()
             End Function
@@ -153,7 +153,7 @@ Public Class DB
                     DeleteFromTableThree = MySQLCommand.ExecuteNonQuery()
                 Catch ex As Exception
                     DeleteFromTableThree = -1
-                    RaiseMyEvent(2, 5, SI(2) & " " & TableName, ex.Message)
+                    RaiseMyEvent(Messkeys.General, ConnectionTypes.ErrorExc, SI(2) & " " & TableName, ex.Message)
                 End Try
                 MySQLCommand.Dispose()
             End Function
@@ -173,7 +173,7 @@ Public Class DB
                     UpdateDataDB = MySQLCommand.ExecuteNonQuery()
                 Catch ex As Exception
                     UpdateDataDB = -1
-                    RaiseMyEvent(16, 5, 81, ex.Message)
+                    RaiseMyEvent(Messkeys.Media, ConnectionTypes.ErrorExc, 81, ex.Message)
                 End Try
                 MySQLCommand.Dispose()
             End Function
@@ -186,7 +186,7 @@ Public Class DB
                     MyConnection.Open()
                 Catch ex As Exception
                     OpenMyConnection = True
-                    RaiseMyEvent(2, 3, 103, ex.Message)
+                    RaiseMyEvent(Messkeys.General, ConnectionTypes.ErrorStop, 103, ex.Message)
                 End Try
                 OpenMyConnection = Not OpenMyConnection
             End Function
@@ -205,7 +205,7 @@ Public Class DB
                     End If
                 Catch ex As Exception
                     OpenMyConnectionOnDemand = True
-                    RaiseMyEvent(2, 3, 103, ex.Message)
+                    RaiseMyEvent(Messkeys.General, ConnectionTypes.ErrorStop, 103, ex.Message)
                 End Try
                 OpenMyConnectionOnDemand = Not OpenMyConnectionOnDemand
             End Function
@@ -219,7 +219,7 @@ Public Class DB
                     RowsCount = CInt(MySQLCommand.ExecuteScalar())
                 Catch ex As Exception
                     RowsCount = -1
-                    RaiseMyEvent(16, 5, 81, ex.Message)
+                    RaiseMyEvent(Messkeys.Media, ConnectionTypes.ErrorExc, 81, ex.Message)
                 End Try
                 MySQLCommand.Dispose()
             End Function
@@ -233,7 +233,7 @@ Public Class DB
                     RowsCountFrom = CInt(MySQLCommand.ExecuteScalar())
                 Catch ex As Exception
                     RowsCountFrom = -1
-                    RaiseMyEvent(16, 5, 81, ex.Message)
+                    RaiseMyEvent(Messkeys.Media, ConnectionTypes.ErrorExc, 81, ex.Message)
                 End Try
                 MySQLCommand.Dispose()
             End Function
@@ -254,7 +254,7 @@ Public Class DB
                     UpdateDataDBTwo = MySQLCommand.ExecuteNonQuery()
                 Catch ex As Exception
                     UpdateDataDBTwo = -1
-                    RaiseMyEvent(16, 5, 81, ex.Message)
+                    RaiseMyEvent(Messkeys.Media, ConnectionTypes.ErrorExc, 81, ex.Message)
                 End Try
                 MySQLCommand.Dispose()
             End Function
@@ -273,7 +273,7 @@ Public Class DB
                     UpdateDataDB = MySQLCommand.ExecuteNonQuery()
                 Catch ex As Exception
                     UpdateDataDB = -1
-                    RaiseMyEvent(16, 5, 81, ex.Message)
+                    RaiseMyEvent(Messkeys.Media, ConnectionTypes.ErrorExc, 81, ex.Message)
                 End Try
                 MySQLCommand.Dispose()
             End Function
@@ -292,7 +292,7 @@ Public Class DB
                     UpdateDataDBObject = MySQLCommand.ExecuteNonQuery()
                 Catch ex As Exception
                     UpdateDataDBObject = -1
-                    RaiseMyEvent(16, 5, 81, ex.Message)
+                    RaiseMyEvent(Messkeys.Media, ConnectionTypes.ErrorExc, 81, ex.Message)
                 End Try
                 MySQLCommand.Dispose()
             End Function
@@ -310,7 +310,7 @@ Public Class DB
                     UpdateDataDBObject = MySQLCommand.ExecuteNonQuery()
                 Catch ex As Exception
                     UpdateDataDBObject = -1
-                    RaiseMyEvent(16, 5, 81, ex.Message)
+                    RaiseMyEvent(Messkeys.Media, ConnectionTypes.ErrorExc, 81, ex.Message)
                 End Try
                 MySQLCommand.Dispose()
             End Function
@@ -328,7 +328,7 @@ Public Class DB
                     UpdateDataDBObject = MySQLCommand.ExecuteNonQuery()
                 Catch ex As Exception
                     UpdateDataDBObject = -1
-                    RaiseMyEvent(16, 5, 81, ex.Message)
+                    RaiseMyEvent(Messkeys.Media, ConnectionTypes.ErrorExc, 81, ex.Message)
                 End Try
                 MySQLCommand.Dispose()
             End Function
@@ -346,7 +346,7 @@ Public Class DB
                     UpdateDataDBObject = MySQLCommand.ExecuteNonQuery()
                 Catch ex As Exception
                     UpdateDataDBObject = -1
-                    RaiseMyEvent(16, 5, 81, ex.Message)
+                    RaiseMyEvent(Messkeys.Media, ConnectionTypes.ErrorExc, 81, ex.Message)
                 End Try
                 MySQLCommand.Dispose()
             End Function
@@ -364,7 +364,7 @@ Public Class DB
                     UpdateDataDBObject = MySQLCommand.ExecuteNonQuery()
                 Catch ex As Exception
                     UpdateDataDBObject = -1
-                    RaiseMyEvent(16, 5, 81, ex.Message)
+                    RaiseMyEvent(Messkeys.Media, ConnectionTypes.ErrorExc, 81, ex.Message)
                 End Try
                 MySQLCommand.Dispose()
             End Function
@@ -382,7 +382,7 @@ Public Class DB
                     UpdateDataDBObject = MySQLCommand.ExecuteNonQuery()
                 Catch ex As Exception
                     UpdateDataDBObject = -1
-                    RaiseMyEvent(16, 5, 81, ex.Message)
+                    RaiseMyEvent(Messkeys.Media, ConnectionTypes.ErrorExc, 81, ex.Message)
                 End Try
                 MySQLCommand.Dispose()
             End Function
@@ -402,7 +402,7 @@ Public Class DB
                     UpdateDataDBObject = MySQLCommand.ExecuteNonQuery()
                 Catch ex As Exception
                     UpdateDataDBObject = -1
-                    RaiseMyEvent(16, 5, 81, ex.Message)
+                    RaiseMyEvent(Messkeys.Media, ConnectionTypes.ErrorExc, 81, ex.Message)
                 End Try
                 MySQLCommand.Dispose()
             End Function
@@ -420,7 +420,7 @@ Public Class DB
                     UpdateDataDBObject = MySQLCommand.ExecuteNonQuery()
                 Catch ex As Exception
                     UpdateDataDBObject = -1
-                    RaiseMyEvent(16, 5, 81, ex.Message)
+                    RaiseMyEvent(Messkeys.Media, ConnectionTypes.ErrorExc, 81, ex.Message)
                 End Try
                 MySQLCommand.Dispose()
             End Function
@@ -438,7 +438,7 @@ Public Class DB
                     UpdateDataDBImages = MySQLCommand.ExecuteNonQuery()
                 Catch ex As Exception
                     UpdateDataDBImages = -1
-                    RaiseMyEvent(16, 5, 81, ex.Message)
+                    RaiseMyEvent(Messkeys.Media, ConnectionTypes.ErrorExc, 81, ex.Message)
                 End Try
                 MySQLCommand.Dispose()
             End Function
@@ -457,7 +457,7 @@ Public Class DB
                         Exit Function
                     Else
                         OpenMyConnection = True
-                        RaiseMyEvent(2, 3, 103, ex.Message)
+                        RaiseMyEvent(Messkeys.General, ConnectionTypes.ErrorStop, 103, ex.Message)
                     End If
                 End Try
                 OpenMyConnection = Not OpenMyConnection
@@ -477,7 +477,7 @@ Public Class DB
                     End If
                 Catch ex As Exception
                     OpenMyConnectionOnDemand = True
-                    RaiseMyEvent(2, 3, 103, ex.Message)
+                    RaiseMyEvent(Messkeys.General, ConnectionTypes.ErrorStop, 103, ex.Message)
                 End Try
                 OpenMyConnectionOnDemand = Not OpenMyConnectionOnDemand
             End Function
@@ -490,7 +490,7 @@ Public Class DB
                     MySQLCommand.ExecuteNonQuery()
                 Catch ex As Exception
                     DeleteTable = True
-                    RaiseMyEvent(2, 3, 103, ex.Message)
+                    RaiseMyEvent(Messkeys.General, ConnectionTypes.ErrorStop, 103, ex.Message)
                 End Try
                 MySQLCommand.Dispose()
                 DeleteTable = Not DeleteTable
@@ -504,7 +504,7 @@ Public Class DB
                     DeleteTable = Not DeleteTable(TableName, True)
                 Catch ex As Exception
                     DeleteTable = True
-                    RaiseMyEvent(2, 3, 103, ex.Message)
+                    RaiseMyEvent(Messkeys.General, ConnectionTypes.ErrorStop, 103, ex.Message)
                 End Try
                 MyConnection.Close()
                 DeleteTable = Not DeleteTable
@@ -520,7 +520,7 @@ Public Class DB
                     DeleteFromTable = MySQLCommand.ExecuteNonQuery()
                 Catch ex As Exception
                     DeleteFromTable = -1
-                    RaiseMyEvent(2, 3, 103, ex.Message)
+                    RaiseMyEvent(Messkeys.General, ConnectionTypes.ErrorStop, 103, ex.Message)
                 End Try
                 MySQLCommand.Dispose()
             End Function
@@ -538,7 +538,7 @@ Public Class DB
                     DeleteFromTableTwo = MySQLCommand.ExecuteNonQuery()
                 Catch ex As Exception
                     DeleteFromTableTwo = -1
-                    RaiseMyEvent(2, 3, 103, ex.Message)
+                    RaiseMyEvent(Messkeys.General, ConnectionTypes.ErrorStop, 103, ex.Message)
                 End Try
                 MySQLCommand.Dispose()
             End Function
@@ -557,7 +557,7 @@ Public Class DB
                     DeleteFromTableThree = MySQLCommand.ExecuteNonQuery()
                 Catch ex As Exception
                     DeleteFromTableThree = -1
-                    RaiseMyEvent(2, 3, 103, ex.Message)
+                    RaiseMyEvent(Messkeys.General, ConnectionTypes.ErrorStop, 103, ex.Message)
                 End Try
                 MySQLCommand.Dispose()
             End Function
@@ -577,7 +577,7 @@ Public Class DB
                     UpdateDataDB = MySQLCommand.ExecuteNonQuery()
                 Catch ex As Exception
                     UpdateDataDB = -1
-                    RaiseMyEvent(2, 3, 103, ex.Message)
+                    RaiseMyEvent(Messkeys.General, ConnectionTypes.ErrorStop, 103, ex.Message)
                 End Try
                 MySQLCommand.Dispose()
             End Function
@@ -606,7 +606,7 @@ Public Class DB
                     MySQLCommand.Dispose()
                 Catch ex As Exception
                     ActionState.ReturnString2 = ex.Message
-                    RaiseMyEvent(2, 3, 103, ex.Message)
+                    RaiseMyEvent(Messkeys.General, ConnectionTypes.ErrorStop, 103, ex.Message)
                 End Try
             End Function
         End Class
@@ -622,7 +622,7 @@ Public Class DB
                         Exit Function
                     Else
                         OpenMyConnection = True
-                        RaiseMyEvent(2, 3, 103, ex.Message)
+                        RaiseMyEvent(Messkeys.General, ConnectionTypes.ErrorStop, 103, ex.Message)
                     End If
                 End Try
                 OpenMyConnection = Not OpenMyConnection
@@ -642,7 +642,7 @@ Public Class DB
                     End If
                 Catch ex As Exception
                     OpenMyConnectionOnDemand = True
-                    RaiseMyEvent(2, 3, 103, ex.Message)
+                    RaiseMyEvent(Messkeys.General, ConnectionTypes.ErrorStop, 103, ex.Message)
                 End Try
                 OpenMyConnectionOnDemand = Not OpenMyConnectionOnDemand
             End Function
@@ -656,7 +656,7 @@ Public Class DB
                     RowsCount = CInt(MySQLCommand.ExecuteScalar())
                 Catch ex As Exception
                     RowsCount = -1
-                    RaiseMyEvent(2, 3, 103, ex.Message)
+                    RaiseMyEvent(Messkeys.General, ConnectionTypes.ErrorStop, 103, ex.Message)
                 End Try
                 MySQLCommand.Dispose()
             End Function
@@ -743,7 +743,7 @@ Public Class DB
                     UpdateDataDBTwoByTwo = MySQLCommand.ExecuteNonQuery()
                 Catch ex As Exception
                     UpdateDataDBTwoByTwo = -1
-                    RaiseMyEvent(2, 3, 103, ex.Message)
+                    RaiseMyEvent(Messkeys.General, ConnectionTypes.ErrorStop, 103, ex.Message)
                 End Try
                 MySQLCommand.Dispose()
             End Function
@@ -764,7 +764,7 @@ Public Class DB
                     UpdateDataDBTwo = MySQLCommand.ExecuteNonQuery()
                 Catch ex As Exception
                     UpdateDataDBTwo = -1
-                    RaiseMyEvent(2, 3, 103, ex.Message)
+                    RaiseMyEvent(Messkeys.General, ConnectionTypes.ErrorStop, 103, ex.Message)
                 End Try
                 MySQLCommand.Dispose()
             End Function
@@ -783,7 +783,7 @@ Public Class DB
                     UpdateDataDB = MySQLCommand.ExecuteNonQuery()
                 Catch ex As Exception
                     UpdateDataDB = -1
-                    RaiseMyEvent(2, 3, 103, ex.Message)
+                    RaiseMyEvent(Messkeys.General, ConnectionTypes.ErrorStop, 103, ex.Message)
                 End Try
                 MySQLCommand.Dispose()
             End Function
@@ -802,7 +802,7 @@ Public Class DB
                     UpdateDataDBObject = MySQLCommand.ExecuteNonQuery()
                 Catch ex As Exception
                     UpdateDataDBObject = -1
-                    RaiseMyEvent(2, 3, 103, ex.Message)
+                    RaiseMyEvent(Messkeys.General, ConnectionTypes.ErrorStop, 103, ex.Message)
                 End Try
                 MySQLCommand.Dispose()
             End Function
@@ -821,7 +821,7 @@ Public Class DB
                     UpdateDataDBObject = MySQLCommand.ExecuteNonQuery()
                 Catch ex As Exception
                     UpdateDataDBObject = -1
-                    RaiseMyEvent(2, 3, 103, ex.Message)
+                    RaiseMyEvent(Messkeys.General, ConnectionTypes.ErrorStop, 103, ex.Message)
                 End Try
                 MySQLCommand.Dispose()
             End Function
@@ -839,7 +839,7 @@ Public Class DB
                     UpdateDataDBObject = MySQLCommand.ExecuteNonQuery()
                 Catch ex As Exception
                     UpdateDataDBObject = -1
-                    RaiseMyEvent(2, 3, 103, ex.Message)
+                    RaiseMyEvent(Messkeys.General, ConnectionTypes.ErrorStop, 103, ex.Message)
                 End Try
                 MySQLCommand.Dispose()
             End Function
@@ -857,7 +857,7 @@ Public Class DB
                     UpdateDataDBObject = MySQLCommand.ExecuteNonQuery()
                 Catch ex As Exception
                     UpdateDataDBObject = -1
-                    RaiseMyEvent(2, 3, 103, ex.Message)
+                    RaiseMyEvent(Messkeys.General, ConnectionTypes.ErrorStop, 103, ex.Message)
                 End Try
                 MySQLCommand.Dispose()
             End Function
@@ -875,7 +875,7 @@ Public Class DB
                     UpdateDataDBObject = MySQLCommand.ExecuteNonQuery()
                 Catch ex As Exception
                     UpdateDataDBObject = -1
-                    RaiseMyEvent(2, 3, 103, ex.Message)
+                    RaiseMyEvent(Messkeys.General, ConnectionTypes.ErrorStop, 103, ex.Message)
                 End Try
                 MySQLCommand.Dispose()
             End Function
@@ -893,7 +893,7 @@ Public Class DB
                     UpdateDataDBObject = MySQLCommand.ExecuteNonQuery()
                 Catch ex As Exception
                     UpdateDataDBObject = -1
-                    RaiseMyEvent(2, 3, 103, ex.Message)
+                    RaiseMyEvent(Messkeys.General, ConnectionTypes.ErrorStop, 103, ex.Message)
                 End Try
                 MySQLCommand.Dispose()
             End Function
@@ -913,7 +913,7 @@ Public Class DB
                     UpdateDataDBObject = MySQLCommand.ExecuteNonQuery()
                 Catch ex As Exception
                     UpdateDataDBObject = -1
-                    RaiseMyEvent(2, 3, 103, ex.Message)
+                    RaiseMyEvent(Messkeys.General, ConnectionTypes.ErrorStop, 103, ex.Message)
                 End Try
                 MySQLCommand.Dispose()
             End Function
@@ -934,7 +934,7 @@ Public Class DB
                     UpdateDataDBObjectTwo = MySQLCommand.ExecuteNonQuery()
                 Catch ex As Exception
                     UpdateDataDBObjectTwo = -1
-                    RaiseMyEvent(2, 3, 103, ex.Message)
+                    RaiseMyEvent(Messkeys.General, ConnectionTypes.ErrorStop, 103, ex.Message)
                 End Try
                 MySQLCommand.Dispose()
             End Function
@@ -952,7 +952,7 @@ Public Class DB
                     UpdateDataDBObject = MySQLCommand.ExecuteNonQuery()
                 Catch ex As Exception
                     UpdateDataDBObject = -1
-                    RaiseMyEvent(2, 3, 103, ex.Message)
+                    RaiseMyEvent(Messkeys.General, ConnectionTypes.ErrorStop, 103, ex.Message)
                 End Try
                 MySQLCommand.Dispose()
             End Function
@@ -970,7 +970,7 @@ Public Class DB
                     UpdateDataDBImages = MySQLCommand.ExecuteNonQuery()
                 Catch ex As Exception
                     UpdateDataDBImages = -1
-                    RaiseMyEvent(2, 3, 103, ex.Message)
+                    RaiseMyEvent(Messkeys.General, ConnectionTypes.ErrorStop, 103, ex.Message)
                 End Try
                 MySQLCommand.Dispose()
             End Function
