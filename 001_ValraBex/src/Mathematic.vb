@@ -164,7 +164,7 @@ Public Class Mathematic
 
         Dim TempStr As String
 
-        Dim tempdouble As Decimal
+        Dim unitValue As Decimal
 
         Select Case Metoda
 
@@ -173,45 +173,45 @@ Public Class Mathematic
                 ' Each band starts at a power of 1024 (1024, 1048576, 1073741824). Negative values
                 ' fall into Bytes.
                 If Numer < 1024 Then '< 1KB Bytes
-                    tempdouble = Numer
+                    unitValue = Numer
                     ' Metoda is overwritten with the chosen unit so the AddName suffix names that
                     ' unit instead of Auto.
                     Metoda = CurrencyMethoda.Bytes
                 ElseIf Numer >= 1024 And Numer < 1048576 Then '< 1MB   KB
-                    tempdouble = Numer / 1024
+                    unitValue = Numer / 1024
                     Metoda = CurrencyMethoda.KB
                 ElseIf Numer >= 1048576 And Numer < 1073741824L Then '24 < 1GB    MB
-                    tempdouble = Numer / 1024 / 1024
+                    unitValue = Numer / 1024 / 1024
                     Metoda = CurrencyMethoda.MB
                 ElseIf Numer >= 1073741824L And Numer < 1099511627776D Then
-                    tempdouble = Numer / 1024 / 1024 / 1024
+                    unitValue = Numer / 1024 / 1024 / 1024
                     Metoda = CurrencyMethoda.GB     '   GB
                 ElseIf Numer >= 1099511627776D Then
-                    tempdouble = Numer / 1024 / 1024 / 1024 / 1024
+                    unitValue = Numer / 1024 / 1024 / 1024 / 1024
                     Metoda = CurrencyMethoda.TB    '('24 > TB
                 End If
 
             Case CurrencyMethoda.Bytes
-                tempdouble = Numer
+                unitValue = Numer
 
             Case CurrencyMethoda.KB
-                tempdouble = Numer / 1024
+                unitValue = Numer / 1024
 
             Case CurrencyMethoda.MB
-                tempdouble = Numer / 1024 / 1024
+                unitValue = Numer / 1024 / 1024
 
             Case CurrencyMethoda.GB
-                tempdouble = Numer / 1024 / 1024 / 1024
+                unitValue = Numer / 1024 / 1024 / 1024
 
             Case CurrencyMethoda.TB
-                tempdouble = Numer / 1024 / 1024 / 1024 / 1024
+                unitValue = Numer / 1024 / 1024 / 1024 / 1024
 
         End Select
 
         If Not DrobneOut Then ' add digits
             ' Declarations.Tempstring is overwritten as a side effect of every call with DrobneOut
             ' False.
-            Declarations.Tempstring = FormatNumber(tempdouble, 2)
+            Declarations.Tempstring = FormatNumber(unitValue, 2)
 
             ' FormatNumber follows the current culture, so this strips only where the decimal
             ' separator is a period.
@@ -219,7 +219,7 @@ Public Class Mathematic
 
             TempStr = Declarations.Tempstring
         Else
-            TempStr = FormatNumber(tempdouble, 0)
+            TempStr = FormatNumber(unitValue, 0)
         End If
 
         If AddName Then TempStr = TempStr & " " & Metoda.ToString
