@@ -488,20 +488,20 @@ Public Class Mathematic
 
         ' Ticks Mod Integer.MaxValue keeps the seed inside the Integer range. Calls that read the
         ' same Ticks value get the same seed and the same draws.
-        Dim TempRandNumber As New Random(CInt(DateTime.Now.Ticks Mod Integer.MaxValue))
+        Dim TempRandom As New Random(CInt(DateTime.Now.Ticks Mod Integer.MaxValue))
         ' Redraws at most 11 times to avoid repeating LastRandom, so with a range of one value the
         ' result can still equal it.
         If LastRandom > -1 Then
             Dim Count As Integer = 0
             Do
-                RandomIntIndex = TempRandNumber.Next(Lower, Upper + 1)
+                RandomIntIndex = TempRandom.Next(Lower, Upper + 1)
                 Count += 1
             Loop Until RandomIntIndex <> LastRandom Or Count > 10
         Else
-            RandomIntIndex = TempRandNumber.Next(Lower, Upper + 1)
+            RandomIntIndex = TempRandom.Next(Lower, Upper + 1)
         End If
 
-        TempRandNumber = Nothing
+        TempRandom = Nothing
         Return RandomIntIndex
 
     End Function
