@@ -50,9 +50,7 @@ Public Class Mathematic
     Public Shared Function PercentOf(ByVal percentValue As Long, ByVal ofData As Long) As Integer
         On Error Resume Next
 
-        Dim TempPercent As Double
-        TempPercent = (percentValue / ofData) * 100
-        Return CInt(TempPercent)
+        Return CInt((percentValue / ofData) * 100)
 
     End Function
 
