@@ -503,14 +503,14 @@ Public Class DataRoutines
     Public Shared Function AnalizeNumbersCountInArray(ByVal Numy() As Byte) As SortedList
         On Error Resume Next
         Dim Rejestracjatab As New SortedList
-        Dim ControlTempNumbersTable As Integer
+        Dim NumberCount As Integer
         For I As Integer = 0 To Numy.Length - 1
             If Not (Rejestracjatab.Contains(Numy(I))) Then
                 Rejestracjatab.Add(Numy(I), 1)
             Else
-                ControlTempNumbersTable = Rejestracjatab(Numy(I))
-                ControlTempNumbersTable = ControlTempNumbersTable + 1
-                Rejestracjatab(Numy(I)) = ControlTempNumbersTable
+                NumberCount = Rejestracjatab(Numy(I))
+                NumberCount = NumberCount + 1
+                Rejestracjatab(Numy(I)) = NumberCount
             End If
         Next
         Return Rejestracjatab
