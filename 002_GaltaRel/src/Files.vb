@@ -707,49 +707,49 @@ ErrHandler:
                                  Optional Args As String = "", Optional IconNumber As Integer = -1,
                                  Optional Hotkey As String = "", Optional StartWindow As Short = -1,
                                  Optional WorkingDirectory As String = "") As Boolean
-      Dim oldpath As IWshRuntimeLibrary.IWshShortcut
+      Dim wshLink As IWshRuntimeLibrary.IWshShortcut
       Try
-        oldpath = CType(New IWshRuntimeLibrary.WshShellClass().CreateShortcut(EditedLinkPath), IWshRuntimeLibrary.IWshShortcut)
+        wshLink = CType(New IWshRuntimeLibrary.WshShellClass().CreateShortcut(EditedLinkPath), IWshRuntimeLibrary.IWshShortcut)
         If TargetFilePath > "" Then
-          oldpath.TargetPath = TargetFilePath
+          wshLink.TargetPath = TargetFilePath
         Else
-          oldpath.TargetPath = Info.FII.Path
+          wshLink.TargetPath = Info.FII.Path
         End If
 
         If StartWindow > -1 Then
-          oldpath.WindowStyle = StartWindow
+          wshLink.WindowStyle = StartWindow
         Else
-          oldpath.WindowStyle = Info.FII.WindowStyle
+          wshLink.WindowStyle = Info.FII.WindowStyle
         End If
 
 
         If ShortCutDescription > "" Then
-          oldpath.Description = ShortCutDescription ' FILEDESC 
+          wshLink.Description = ShortCutDescription ' FILEDESC 
         Else
-          oldpath.Description = Info.FII.Description  ' FILEDESC 
+          wshLink.Description = Info.FII.Description  ' FILEDESC 
         End If
-        If oldpath.Description = "" Then
-          Files.Info.InitFileName(oldpath.TargetPath)
-          oldpath.Description = Files.Info.FileDescription()
+        If wshLink.Description = "" Then
+          Files.Info.InitFileName(wshLink.TargetPath)
+          wshLink.Description = Files.Info.FileDescription()
         End If
 
         If IconNumber > -1 Then
-          oldpath.IconLocation = IconFile & ", " & IconNumber
+          wshLink.IconLocation = IconFile & ", " & IconNumber
         Else
           If IconFile > "" Then
-            oldpath.IconLocation = IconFile
+            wshLink.IconLocation = IconFile
           Else
-            oldpath.IconLocation = Info.FII.IconLocation
+            wshLink.IconLocation = Info.FII.IconLocation
           End If
         End If
 
-        If Args > "" Then oldpath.Arguments = Args Else oldpath.Arguments = Info.FII.AttributesDesc
+        If Args > "" Then wshLink.Arguments = Args Else wshLink.Arguments = Info.FII.AttributesDesc
 
-        If Hotkey > "" Then oldpath.Hotkey = Hotkey Else oldpath.Hotkey = Info.FII.Hotkey
-        If WorkingDirectory > "" Then oldpath.WorkingDirectory = WorkingDirectory Else oldpath.WorkingDirectory = Info.FII.WorkingDirectory
-        If oldpath.WorkingDirectory = "" Then oldpath.WorkingDirectory = Path.GetDirectoryName(oldpath.TargetPath) 'DESTDIRECT
+        If Hotkey > "" Then wshLink.Hotkey = Hotkey Else wshLink.Hotkey = Info.FII.Hotkey
+        If WorkingDirectory > "" Then wshLink.WorkingDirectory = WorkingDirectory Else wshLink.WorkingDirectory = Info.FII.WorkingDirectory
+        If wshLink.WorkingDirectory = "" Then wshLink.WorkingDirectory = Path.GetDirectoryName(wshLink.TargetPath) 'DESTDIRECT
 
-        oldpath.Save()
+        wshLink.Save()
         Return True
       Catch ex As Exception
         ValraBex.Helper.ActionState.ReturnString = ex.Message
