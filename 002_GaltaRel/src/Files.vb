@@ -104,9 +104,9 @@ Public Class Files
         For Count = 1 To Helper.cFilesCol.Count
           ' Entries may be ShellFileInfo objects, which contribute their Path, or plain strings.
           If Helper.cFilesCol(Count).GetType.ToString = "GaltaRel.Helper+ShellFileInfo" Then
-            Dim objectObj As Helper.ShellFileInfo
-            objectObj = Helper.cFilesCol(Count)
-            sFromFile &= objectObj.Path & Chr(0)
+            Dim ShellItem As Helper.ShellFileInfo
+            ShellItem = Helper.cFilesCol(Count)
+            sFromFile &= ShellItem.Path & Chr(0)
           Else
             sFromFile &= CStr(Helper.cFilesCol(Count)) & Chr(0)
           End If
@@ -2248,8 +2248,8 @@ ErrorHandel:
 
       Dim i As Integer
       For i = 1 To Helper.cFilesCol.Count
-        Dim objectObj As Helper.ShellFileInfo = Helper.cFilesCol(i)
-        Dim location As String = objectObj.Path
+        Dim ShellItem As Helper.ShellFileInfo = Helper.cFilesCol(i)
+        Dim location As String = ShellItem.Path
         CollectionFileSizes_Shell += My.Computer.FileSystem.
                                      GetFileInfo(location).Length
         If CollectionFileSizes_Shell >= EnoughToCheck And EnoughToCheck > 0 Then
