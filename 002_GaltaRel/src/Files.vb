@@ -246,21 +246,21 @@ Public Class Files
 
     Private Shared Sub bWorkerDelete_RunWorkerCompleted(ByVal sender As Object, ByVal e As System.ComponentModel.RunWorkerCompletedEventArgs)
       On Error Resume Next
-      Dim ParameterToParse As Integer
-      Dim JobDone As Integer
-      For JobDone = 0 To UBound(bWorkerDelete)
+      Dim FinishedSlot As Integer
+      Dim Slot As Integer
+      For Slot = 0 To UBound(bWorkerDelete)
         ' The finished worker's slot is found by comparing the sender with each stored worker.
-        ' If none matches, ParameterToParse stays 0.
-        If sender.Equals(bWorkerDelete(JobDone)) Then
-          ParameterToParse = JobDone
+        ' If none matches, FinishedSlot stays 0.
+        If sender.Equals(bWorkerDelete(Slot)) Then
+          FinishedSlot = Slot
         End If
       Next
-      FileOperationDelete(ParameterToParse) = New SystemCommons.SHFILEOPSTRUCT
+      FileOperationDelete(FinishedSlot) = New SystemCommons.SHFILEOPSTRUCT
       ' The handlers are detached and the worker is disposed, but its array entry is kept. Later
       ' calls still read it when they count busy workers.
-      RemoveHandler bWorkerDelete(ParameterToParse).DoWork, AddressOf bWorkerDelete_DoWork
-      RemoveHandler bWorkerDelete(ParameterToParse).RunWorkerCompleted, AddressOf bWorkerDelete_RunWorkerCompleted
-      bWorkerDelete(ParameterToParse).Dispose()
+      RemoveHandler bWorkerDelete(FinishedSlot).DoWork, AddressOf bWorkerDelete_DoWork
+      RemoveHandler bWorkerDelete(FinishedSlot).RunWorkerCompleted, AddressOf bWorkerDelete_RunWorkerCompleted
+      bWorkerDelete(FinishedSlot).Dispose()
 
       Helper.RaiseMyEvent(ValraBex.Helper.Messkeys.ActionError, ValraBex.Helper.ConnectionTypes.ActionResults, 12,
       0, 0, "", "", "", "", 0, 0)
@@ -426,17 +426,17 @@ Public Class Files
 
     Private Shared Sub bWorker_RunWorkerCompleted(ByVal sender As Object, ByVal e As System.ComponentModel.RunWorkerCompletedEventArgs)
       On Error Resume Next
-      Dim ParameterToParse As Integer
-      Dim JobDone As Integer
-      For JobDone = 0 To UBound(bWorker)
-        If sender.Equals(bWorker(JobDone)) Then
-          ParameterToParse = JobDone
+      Dim FinishedSlot As Integer
+      Dim Slot As Integer
+      For Slot = 0 To UBound(bWorker)
+        If sender.Equals(bWorker(Slot)) Then
+          FinishedSlot = Slot
         End If
       Next
-      FileOperationCopy(ParameterToParse) = New SystemCommons.SHFILEOPSTRUCT
-      RemoveHandler bWorker(ParameterToParse).DoWork, AddressOf bWorker_DoWork
-      RemoveHandler bWorker(ParameterToParse).RunWorkerCompleted, AddressOf bWorker_RunWorkerCompleted
-      bWorker(ParameterToParse).Dispose()
+      FileOperationCopy(FinishedSlot) = New SystemCommons.SHFILEOPSTRUCT
+      RemoveHandler bWorker(FinishedSlot).DoWork, AddressOf bWorker_DoWork
+      RemoveHandler bWorker(FinishedSlot).RunWorkerCompleted, AddressOf bWorker_RunWorkerCompleted
+      bWorker(FinishedSlot).Dispose()
 
       Helper.RaiseMyEvent(ValraBex.Helper.Messkeys.ActionError, ValraBex.Helper.ConnectionTypes.ActionResults, 12,
       0, 0, "", "", "", "", 0, 0)
