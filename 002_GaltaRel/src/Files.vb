@@ -1867,9 +1867,9 @@ SkipIfFolder:
       ' performed in a tight loop.
       Dim myFileStream1 As FileStream
       Dim myFileStream2 As FileStream
-      Dim fileA As Integer
-      Dim fileB As Integer
-      Dim loop1 As Boolean
+      Dim byteA As Integer
+      Dim byteB As Integer
+      Dim sameContents As Boolean
       Try
         ' Invoke the FileStream class to open file1 and file2.
         If SourceFiles <> TargetFile Then
@@ -1889,26 +1889,26 @@ SkipIfFolder:
 
             ' If detailed byte comparison is requested then perform it.
             If DeepCompare Then
-              loop1 = True
+              sameContents = True
               Do
                 ' Read one byte from each file.
-                fileA = myFileStream1.ReadByte()
-                fileB = myFileStream2.ReadByte()
-                If fileA <> fileB Then
+                byteA = myFileStream1.ReadByte()
+                byteB = myFileStream2.ReadByte()
+                If byteA <> byteB Then
                   SoftFunctions.EventDo()
 
                   ' The contents, are different so return false.
-                  loop1 = False
+                  sameContents = False
                   Exit Do
                 End If
-              Loop While fileA <> -1
+              Loop While byteA <> -1
 
               ' Close the files.
               myFileStream1.Close()
               myFileStream1.Dispose()
               myFileStream2.Close()
               myFileStream2.Dispose()
-              Return loop1
+              Return sameContents
             End If
 
             'if lengths are the same we have atleast reached here
