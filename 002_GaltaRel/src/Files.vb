@@ -1942,10 +1942,10 @@ SkipIfFolder:
       On Error Resume Next
 
       If (PathToCheck.IndexOfAny(Path.GetInvalidPathChars())) > -1 Then GoTo ErrorHandel
-      Dim RetRes As String = Path.GetFileNameWithoutExtension(PathToCheck)
+      Dim NamePart As String = Path.GetFileNameWithoutExtension(PathToCheck)
 
-      If RetRes > "" Then
-        If RetRes.IndexOfAny(Path.GetInvalidFileNameChars()) > -1 Then
+      If NamePart > "" Then
+        If NamePart.IndexOfAny(Path.GetInvalidFileNameChars()) > -1 Then
           GoTo ErrorHandel
         End If
       End If
