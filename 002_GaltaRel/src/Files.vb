@@ -1999,8 +1999,8 @@ ErrorHandel:
     Public Shared Function IsOpen(ByVal vPath As String) As Boolean
 
       Try
-        Dim tx As FileStream = File.Open(vPath, FileMode.Open)
-        tx.Close()
+        Dim fs As FileStream = File.Open(vPath, FileMode.Open)
+        fs.Close()
         Return False
 
       Catch ex As Exception
