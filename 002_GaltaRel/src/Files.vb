@@ -2017,22 +2017,22 @@ ErrorHandel:
     Public Shared Function IsFileFromArchive(ByVal PathToExamine As String) As ArchPathStatus
       On Error Resume Next
       Dim ArcType As String = ""
-      Dim ToUpper As String = LCase(PathToExamine)
-      If InStr(ToUpper, ".zip", CompareMethod.Text) > 0 Then ArcType = ".zip"
-      If InStr(ToUpper, ".tar", CompareMethod.Text) > 0 Then ArcType = ".tar"
-      If InStr(ToUpper, ".bzip", CompareMethod.Text) > 0 Then ArcType = ".bzip"
-      If InStr(ToUpper, ".bzip2", CompareMethod.Text) > 0 Then ArcType = ".bzip2"
-      If InStr(ToUpper, ".gz", CompareMethod.Text) > 0 Then ArcType = ".gz"
-      If InStr(ToUpper, ".gzip", CompareMethod.Text) > 0 Then ArcType = ".gzip"
+      Dim LowerPath As String = LCase(PathToExamine)
+      If InStr(LowerPath, ".zip", CompareMethod.Text) > 0 Then ArcType = ".zip"
+      If InStr(LowerPath, ".tar", CompareMethod.Text) > 0 Then ArcType = ".tar"
+      If InStr(LowerPath, ".bzip", CompareMethod.Text) > 0 Then ArcType = ".bzip"
+      If InStr(LowerPath, ".bzip2", CompareMethod.Text) > 0 Then ArcType = ".bzip2"
+      If InStr(LowerPath, ".gz", CompareMethod.Text) > 0 Then ArcType = ".gz"
+      If InStr(LowerPath, ".gzip", CompareMethod.Text) > 0 Then ArcType = ".gzip"
 
-      Dim Saps As ArchPathStatus = Nothing
+      Dim PathStatus As ArchPathStatus = Nothing
 
       If ArcType > "" Then
         ' A path that ends in the extension is the archive itself.
-        If ToUpper.EndsWith(ArcType) Then
-          Saps.IsMainArchiveFile = True
-          Saps.MainPath = PathToExamine
-          Saps.BasePath = ""
+        If LowerPath.EndsWith(ArcType) Then
+          PathStatus.IsMainArchiveFile = True
+          PathStatus.MainPath = PathToExamine
+          PathStatus.BasePath = ""
         Else
           Select Case ArcType
 
@@ -2042,16 +2042,16 @@ ErrorHandel:
               ' .zip and .tar only.
               Dim parsePath As String() = Split(PathToExamine, ArcType & "\")
               If My.Computer.FileSystem.FileExists(parsePath(0) & ArcType) Then
-                Saps.MainPath = parsePath(0) & ArcType
-                Saps.BasePath = parsePath(1)
-                Saps.IsFromWithinArchive = True
+                PathStatus.MainPath = parsePath(0) & ArcType
+                PathStatus.BasePath = parsePath(1)
+                PathStatus.IsFromWithinArchive = True
               End If
           End Select
         End If
 
       End If
 
-      Return Saps
+      Return PathStatus
     End Function
 
 #Region "Static Checks"
