@@ -2359,20 +2359,20 @@ ErrorHandel:
     ''' </summary>
     Public Shared Function IncFileName(ByRef PathToCheck As String) As String
       On Error Resume Next
-      Dim vinfo As Single
+      Dim Number As Single
       Dim FileNameSansExt As String
       Dim tempPath As String
       Dim Gofirth As Boolean = True
-      vinfo = 1 'For new files
+      Number = 1 'For new files
 
       If My.Computer.FileSystem.FileExists(PathToCheck) Then
         FileNameSansExt = Path.GetFileNameWithoutExtension(PathToCheck)
         Do While Gofirth = True
-          vinfo += 1
+          Number += 1
           ' Str puts a leading space before a positive number, and that space forms the gap.
           ' "Report.txt" becomes "Report 2.txt", then "Report 3.txt". A name that does not exist
           ' yet is returned as given.
-          tempPath = Path.Combine(Path.GetDirectoryName(PathToCheck), FileNameSansExt) & Str(vinfo) & Path.GetExtension(PathToCheck)
+          tempPath = Path.Combine(Path.GetDirectoryName(PathToCheck), FileNameSansExt) & Str(Number) & Path.GetExtension(PathToCheck)
           If Not My.Computer.FileSystem.FileExists(tempPath) Then
             IncFileName = tempPath
             Exit Function
@@ -2393,22 +2393,22 @@ ErrorHandel:
     Public Shared Function IncDirName(ByRef PathToCheck As String) As String
       On Error Resume Next
 
-      Dim vinfo As Single
+      Dim Number As Single
       Dim FileNameSansExt As String
       Dim tempPath As String
 
       Dim Gofirth As Boolean = True
 
-      vinfo = 1 'For new files
+      Number = 1 'For new files
 
       If My.Computer.FileSystem.DirectoryExists(PathToCheck) Then
 
         FileNameSansExt = Path.GetFileName(PathToCheck)
         Do While Gofirth = True
-          vinfo += 1
+          Number += 1
           ' For example, "Photos" becomes "Photos (2)", then "Photos (3)", until a free name is
           ' found.
-          tempPath = Path.Combine(Path.GetDirectoryName(PathToCheck), FileNameSansExt) & " " & "(" & vinfo & ")"
+          tempPath = Path.Combine(Path.GetDirectoryName(PathToCheck), FileNameSansExt) & " " & "(" & Number & ")"
 
           If Not My.Computer.FileSystem.DirectoryExists(tempPath) Then
             Return tempPath
