@@ -2526,12 +2526,10 @@ ErrorHandel:
       End If
 
 
-      Dim repp1 As String
       Dim DirSep As String = Path.DirectorySeparatorChar.ToString()
       ' An empty ReplaceWith can leave doubled separators, which are collapsed here. Removing
       ' "x" from "C:\x\f.txt" gives "C:\\f.txt" and then "C:\f.txt".
-      repp1 = s.Replace(DirSep & DirSep, DirSep)
-      ReplaceInPath.ReturnString = repp1
+      ReplaceInPath.ReturnString = s.Replace(DirSep & DirSep, DirSep)
       ReplaceInPath.Succes = True
       ReplaceInPath.Proceed = True
 
