@@ -104,9 +104,9 @@ Public Class Files
         For Count = 1 To Helper.cFilesCol.Count
           ' Entries may be ShellFileInfo objects, which contribute their Path, or plain strings.
           If Helper.cFilesCol(Count).GetType.ToString = "GaltaRel.Helper+ShellFileInfo" Then
-            Dim objectObj As Helper.ShellFileInfo
-            objectObj = Helper.cFilesCol(Count)
-            sFromFile &= objectObj.Path & Chr(0)
+            Dim ShellItem As Helper.ShellFileInfo
+            ShellItem = Helper.cFilesCol(Count)
+            sFromFile &= ShellItem.Path & Chr(0)
           Else
             sFromFile &= CStr(Helper.cFilesCol(Count)) & Chr(0)
           End If
@@ -246,21 +246,21 @@ Public Class Files
 
     Private Shared Sub bWorkerDelete_RunWorkerCompleted(ByVal sender As Object, ByVal e As System.ComponentModel.RunWorkerCompletedEventArgs)
       On Error Resume Next
-      Dim ParameterToParse As Integer
-      Dim JobDone As Integer
-      For JobDone = 0 To UBound(bWorkerDelete)
+      Dim FinishedSlot As Integer
+      Dim Slot As Integer
+      For Slot = 0 To UBound(bWorkerDelete)
         ' The finished worker's slot is found by comparing the sender with each stored worker.
-        ' If none matches, ParameterToParse stays 0.
-        If sender.Equals(bWorkerDelete(JobDone)) Then
-          ParameterToParse = JobDone
+        ' If none matches, FinishedSlot stays 0.
+        If sender.Equals(bWorkerDelete(Slot)) Then
+          FinishedSlot = Slot
         End If
       Next
-      FileOperationDelete(ParameterToParse) = New SystemCommons.SHFILEOPSTRUCT
+      FileOperationDelete(FinishedSlot) = New SystemCommons.SHFILEOPSTRUCT
       ' The handlers are detached and the worker is disposed, but its array entry is kept. Later
       ' calls still read it when they count busy workers.
-      RemoveHandler bWorkerDelete(ParameterToParse).DoWork, AddressOf bWorkerDelete_DoWork
-      RemoveHandler bWorkerDelete(ParameterToParse).RunWorkerCompleted, AddressOf bWorkerDelete_RunWorkerCompleted
-      bWorkerDelete(ParameterToParse).Dispose()
+      RemoveHandler bWorkerDelete(FinishedSlot).DoWork, AddressOf bWorkerDelete_DoWork
+      RemoveHandler bWorkerDelete(FinishedSlot).RunWorkerCompleted, AddressOf bWorkerDelete_RunWorkerCompleted
+      bWorkerDelete(FinishedSlot).Dispose()
 
       Helper.RaiseMyEvent(ValraBex.Helper.Messkeys.ActionError, ValraBex.Helper.ConnectionTypes.ActionResults, 12,
       0, 0, "", "", "", "", 0, 0)
@@ -426,17 +426,17 @@ Public Class Files
 
     Private Shared Sub bWorker_RunWorkerCompleted(ByVal sender As Object, ByVal e As System.ComponentModel.RunWorkerCompletedEventArgs)
       On Error Resume Next
-      Dim ParameterToParse As Integer
-      Dim JobDone As Integer
-      For JobDone = 0 To UBound(bWorker)
-        If sender.Equals(bWorker(JobDone)) Then
-          ParameterToParse = JobDone
+      Dim FinishedSlot As Integer
+      Dim Slot As Integer
+      For Slot = 0 To UBound(bWorker)
+        If sender.Equals(bWorker(Slot)) Then
+          FinishedSlot = Slot
         End If
       Next
-      FileOperationCopy(ParameterToParse) = New SystemCommons.SHFILEOPSTRUCT
-      RemoveHandler bWorker(ParameterToParse).DoWork, AddressOf bWorker_DoWork
-      RemoveHandler bWorker(ParameterToParse).RunWorkerCompleted, AddressOf bWorker_RunWorkerCompleted
-      bWorker(ParameterToParse).Dispose()
+      FileOperationCopy(FinishedSlot) = New SystemCommons.SHFILEOPSTRUCT
+      RemoveHandler bWorker(FinishedSlot).DoWork, AddressOf bWorker_DoWork
+      RemoveHandler bWorker(FinishedSlot).RunWorkerCompleted, AddressOf bWorker_RunWorkerCompleted
+      bWorker(FinishedSlot).Dispose()
 
       Helper.RaiseMyEvent(ValraBex.Helper.Messkeys.ActionError, ValraBex.Helper.ConnectionTypes.ActionResults, 12,
       0, 0, "", "", "", "", 0, 0)
@@ -707,49 +707,49 @@ ErrHandler:
                                  Optional Args As String = "", Optional IconNumber As Integer = -1,
                                  Optional Hotkey As String = "", Optional StartWindow As Short = -1,
                                  Optional WorkingDirectory As String = "") As Boolean
-      Dim oldpath As IWshRuntimeLibrary.IWshShortcut
+      Dim wshLink As IWshRuntimeLibrary.IWshShortcut
       Try
-        oldpath = CType(New IWshRuntimeLibrary.WshShellClass().CreateShortcut(EditedLinkPath), IWshRuntimeLibrary.IWshShortcut)
+        wshLink = CType(New IWshRuntimeLibrary.WshShellClass().CreateShortcut(EditedLinkPath), IWshRuntimeLibrary.IWshShortcut)
         If TargetFilePath > "" Then
-          oldpath.TargetPath = TargetFilePath
+          wshLink.TargetPath = TargetFilePath
         Else
-          oldpath.TargetPath = Info.FII.Path
+          wshLink.TargetPath = Info.FII.Path
         End If
 
         If StartWindow > -1 Then
-          oldpath.WindowStyle = StartWindow
+          wshLink.WindowStyle = StartWindow
         Else
-          oldpath.WindowStyle = Info.FII.WindowStyle
+          wshLink.WindowStyle = Info.FII.WindowStyle
         End If
 
 
         If ShortCutDescription > "" Then
-          oldpath.Description = ShortCutDescription ' FILEDESC 
+          wshLink.Description = ShortCutDescription ' FILEDESC 
         Else
-          oldpath.Description = Info.FII.Description  ' FILEDESC 
+          wshLink.Description = Info.FII.Description  ' FILEDESC 
         End If
-        If oldpath.Description = "" Then
-          Files.Info.InitFileName(oldpath.TargetPath)
-          oldpath.Description = Files.Info.FileDescription()
+        If wshLink.Description = "" Then
+          Files.Info.InitFileName(wshLink.TargetPath)
+          wshLink.Description = Files.Info.FileDescription()
         End If
 
         If IconNumber > -1 Then
-          oldpath.IconLocation = IconFile & ", " & IconNumber
+          wshLink.IconLocation = IconFile & ", " & IconNumber
         Else
           If IconFile > "" Then
-            oldpath.IconLocation = IconFile
+            wshLink.IconLocation = IconFile
           Else
-            oldpath.IconLocation = Info.FII.IconLocation
+            wshLink.IconLocation = Info.FII.IconLocation
           End If
         End If
 
-        If Args > "" Then oldpath.Arguments = Args Else oldpath.Arguments = Info.FII.AttributesDesc
+        If Args > "" Then wshLink.Arguments = Args Else wshLink.Arguments = Info.FII.AttributesDesc
 
-        If Hotkey > "" Then oldpath.Hotkey = Hotkey Else oldpath.Hotkey = Info.FII.Hotkey
-        If WorkingDirectory > "" Then oldpath.WorkingDirectory = WorkingDirectory Else oldpath.WorkingDirectory = Info.FII.WorkingDirectory
-        If oldpath.WorkingDirectory = "" Then oldpath.WorkingDirectory = Path.GetDirectoryName(oldpath.TargetPath) 'DESTDIRECT
+        If Hotkey > "" Then wshLink.Hotkey = Hotkey Else wshLink.Hotkey = Info.FII.Hotkey
+        If WorkingDirectory > "" Then wshLink.WorkingDirectory = WorkingDirectory Else wshLink.WorkingDirectory = Info.FII.WorkingDirectory
+        If wshLink.WorkingDirectory = "" Then wshLink.WorkingDirectory = Path.GetDirectoryName(wshLink.TargetPath) 'DESTDIRECT
 
-        oldpath.Save()
+        wshLink.Save()
         Return True
       Catch ex As Exception
         ValraBex.Helper.ActionState.ReturnString = ex.Message
@@ -1867,9 +1867,9 @@ SkipIfFolder:
       ' performed in a tight loop.
       Dim myFileStream1 As FileStream
       Dim myFileStream2 As FileStream
-      Dim fileA As Integer
-      Dim fileB As Integer
-      Dim loop1 As Boolean
+      Dim byteA As Integer
+      Dim byteB As Integer
+      Dim sameContents As Boolean
       Try
         ' Invoke the FileStream class to open file1 and file2.
         If SourceFiles <> TargetFile Then
@@ -1889,26 +1889,26 @@ SkipIfFolder:
 
             ' If detailed byte comparison is requested then perform it.
             If DeepCompare Then
-              loop1 = True
+              sameContents = True
               Do
                 ' Read one byte from each file.
-                fileA = myFileStream1.ReadByte()
-                fileB = myFileStream2.ReadByte()
-                If fileA <> fileB Then
+                byteA = myFileStream1.ReadByte()
+                byteB = myFileStream2.ReadByte()
+                If byteA <> byteB Then
                   SoftFunctions.EventDo()
 
                   ' The contents, are different so return false.
-                  loop1 = False
+                  sameContents = False
                   Exit Do
                 End If
-              Loop While fileA <> -1
+              Loop While byteA <> -1
 
               ' Close the files.
               myFileStream1.Close()
               myFileStream1.Dispose()
               myFileStream2.Close()
               myFileStream2.Dispose()
-              Return loop1
+              Return sameContents
             End If
 
             'if lengths are the same we have atleast reached here
@@ -1942,10 +1942,10 @@ SkipIfFolder:
       On Error Resume Next
 
       If (PathToCheck.IndexOfAny(Path.GetInvalidPathChars())) > -1 Then GoTo ErrorHandel
-      Dim RetRes As String = Path.GetFileNameWithoutExtension(PathToCheck)
+      Dim NamePart As String = Path.GetFileNameWithoutExtension(PathToCheck)
 
-      If RetRes > "" Then
-        If RetRes.IndexOfAny(Path.GetInvalidFileNameChars()) > -1 Then
+      If NamePart > "" Then
+        If NamePart.IndexOfAny(Path.GetInvalidFileNameChars()) > -1 Then
           GoTo ErrorHandel
         End If
       End If
@@ -1999,8 +1999,8 @@ ErrorHandel:
     Public Shared Function IsOpen(ByVal vPath As String) As Boolean
 
       Try
-        Dim tx As FileStream = File.Open(vPath, FileMode.Open)
-        tx.Close()
+        Dim fs As FileStream = File.Open(vPath, FileMode.Open)
+        fs.Close()
         Return False
 
       Catch ex As Exception
@@ -2017,22 +2017,22 @@ ErrorHandel:
     Public Shared Function IsFileFromArchive(ByVal PathToExamine As String) As ArchPathStatus
       On Error Resume Next
       Dim ArcType As String = ""
-      Dim ToUpper As String = LCase(PathToExamine)
-      If InStr(ToUpper, ".zip", CompareMethod.Text) > 0 Then ArcType = ".zip"
-      If InStr(ToUpper, ".tar", CompareMethod.Text) > 0 Then ArcType = ".tar"
-      If InStr(ToUpper, ".bzip", CompareMethod.Text) > 0 Then ArcType = ".bzip"
-      If InStr(ToUpper, ".bzip2", CompareMethod.Text) > 0 Then ArcType = ".bzip2"
-      If InStr(ToUpper, ".gz", CompareMethod.Text) > 0 Then ArcType = ".gz"
-      If InStr(ToUpper, ".gzip", CompareMethod.Text) > 0 Then ArcType = ".gzip"
+      Dim LowerPath As String = LCase(PathToExamine)
+      If InStr(LowerPath, ".zip", CompareMethod.Text) > 0 Then ArcType = ".zip"
+      If InStr(LowerPath, ".tar", CompareMethod.Text) > 0 Then ArcType = ".tar"
+      If InStr(LowerPath, ".bzip", CompareMethod.Text) > 0 Then ArcType = ".bzip"
+      If InStr(LowerPath, ".bzip2", CompareMethod.Text) > 0 Then ArcType = ".bzip2"
+      If InStr(LowerPath, ".gz", CompareMethod.Text) > 0 Then ArcType = ".gz"
+      If InStr(LowerPath, ".gzip", CompareMethod.Text) > 0 Then ArcType = ".gzip"
 
-      Dim Saps As ArchPathStatus = Nothing
+      Dim PathStatus As ArchPathStatus = Nothing
 
       If ArcType > "" Then
         ' A path that ends in the extension is the archive itself.
-        If ToUpper.EndsWith(ArcType) Then
-          Saps.IsMainArchiveFile = True
-          Saps.MainPath = PathToExamine
-          Saps.BasePath = ""
+        If LowerPath.EndsWith(ArcType) Then
+          PathStatus.IsMainArchiveFile = True
+          PathStatus.MainPath = PathToExamine
+          PathStatus.BasePath = ""
         Else
           Select Case ArcType
 
@@ -2042,16 +2042,16 @@ ErrorHandel:
               ' .zip and .tar only.
               Dim parsePath As String() = Split(PathToExamine, ArcType & "\")
               If My.Computer.FileSystem.FileExists(parsePath(0) & ArcType) Then
-                Saps.MainPath = parsePath(0) & ArcType
-                Saps.BasePath = parsePath(1)
-                Saps.IsFromWithinArchive = True
+                PathStatus.MainPath = parsePath(0) & ArcType
+                PathStatus.BasePath = parsePath(1)
+                PathStatus.IsFromWithinArchive = True
               End If
           End Select
         End If
 
       End If
 
-      Return Saps
+      Return PathStatus
     End Function
 
 #Region "Static Checks"
@@ -2248,8 +2248,8 @@ ErrorHandel:
 
       Dim i As Integer
       For i = 1 To Helper.cFilesCol.Count
-        Dim objectObj As Helper.ShellFileInfo = Helper.cFilesCol(i)
-        Dim location As String = objectObj.Path
+        Dim ShellItem As Helper.ShellFileInfo = Helper.cFilesCol(i)
+        Dim location As String = ShellItem.Path
         CollectionFileSizes_Shell += My.Computer.FileSystem.
                                      GetFileInfo(location).Length
         If CollectionFileSizes_Shell >= EnoughToCheck And EnoughToCheck > 0 Then
@@ -2359,20 +2359,20 @@ ErrorHandel:
     ''' </summary>
     Public Shared Function IncFileName(ByRef PathToCheck As String) As String
       On Error Resume Next
-      Dim vinfo As Single
+      Dim Number As Single
       Dim FileNameSansExt As String
       Dim tempPath As String
       Dim Gofirth As Boolean = True
-      vinfo = 1 'For new files
+      Number = 1 'For new files
 
       If My.Computer.FileSystem.FileExists(PathToCheck) Then
         FileNameSansExt = Path.GetFileNameWithoutExtension(PathToCheck)
         Do While Gofirth = True
-          vinfo += 1
+          Number += 1
           ' Str puts a leading space before a positive number, and that space forms the gap.
           ' "Report.txt" becomes "Report 2.txt", then "Report 3.txt". A name that does not exist
           ' yet is returned as given.
-          tempPath = Path.Combine(Path.GetDirectoryName(PathToCheck), FileNameSansExt) & Str(vinfo) & Path.GetExtension(PathToCheck)
+          tempPath = Path.Combine(Path.GetDirectoryName(PathToCheck), FileNameSansExt) & Str(Number) & Path.GetExtension(PathToCheck)
           If Not My.Computer.FileSystem.FileExists(tempPath) Then
             IncFileName = tempPath
             Exit Function
@@ -2393,22 +2393,22 @@ ErrorHandel:
     Public Shared Function IncDirName(ByRef PathToCheck As String) As String
       On Error Resume Next
 
-      Dim vinfo As Single
+      Dim Number As Single
       Dim FileNameSansExt As String
       Dim tempPath As String
 
       Dim Gofirth As Boolean = True
 
-      vinfo = 1 'For new files
+      Number = 1 'For new files
 
       If My.Computer.FileSystem.DirectoryExists(PathToCheck) Then
 
         FileNameSansExt = Path.GetFileName(PathToCheck)
         Do While Gofirth = True
-          vinfo += 1
+          Number += 1
           ' For example, "Photos" becomes "Photos (2)", then "Photos (3)", until a free name is
           ' found.
-          tempPath = Path.Combine(Path.GetDirectoryName(PathToCheck), FileNameSansExt) & " " & "(" & vinfo & ")"
+          tempPath = Path.Combine(Path.GetDirectoryName(PathToCheck), FileNameSansExt) & " " & "(" & Number & ")"
 
           If Not My.Computer.FileSystem.DirectoryExists(tempPath) Then
             Return tempPath
@@ -2526,12 +2526,10 @@ ErrorHandel:
       End If
 
 
-      Dim repp1 As String
       Dim DirSep As String = Path.DirectorySeparatorChar.ToString()
       ' An empty ReplaceWith can leave doubled separators, which are collapsed here. Removing
       ' "x" from "C:\x\f.txt" gives "C:\\f.txt" and then "C:\f.txt".
-      repp1 = s.Replace(DirSep & DirSep, DirSep)
-      ReplaceInPath.ReturnString = repp1
+      ReplaceInPath.ReturnString = s.Replace(DirSep & DirSep, DirSep)
       ReplaceInPath.Succes = True
       ReplaceInPath.Proceed = True
 
