@@ -207,17 +207,17 @@ Public Class Cryptography
     ''' </summary>
     Protected Friend Shared Function CheckPass(pass As String) As Boolean
         On Error Resume Next
-        Dim ConfirmPass As String
+        Dim ShortPassMessage As String
         If pass Is Nothing Or Trim(pass) = "" Then
             RaiseMyEvent(Messkeys.Error_1, ConnectionTypes.ActiveX, 126, 88, 0, "", "", "", "", 0, 0)
             ScanResponse = ScanFilesResponse.Aborted
             Return False
         End If
         If pass.Length < 8 Then
-            ConfirmPass = SI(Messkeys.Error_1, 130)
+            ShortPassMessage = SI(Messkeys.Error_1, 130)
             ' The "*" in the message text becomes the minimum length, 8.
-            ConfirmPass = ConfirmPass.Replace("*", "8")
-            RaiseMyEvent(Messkeys.Error_1, ConnectionTypes.SinglePass, ConfirmPass, 0, 0, "", "", "", "", "", 0)
+            ShortPassMessage = ShortPassMessage.Replace("*", "8")
+            RaiseMyEvent(Messkeys.Error_1, ConnectionTypes.SinglePass, ShortPassMessage, 0, 0, "", "", "", "", "", 0)
             RaiseMyEvent(Messkeys.Error_1, ConnectionTypes.Information, 88, 0, 0, "", "", "", "", "", 0)
             ScanResponse = ScanFilesResponse.Aborted
             Return False
