@@ -11,7 +11,7 @@ Friend Class Executors
     ''' <summary>
     ''' Create a simple Key to use.
     ''' </summary>
-    Private Function CreateKey(ByVal Algorithm As AlgorithmEnums, ByVal strPassword As String, ByVal Hashe As HASHEnums, ByVal KeySizo As Integer) As Byte()
+    Private Function CreateKey(ByVal Algorithm As AlgorithmEnums, ByVal strPassword As String, ByVal Hashe As HASHEnums, ByVal KeySize As Integer) As Byte()
         '' Create a key based on strPassword and the salt.
         Dim k() As Byte = Nothing
         '' Convert the text to a byte array.
@@ -26,7 +26,7 @@ Friend Class Executors
             Dim pdb As New Rfc2898DeriveBytes(bytPassword, Salt, 1000)
 
             '' Use that object to get a key.
-            k = pdb.GetBytes(KeySizo / 8)
+            k = pdb.GetBytes(KeySize / 8)
             V4 = pdb.GetBytes(16)
         Catch ex As CryptographicException
             Helper.RaiseMyEvent(Messkeys.LogInfo, ConnectionTypes.Action, 75, ex.Message, 0, "", "", "", "", 0, 0)
