@@ -893,23 +893,23 @@ BrakPrzetwarzania:
         Return DecryptArrayToFile(b, FileToWrite, Pass, DoCheckHeader, vHeader, RedirectPath)
     End Function
     Friend Function CryptographyFileToFile(ByVal FileToEncrypt As String, ByVal Pass As String, ByVal Tryb As Security.Cryptography.CryptoStreamMode, ByVal DoCheckHeader As Boolean, ByRef vHeader As HeaderInfo, ByVal RedirectPath As String, ByVal OnlyForViewing As Boolean) As ActionResults
-        Dim w As New ActionResults
+        Dim Result As New ActionResults
         Dim PosledniInfo As HeaderInfo
 
         If DoCheckHeader Then
             PosledniInfo = ReadHeader(FileToEncrypt, Tryb, False, True)
             If Not PosledniInfo.Proceed Then
-                Return w
+                Return Result
             End If
         Else
             PosledniInfo = vHeader
             If Not PosledniInfo.Proceed Then
-                Return w
+                Return Result
             End If
         End If
         If Tryb = CryptoStreamMode.Read Then
             If Not CheckOriginal(PosledniInfo, Pass) Then
-                Return w
+                Return Result
             End If
         End If
         Dim fsIn As System.IO.FileStream = Nothing
@@ -918,7 +918,7 @@ BrakPrzetwarzania:
         Dim outFileStream As CryptoStream = Nothing
         Helper.ScanResponse = Helper.ScanFilesResponse.Accepted
 
-        w.Succes = True
+        Result.Succes = True
         Try
             Helper.RaiseMyEvent(Messkeys.LogInfo, ConnectionTypes.Operation, IIf(Tryb = CryptoStreamMode.Write, 73, 74), FileToEncrypt, 0, "", "", "", "", 0, 0)
             '' Open the input stream.
@@ -971,7 +971,7 @@ BrakPrzetwarzania:
                 Dim OriginalNazwaPlikuArray() As Byte = System.Text.Encoding.UTF8.GetBytes("IxvonixFileManagerCryptography5")
                 Dim OriginalNazwaPliku() As Byte = EncryptChunkData(PosledniInfo, Pass, OriginalNazwaPlikuArray)
                 If OriginalNazwaPliku Is Nothing Then
-                    w.Succes = False
+                    Result.Succes = False
                     GoTo PrzerwijPracę
                 End If
                 binaryWriterHead.Write(CType(OriginalNazwaPliku.Length, UInt32))
@@ -984,7 +984,7 @@ BrakPrzetwarzania:
                         Dim Key() As Byte = CreateKey(PosledniInfo.Alg, Pass, PosledniInfo.Hashe, PosledniInfo.KeySize)
 
                         If Key Is Nothing Then
-                            w.Succes = False
+                            Result.Succes = False
                             GoTo PrzerwijPracę
                         End If
                         alg.Mode = CipherMode.CBC
@@ -999,7 +999,7 @@ BrakPrzetwarzania:
                         Dim Key() As Byte = CreateKey(PosledniInfo.Alg, Pass, PosledniInfo.Hashe, PosledniInfo.KeySize)
 
                         If Key Is Nothing Then
-                            w.Succes = False
+                            Result.Succes = False
                             GoTo PrzerwijPracę
                         End If
                         alg.Mode = CipherMode.CBC
@@ -1013,7 +1013,7 @@ BrakPrzetwarzania:
                         Dim alg As New TripleDESCryptoServiceProvider
                         Dim Key() As Byte = CreateKey(PosledniInfo.Alg, Pass, PosledniInfo.Hashe, PosledniInfo.KeySize)
                         If Key Is Nothing Then
-                            w.Succes = False
+                            Result.Succes = False
                             GoTo PrzerwijPracę
                         End If
                         alg.Mode = CipherMode.CBC
@@ -1028,7 +1028,7 @@ BrakPrzetwarzania:
                         Dim Key() As Byte = CreateKey(PosledniInfo.Alg, Pass, PosledniInfo.Hashe, PosledniInfo.KeySize)
 
                         If Key Is Nothing Then
-                            w.Succes = False
+                            Result.Succes = False
                             GoTo PrzerwijPracę
                         End If
                         alg.Mode = CipherMode.CBC
@@ -1048,7 +1048,7 @@ BrakPrzetwarzania:
                         Dim alg As New RijndaelManaged
                         Dim Key() As Byte = CreateKey(PosledniInfo.Alg, Pass, PosledniInfo.Hashe, PosledniInfo.KeySize)
                         If Key Is Nothing Then
-                            w.Succes = False
+                            Result.Succes = False
                             GoTo PrzerwijPracę
                         End If
                         alg.Mode = CipherMode.CBC
@@ -1057,7 +1057,7 @@ BrakPrzetwarzania:
                         Dim alg As New DESCryptoServiceProvider
                         Dim Key() As Byte = CreateKey(PosledniInfo.Alg, Pass, PosledniInfo.Hashe, PosledniInfo.KeySize)
                         If Key Is Nothing Then
-                            w.Succes = False
+                            Result.Succes = False
                             GoTo PrzerwijPracę
                         End If
 
@@ -1068,7 +1068,7 @@ BrakPrzetwarzania:
                         Dim alg As New TripleDESCryptoServiceProvider
                         Dim Key() As Byte = CreateKey(PosledniInfo.Alg, Pass, PosledniInfo.Hashe, PosledniInfo.KeySize)
                         If Key Is Nothing Then
-                            w.Succes = False
+                            Result.Succes = False
                             GoTo PrzerwijPracę
                         End If
                         alg.Mode = CipherMode.CBC
@@ -1079,7 +1079,7 @@ BrakPrzetwarzania:
                         Dim alg As New RC2CryptoServiceProvider
                         Dim Key() As Byte = CreateKey(PosledniInfo.Alg, Pass, PosledniInfo.Hashe, PosledniInfo.KeySize)
                         If Key Is Nothing Then
-                            w.Succes = False
+                            Result.Succes = False
                             GoTo PrzerwijPracę
                         End If
                         alg.Mode = CipherMode.CBC
@@ -1098,7 +1098,7 @@ BrakPrzetwarzania:
                 bytesProcessed += chunk
 
                 If Helper.ScanResponse = Helper.ScanFilesResponse.Aborted Then
-                    w.Succes = False
+                    Result.Succes = False
                     Exit While
                 End If
                 Helper.RaiseMyEvent(Messkeys.LogInfo, ConnectionTypes.Progress, CType(bytesProcessed / lgth * 100, Integer), 0, 0, "", "", "", "", 0, 0)
@@ -1124,10 +1124,10 @@ BrakPrzetwarzania:
 
 
         Catch cryptErr1 As CryptographicException
-            w.Succes = False
+            Result.Succes = False
             Helper.RaiseMyEvent(Messkeys.LogInfo, ConnectionTypes.Action, 75, cryptErr1.Message, 0, "", "", "", "", 0, 0)
         Catch ex As System.Exception
-            w.Succes = False
+            Result.Succes = False
             Helper.RaiseMyEvent(Messkeys.LogInfo, ConnectionTypes.Action, 75, ex.Message, 0, "", "", "", "", 0, 0)
 
         Finally
@@ -1144,7 +1144,7 @@ BrakPrzetwarzania:
                 outFileStream.Close()
                 outFileStream.Dispose()
             End If
-            If w.Succes Then
+            If Result.Succes Then
                 If Not OnlyForViewing Then
                     If OPT.OverwriteSource And Not PosledniInfo.Expire Then
                         If Tryb = CryptoStreamMode.Write Then
@@ -1173,26 +1173,26 @@ BrakPrzetwarzania:
             End If
         End Try
 PrzerwijPracę:
-        w.ReturnString = MianaPliku
-        Return w
+        Result.ReturnString = MianaPliku
+        Return Result
     End Function
     ''' <summary>
     ''' Encrypt the file into the shared array, with the header the array path writes.
     ''' </summary>
     Friend Function EncryptFileToArray(ByVal FileToEncrypt As String, ByVal Pass As String, ByRef vHeader As HeaderInfo) As ActionResults
-        Dim w As New ActionResults
+        Dim Result As New ActionResults
         Try
-            w.Succes = CryptographyArrayToArray(IO.File.ReadAllBytes(FileToEncrypt), Pass, CryptoStreamMode.Write, False, vHeader)
+            Result.Succes = CryptographyArrayToArray(IO.File.ReadAllBytes(FileToEncrypt), Pass, CryptoStreamMode.Write, False, vHeader)
         Catch ex As System.Exception
             Helper.RaiseMyEvent(Messkeys.LogInfo, ConnectionTypes.Action, 75, ex.Message, 0, "", "", "", "", 0, 0)
             Helper.ScanResponse = Helper.ScanFilesResponse.Aborted
         End Try
-        Return w
+        Return Result
     End Function
     Friend Function DecryptFileToArray(ByVal FileToDecrypt As String, ByVal Pass As String, ByRef vHeader As HeaderInfo) As ActionResults
-        Dim w As New ActionResults
+        Dim Result As New ActionResults
         If Not CheckOriginal(vHeader, Pass) Then
-            Return w
+            Return Result
         End If
         Dim fsIn As System.IO.FileStream = Nothing
         Dim msOUT As System.IO.MemoryStream = Nothing
@@ -1200,7 +1200,7 @@ PrzerwijPracę:
         Try
             Helper.ScanResponse = Helper.ScanFilesResponse.Accepted
 
-            w.Succes = True
+            Result.Succes = True
             Helper.RaiseMyEvent(Messkeys.LogInfo, ConnectionTypes.Operation, 74, FileToDecrypt, 0, "", "", "", "", 0, 0)
             '' Open the input stream.
             fsIn = New System.IO.FileStream(FileToDecrypt, IO.FileMode.Open, IO.FileAccess.Read)
@@ -1223,7 +1223,7 @@ PrzerwijPracę:
                     Dim alg As New RijndaelManaged
                     Dim Key() As Byte = CreateKey(vHeader.Alg, Pass, vHeader.Hashe, vHeader.KeySize)
                     If Key Is Nothing Then
-                        w.Succes = False
+                        Result.Succes = False
                         GoTo PrzerwijPracę
                     End If
                     alg.Mode = CipherMode.CBC
@@ -1238,7 +1238,7 @@ PrzerwijPracę:
                     Dim alg As New DESCryptoServiceProvider
                     Dim Key() As Byte = CreateKey(vHeader.Alg, Pass, vHeader.Hashe, vHeader.KeySize)
                     If Key Is Nothing Then
-                        w.Succes = False
+                        Result.Succes = False
                         GoTo PrzerwijPracę
                     End If
                     alg.Mode = CipherMode.CBC
@@ -1252,7 +1252,7 @@ PrzerwijPracę:
                     Dim alg As New TripleDESCryptoServiceProvider
                     Dim Key() As Byte = CreateKey(vHeader.Alg, Pass, vHeader.Hashe, vHeader.KeySize)
                     If Key Is Nothing Then
-                        w.Succes = False
+                        Result.Succes = False
                         GoTo PrzerwijPracę
                     End If
                     alg.Mode = CipherMode.CBC
@@ -1267,7 +1267,7 @@ PrzerwijPracę:
                     Dim alg As New RC2CryptoServiceProvider
                     Dim Key() As Byte = CreateKey(vHeader.Alg, Pass, vHeader.Hashe, vHeader.KeySize)
                     If Key Is Nothing Then
-                        w.Succes = False
+                        Result.Succes = False
                         GoTo PrzerwijPracę
                     End If
                     alg.Mode = CipherMode.CBC
@@ -1290,7 +1290,7 @@ PrzerwijPracę:
                 bytesProcessed += chunk
 
                 If Helper.ScanResponse = Helper.ScanFilesResponse.Aborted Then
-                    w.Succes = False
+                    Result.Succes = False
                     Exit While
                 End If
                 Helper.RaiseMyEvent(Messkeys.LogInfo, ConnectionTypes.Progress, CType(bytesProcessed / lgth * 100, Integer), 0, 0, "", "", "", "", 0, 0)
@@ -1308,10 +1308,10 @@ PrzerwijPracę:
             msOUT = Nothing
             outFileStream = Nothing
         Catch cryptErr1 As CryptographicException
-            w.Succes = False
+            Result.Succes = False
             Helper.RaiseMyEvent(Messkeys.LogInfo, ConnectionTypes.Action, 75, cryptErr1.Message, 0, "", "", "", "", 0, 0)
         Catch ex As System.Exception
-            w.Succes = False
+            Result.Succes = False
             Helper.RaiseMyEvent(Messkeys.LogInfo, ConnectionTypes.Action, 75, ex.Message, 0, "", "", "", "", 0, 0)
 
         Finally
@@ -1328,14 +1328,14 @@ PrzerwijPracę:
                 msOUT.Close()
                 msOUT.Dispose()
             End If
-            If w.Succes Then
+            If Result.Succes Then
                 Helper.RaiseMyEvent(Messkeys.LogInfo, ConnectionTypes.Status, 77, FileToDecrypt, 0, "", "", "", "", 0, 0)
             Else
                 Helper.ScanResponse = Helper.ScanFilesResponse.Aborted
             End If
         End Try
 PrzerwijPracę:
-        Return w
+        Return Result
     End Function
     Friend Function EncryptArrayToFile(ByVal ArrayToEncrypt() As Byte, ByVal FileToWrite As String, ByVal Pass As String, ByVal DoCheckHeader As Boolean, ByRef vHeader As HeaderInfo, Optional ByVal RedirectPath As String = "") As Boolean
         Dim PosledniInfo As HeaderInfo = ReadHeader(FileToWrite, CryptoStreamMode.Write, False, True)
