@@ -1167,8 +1167,8 @@ BrakPrzetwarzania:
             Else
                 Helper.ScanResponse = Helper.ScanFilesResponse.Aborted
                 If MianaPliku > "" And MianaPliku <> FileToEncrypt Then
-                    Dim fs2 As New IO.FileInfo(MianaPliku)
-                    fs2.Delete()
+                    Dim TargetFile As New IO.FileInfo(MianaPliku)
+                    TargetFile.Delete()
                 End If
             End If
         End Try
