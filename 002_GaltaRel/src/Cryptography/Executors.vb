@@ -470,10 +470,10 @@ BrakPrzetwarzania:
                 binaryWriterHead = Nothing
                 Dim OdczytanaNaglowek As Integer = CType(msHead.Position, Int32)
                 msHead.Position = 0
-                Dim FilePlusHead(CType(SourceArray.Length - 1 + OdczytanaNaglowek, Int32)) As Byte
+                Dim FilePlusHead(SourceArray.Length - 1 + OdczytanaNaglowek) As Byte
                 msOUT.Write(FilePlusHead, 0, FilePlusHead.Length)
                 msOUT.Position = 0
-                Dim Head(CType(OdczytanaNaglowek - 1, Int32)) As Byte
+                Dim Head(OdczytanaNaglowek - 1) As Byte
                 msHead.Read(Head, 0, OdczytanaNaglowek)
                 msOUT.Write(Head, 0, Head.Length)
                 FilePlusHead = Nothing
@@ -548,7 +548,7 @@ BrakPrzetwarzania:
                 msIN.Position = HaveReadHeader.AfterHeaderPosition
                 bytesProcessed = HaveReadHeader.AfterHeaderPosition
 
-                Dim PlustHead(CType(SourceArray.Length - 1 - HaveReadHeader.AfterHeaderPosition, Int32)) As Byte
+                Dim PlustHead(SourceArray.Length - 1 - HaveReadHeader.AfterHeaderPosition) As Byte
                 msOUT.Write(PlustHead, 0, PlustHead.Length)
                 msOUT.Position = 0
                 PlustHead = Nothing
@@ -648,7 +648,7 @@ BrakPrzetwarzania:
             FileByte = msOUT.ToArray
 
             If Tryb = CryptoStreamMode.Read AndAlso HaveReadHeader.Header = "IxvonixFileManagerCryptography5" Then
-                ReDim Preserve FileByte(CType(HaveReadHeader.SourceLenght - 1, Integer))
+                ReDim Preserve FileByte(HaveReadHeader.SourceLenght - 1)
 
             End If
 
