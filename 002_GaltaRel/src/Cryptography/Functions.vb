@@ -207,13 +207,13 @@ Public Class Functions
         Dim Error30 As Boolean = False
         Dim HashString As String = ""
 
-        Dim SearchCryptoKeyArray() As Char = TextToGetFrom.ToCharArray()
-        Dim SearchCryptoKeyArrayUB As Integer = SearchCryptoKeyArray.GetUpperBound(0)
-        Dim SearchCryptoKeyArrayByte(0 To SearchCryptoKeyArrayUB) As Byte
-        For X As Integer = 0 To SearchCryptoKeyArray.GetUpperBound(0)
-            SearchCryptoKeyArrayByte(X) = CByte(Asc(SearchCryptoKeyArray(X)) And &HFF)
+        Dim TextChars() As Char = TextToGetFrom.ToCharArray()
+        Dim TextCharsUB As Integer = TextChars.GetUpperBound(0)
+        Dim TextCharBytes(0 To TextCharsUB) As Byte
+        For X As Integer = 0 To TextChars.GetUpperBound(0)
+            TextCharBytes(X) = CByte(Asc(TextChars(X)) And &HFF)
         Next
-        Dim inputPathAraay() As Byte = System.Text.Encoding.UTF8.GetBytes(TextToGetFrom)
+        Dim inputTextArray() As Byte = System.Text.Encoding.UTF8.GetBytes(TextToGetFrom)
 
         Try
             Helper.RaiseMyEvent(Messkeys.Info, ConnectionTypes.InfoBarBottom, LNG.CrtHash, 0, 0, "", "", "", "", 0, 0)
@@ -221,22 +221,22 @@ Public Class Functions
             Select Case Hashe
                 Case HASHEnums.SHA512
                     Dim HashObject As New SHA512Managed
-                    HashByte = HashObject.ComputeHash(inputPathAraay)
+                    HashByte = HashObject.ComputeHash(inputTextArray)
                 Case HASHEnums.SHA384
                     Dim HashObject As New SHA384Managed
-                    HashByte = HashObject.ComputeHash(inputPathAraay)
+                    HashByte = HashObject.ComputeHash(inputTextArray)
 
                 Case HASHEnums.SHA256
                     Dim HashObject As New SHA256Managed
-                    HashByte = HashObject.ComputeHash(inputPathAraay)
+                    HashByte = HashObject.ComputeHash(inputTextArray)
 
                 Case HASHEnums.SHA1
                     Dim HashObject As New SHA1Managed
-                    HashByte = HashObject.ComputeHash(inputPathAraay)
+                    HashByte = HashObject.ComputeHash(inputTextArray)
 
                 Case HASHEnums.MD5
                     Dim HashObject As New System.Security.Cryptography.MD5CryptoServiceProvider
-                    HashByte = HashObject.ComputeHash(inputPathAraay)
+                    HashByte = HashObject.ComputeHash(inputTextArray)
             End Select
 
         Catch ex As Exception
