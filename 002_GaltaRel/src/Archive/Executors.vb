@@ -33,16 +33,16 @@ Public Class Executors : Inherits ArchHelper
         Dim myArchive_FactoryEntry As ICSharpCode.SharpZipLib.Zip.ZipEntryFactory
         Dim Password As String
         Dim TotalDataToScan As Long
-        Dim ACullmtvly As Long
+        Dim BytesDone As Long
         Dim MyUsePasord As Boolean
-        Dim BuffySize As Integer
+        Dim BufferSize As Integer
         Try
             Password = ""
             ScanResponse = ScanFilesResponse.Accepted
             ' The total size of the selection serves both as the progress denominator and to
             ' decide whether to show progress at all.
             TotalDataToScan = Files.Info.CollectionFileSizes_Shell(0)
-            ACullmtvly = 0
+            BytesDone = 0
             ' Whether to use a password comes from the registry and defaults to False.
             MyUsePasord = CBool(Reg.GetValue(True, "Archiver\ZIP\ZIPPassword", "ZIPUsePass", False))
             If MyUsePasord Then
@@ -110,23 +110,23 @@ Public Class Executors : Inherits ArchHelper
                         ' header.
                         entry.Size = fs.Length
                         myArchiveStream.PutNextEntry(entry)
-                        BuffySize = OPT.BufferSize
+                        BufferSize = OPT.BufferSize
                         ' The buffer shrinks to the file length for small files. A zero-length
                         ' file gets an empty buffer, and the loop ends at once with an empty
                         ' entry.
-                        If BuffySize > fs.Length Then BuffySize = CInt(fs.Length)
+                        If BufferSize > fs.Length Then BufferSize = CInt(fs.Length)
                         Dim proceed As Boolean = False
                         Do
                             ' Abort is checked before and after each block, so it takes effect
                             ' within one buffer.
                             If ScanResponse = ScanFilesResponse.Aborted Then Exit Do
-                            Dim buffor(BuffySize - 1) As Byte
-                            Dim i As Integer = fs.Read(buffor, 0, BuffySize)
+                            Dim buffor(BufferSize - 1) As Byte
+                            Dim i As Integer = fs.Read(buffor, 0, BufferSize)
                             If i <= 0 Then Exit Do
                             myArchiveStream.Write(buffor, 0, i)
                             If TotalDataToScan > 1048576 Then
-                                ACullmtvly += i
-                                RaiseMyEvent(ValraBex.Helper.Messkeys.Progress, ValraBex.Helper.ConnectionTypes.ProgressBar, PercentOf(ACullmtvly, TotalDataToScan))
+                                BytesDone += i
+                                RaiseMyEvent(ValraBex.Helper.Messkeys.Progress, ValraBex.Helper.ConnectionTypes.ProgressBar, PercentOf(BytesDone, TotalDataToScan))
                             End If
                             If ScanResponse = ScanFilesResponse.Aborted Then
                                 Exit Do
@@ -171,7 +171,7 @@ Public Class Executors : Inherits ArchHelper
         Dim BufferSize As Integer
         Dim FileCount As Integer
         Dim FileCountExtract As Integer
-        Dim ACullmtvly As Long
+        Dim BytesDone As Long
         Dim FilesSizeInBytes As Long = 0
         Dim ArchUnc As Boolean
         'Get files size in zip before extract
@@ -222,7 +222,7 @@ Public Class Executors : Inherits ArchHelper
         DestinationFolder = Folders.IfDirDontExistCreate(DestinationFolder)
         FileCount = 0
         FileCountExtract = 0
-        ACullmtvly = 0
+        BytesDone = 0
         Try
             Using s As New ICSharpCode.SharpZipLib.Zip.ZipInputStream(File.OpenRead(ZipFilePath))
                 RaiseMyEvent(ValraBex.Helper.Messkeys.Progress, ValraBex.Helper.ConnectionTypes.TaskStatus, 83, , , ZipFilePath)
@@ -324,8 +324,8 @@ Public Class Executors : Inherits ArchHelper
                                         End If
                                         ofs.Write(Bfer, 0, i)
                                         If FilesSizeInBytes > BufferSize Then
-                                            ACullmtvly += i
-                                            RaiseMyEvent(ValraBex.Helper.Messkeys.Progress, ValraBex.Helper.ConnectionTypes.ProgressBar, PercentOf(ACullmtvly, FilesSizeInBytes))
+                                            BytesDone += i
+                                            RaiseMyEvent(ValraBex.Helper.Messkeys.Progress, ValraBex.Helper.ConnectionTypes.ProgressBar, PercentOf(BytesDone, FilesSizeInBytes))
                                         End If
                                         EventDo()
                                     Loop
@@ -415,7 +415,7 @@ Public Class Executors : Inherits ArchHelper
         Dim theEntry As ICSharpCode.SharpZipLib.Zip.ZipEntry
         Dim proceed As Boolean
         Dim fFile As String
-        Dim i As Integer
+        Dim BytesDone As Integer
         Dim newPath As String
         Dim rest As ValraBex.Helper.ActionResults
         Dim BufferSize As Integer
@@ -514,8 +514,8 @@ Public Class Executors : Inherits ArchHelper
                                         End If
                                         ofs.Write(Bfer, 0, i_f)
                                         If FilesSizeInBytes > 1048576 Then
-                                            i += i_f
-                                            RaiseMyEvent(ValraBex.Helper.Messkeys.Progress, ValraBex.Helper.ConnectionTypes.ProgressBar, PercentOf(i, FilesSizeInBytes))
+                                            BytesDone += i_f
+                                            RaiseMyEvent(ValraBex.Helper.Messkeys.Progress, ValraBex.Helper.ConnectionTypes.ProgressBar, PercentOf(BytesDone, FilesSizeInBytes))
                                         End If
                                         EventDo()
                                     Loop
@@ -1162,7 +1162,7 @@ Public Class Executors : Inherits ArchHelper
         Dim BufferSize As Integer
         Dim FileCount As Integer
         Dim FileCountExtract As Integer
-        Dim ACullmtvly As Long
+        Dim BytesDone As Long
         Dim FilesSizeInBytes As Long = 0
         Dim ArchUnc As Boolean
         'Get files size in tar before extract
@@ -1200,7 +1200,7 @@ Public Class Executors : Inherits ArchHelper
         DestinationFolder = Folders.IfDirDontExistCreate(DestinationFolder)
         FileCount = 0
         FileCountExtract = 0
-        ACullmtvly = 0
+        BytesDone = 0
         Try
             Using s As New ICSharpCode.SharpZipLib.Tar.TarInputStream(File.OpenRead(TarFilePath))
                 RaiseMyEvent(ValraBex.Helper.Messkeys.Progress, ValraBex.Helper.ConnectionTypes.TaskStatus, 83, , , TarFilePath)
@@ -1280,8 +1280,8 @@ Public Class Executors : Inherits ArchHelper
                                         End If
                                         ofs.Write(Bfer, 0, i)
                                         If FilesSizeInBytes > BufferSize Then
-                                            ACullmtvly += i
-                                            RaiseMyEvent(ValraBex.Helper.Messkeys.Progress, ValraBex.Helper.ConnectionTypes.ProgressBar, PercentOf(ACullmtvly, FilesSizeInBytes))
+                                            BytesDone += i
+                                            RaiseMyEvent(ValraBex.Helper.Messkeys.Progress, ValraBex.Helper.ConnectionTypes.ProgressBar, PercentOf(BytesDone, FilesSizeInBytes))
                                         End If
                                         EventDo()
                                     Loop
@@ -1319,12 +1319,12 @@ Public Class Executors : Inherits ArchHelper
         Dim Scurrent As String
         Dim myArchive_FactoryEntry As ICSharpCode.SharpZipLib.Zip.ZipNameTransform
         Dim TotalDataToScan As Long
-        Dim ACullmtvly As Long
-        Dim BuffySize As Integer
+        Dim BytesDone As Long
+        Dim BufferSize As Integer
         Try
             ScanResponse = ScanFilesResponse.Accepted
             TotalDataToScan = Files.Info.CollectionFileSizes_Shell(0)
-            ACullmtvly = 0
+            BytesDone = 0
             If TotalDataToScan > 1048576 Then
                 RaiseMyEvent(ValraBex.Helper.Messkeys.Progress, ValraBex.Helper.ConnectionTypes.MyEvents, , , , , , , "openprogress")
             End If
@@ -1369,19 +1369,19 @@ Public Class Executors : Inherits ArchHelper
                         ' CloseEntry.
                         tarEntry.Size = fs.Length
                         myTar.PutNextEntry(tarEntry)
-                        BuffySize = OPT.BufferSize
-                        If BuffySize > fs.Length Then BuffySize = CInt(fs.Length)
+                        BufferSize = OPT.BufferSize
+                        If BufferSize > fs.Length Then BufferSize = CInt(fs.Length)
                         Do
                             If ScanResponse = ScanFilesResponse.Aborted Then Exit Do
-                            Dim Bfer(BuffySize - 1) As Byte
-                            Dim i As Integer = fs.Read(Bfer, 0, BuffySize)
+                            Dim Bfer(BufferSize - 1) As Byte
+                            Dim i As Integer = fs.Read(Bfer, 0, BufferSize)
                             If i <= 0 Then
                                 Exit Do
                             End If
                             myTar.Write(Bfer, 0, i)
                             If TotalDataToScan > 1048576 Then
-                                ACullmtvly += i
-                                RaiseMyEvent(ValraBex.Helper.Messkeys.Progress, ValraBex.Helper.ConnectionTypes.ProgressBar, PercentOf(ACullmtvly, TotalDataToScan))
+                                BytesDone += i
+                                RaiseMyEvent(ValraBex.Helper.Messkeys.Progress, ValraBex.Helper.ConnectionTypes.ProgressBar, PercentOf(BytesDone, TotalDataToScan))
                             End If
                             EventDo()
                         Loop
@@ -1425,7 +1425,7 @@ Public Class Executors : Inherits ArchHelper
            ByVal ForceOverwriteForViewer As Boolean, _
            Optional ByVal NewName As String = "") As Boolean
         Dim Failed As Boolean
-        Dim ACullmtvly As Integer
+        Dim BytesDone As Integer
         LoadArchOpt()
         Dim FileCount As Integer = 0
         Dim FileCountExtract As Integer = 0
@@ -1544,8 +1544,8 @@ Public Class Executors : Inherits ArchHelper
                                         End If
                                         ofs.Write(Bfer, 0, i_f)
                                         If FilesSizeInBytes > 1048576 Then
-                                            ACullmtvly += i_f
-                                            RaiseMyEvent(ValraBex.Helper.Messkeys.Progress, ValraBex.Helper.ConnectionTypes.ProgressBar, PercentOf(ACullmtvly, FilesSizeInBytes))
+                                            BytesDone += i_f
+                                            RaiseMyEvent(ValraBex.Helper.Messkeys.Progress, ValraBex.Helper.ConnectionTypes.ProgressBar, PercentOf(BytesDone, FilesSizeInBytes))
                                         End If
                                         EventDo()
                                     Loop
