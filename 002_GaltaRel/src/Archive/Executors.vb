@@ -243,24 +243,23 @@ Public Class Executors : Inherits ArchHelper
                     End If
                     Dim directoryName As String = IO.Path.GetDirectoryName(theEntry.Name)
                     Dim fileName As String = IO.Path.GetFileName(theEntry.Name)
-                    Dim t As String = ""
+                    Dim newPath As String = ""
                     If directoryName.Length > 0 Then
-                        Dim y As String = IO.Path.Combine(DestinationFolder, directoryName)
-                        t = IO.Path.Combine(y, fileName)
+                        newPath = IO.Path.Combine(IO.Path.Combine(DestinationFolder, directoryName), fileName)
                     Else
-                        t = IO.Path.Combine(DestinationFolder, fileName)
+                        newPath = IO.Path.Combine(DestinationFolder, fileName)
                     End If
                     ' Entries whose name resolves outside the destination, for example
                     ' "..\..\x.txt", are skipped without a message and are not counted in
                     ' FileCount.
-                    If Not IsInsideFolder(DestinationFolder, t) Then
+                    If Not IsInsideFolder(DestinationFolder, newPath) Then
                         Continue While
                     End If
                     If theEntry.IsFile Then
                         ' Files go through the decompression filters. Directory entries always
                         ' pass. FileCount counts every file seen and FileCountExtract those that
                         ' passed, giving the "Extracted X of Y" log text.
-                        ArchUnc = Archives.FilterFilesForDeCompression(theEntry.Name, t, theEntry.DateTime, theEntry.ExternalFileAttributes, theEntry.Size, True)
+                        ArchUnc = Archives.FilterFilesForDeCompression(theEntry.Name, newPath, theEntry.DateTime, theEntry.ExternalFileAttributes, theEntry.Size, True)
                         FileCount += 1
                     Else
                         ArchUnc = True
@@ -268,13 +267,13 @@ Public Class Executors : Inherits ArchHelper
                     If ArchUnc Then
                         ' The parent folder is created on demand. A directory's timestamp is set
                         ' only when the folder was created by this entry; for a directory entry
-                        ' the file-name part is empty, so t is the folder itself.
+                        ' the file-name part is empty, so newPath is the folder itself.
                         If directoryName.Length > 0 Then
-                            Dim directoryName2 As String = IO.Path.Combine(DestinationFolder, directoryName)
-                            If Not Directory.Exists(directoryName2) Then
-                                Directory.CreateDirectory(directoryName2)
+                            Dim destDir As String = IO.Path.Combine(DestinationFolder, directoryName)
+                            If Not Directory.Exists(destDir) Then
+                                Directory.CreateDirectory(destDir)
                                 If theEntry.IsDirectory Then
-                                    System.IO.Directory.SetLastWriteTime(t, theEntry.DateTime)
+                                    System.IO.Directory.SetLastWriteTime(newPath, theEntry.DateTime)
                                 End If
                             End If
                         End If
@@ -288,13 +287,13 @@ Public Class Executors : Inherits ArchHelper
                                 ' from IncFileName. Cancel stops the whole extraction, and no
                                 ' success is logged.
                                 If Not OPT.OverwiteDE Then
-                                    If My.Computer.FileSystem.FileExists(t) Then
+                                    If My.Computer.FileSystem.FileExists(newPath) Then
                                         Dim OverwriteOption As MsgBoxResult = SoftFunctions.Message(ValraBex.Helper.Messkeys.Progress, 157, fileName, 99, MsgBoxStyle.Question + MsgBoxStyle.YesNoCancel, SoftName)
                                         If OverwriteOption = MsgBoxResult.Yes Then
                                             OPT.OverwiteDE = True
                                         End If
                                         If OverwriteOption = MsgBoxResult.No Then
-                                            t = Files.MiscFileRoutines.IncFileName(t)
+                                            newPath = Files.MiscFileRoutines.IncFileName(newPath)
                                         End If
                                         If OverwriteOption = MsgBoxResult.Cancel Then
                                             RaiseMyEvent(ValraBex.Helper.Messkeys.MsgBox, ValraBex.Helper.ConnectionTypes.LogAction, 37)
@@ -305,10 +304,10 @@ Public Class Executors : Inherits ArchHelper
                                 End If
                                 ' The existing file, if overwrite was accepted, goes to the
                                 ' Recycle Bin rather than being truncated in place.
-                                If My.Computer.FileSystem.FileExists(t) Then
-                                    My.Computer.FileSystem.DeleteFile(t, FileIO.UIOption.OnlyErrorDialogs, FileIO.RecycleOption.SendToRecycleBin, FileIO.UICancelOption.ThrowException)
+                                If My.Computer.FileSystem.FileExists(newPath) Then
+                                    My.Computer.FileSystem.DeleteFile(newPath, FileIO.UIOption.OnlyErrorDialogs, FileIO.RecycleOption.SendToRecycleBin, FileIO.UICancelOption.ThrowException)
                                 End If
-                                Using ofs As Stream = File.Create(t)
+                                Using ofs As Stream = File.Create(newPath)
                                     ' The buffer shrinks to the entry size for small entries; for
                                     ' example, a 100-byte entry with a 65536-byte option gets a
                                     ' 100-byte buffer. A zero-length entry gets an empty buffer,
@@ -332,7 +331,7 @@ Public Class Executors : Inherits ArchHelper
                                 End Using
                                 ' The timestamp is set after the output stream is closed, because
                                 ' a later write would move it again.
-                                File.SetLastWriteTime(t, theEntry.DateTime)
+                                File.SetLastWriteTime(newPath, theEntry.DateTime)
                                 ' The buffer size is restored so that one small entry does not
                                 ' shrink the buffer for the entries after it.
                                 BufferSize = OPT.BufferSize
@@ -490,12 +489,12 @@ Public Class Executors : Inherits ArchHelper
                                     End If
                                 End If
                                 If proceed Then
-                                    Dim directoryName2 As String = IO.Path.GetDirectoryName(newPath)
+                                    Dim destDir As String = IO.Path.GetDirectoryName(newPath)
                                     ' Paths of 3 characters or fewer, such as "C:\", are drive
                                     ' roots and are never created.
-                                    If directoryName2 > "" And directoryName2.Length > 3 Then
-                                        If Not Directory.Exists(directoryName2) Then
-                                            Directory.CreateDirectory(directoryName2)
+                                    If destDir > "" And destDir.Length > 3 Then
+                                        If Not Directory.Exists(destDir) Then
+                                            Directory.CreateDirectory(destDir)
                                         End If
                                     End If
                                     BufferSize = OPT.BufferSize
@@ -747,9 +746,9 @@ Public Class Executors : Inherits ArchHelper
                         proceed = False
                         Dim filePath As String = cFilesCol(xidx)
                         If filePath.EndsWith("/") Then
-                            Dim OneX As String = Replace(theEntry.Name, "/", "\")
-                            Dim TwoX As String = Replace(filePath, "/", "\")
-                            If InStr(OneX, TwoX) > 0 Then
+                            Dim entryPath As String = Replace(theEntry.Name, "/", "\")
+                            Dim folderPath As String = Replace(filePath, "/", "\")
+                            If InStr(entryPath, folderPath) > 0 Then
                                 proceed = True
                             End If
                         ElseIf filePath = theEntry.Name Then
@@ -759,8 +758,8 @@ Public Class Executors : Inherits ArchHelper
                             If theEntry.IsCrypted Then
                                 s.Password = HasloSrc
                             End If
-                            Dim directoryName As String = ""
-                            Dim pathToZip As String = IO.Path.GetDirectoryName(theEntry.Name)
+                            Dim newPath As String = ""
+                            Dim directoryName As String = IO.Path.GetDirectoryName(theEntry.Name)
                             Dim fileName As String = IO.Path.GetFileName(theEntry.Name)
                             If NewName > "" And theEntry.IsFile Then fileName = NewName
                             RaiseMyEvent(ValraBex.Helper.Messkeys.Progress, ValraBex.Helper.ConnectionTypes.TaskStatus, 93, fileName)
@@ -768,23 +767,23 @@ Public Class Executors : Inherits ArchHelper
                             ' Builds the target name. Example: entry "docs/a.txt", BasePath "docs"
                             ' and DestBasePath "out" give "docs\a.txt", then "a.txt", then
                             ' "out\a.txt", then "out/a.txt".
-                            If pathToZip.Length > 0 Then
-                                directoryName = IO.Path.Combine(pathToZip, fileName)
+                            If directoryName.Length > 0 Then
+                                newPath = IO.Path.Combine(directoryName, fileName)
                             Else
-                                directoryName = fileName
+                                newPath = fileName
                             End If
-                            If directoryName.StartsWith("\") Then
-                                directoryName = directoryName.Remove(0, 1)
+                            If newPath.StartsWith("\") Then
+                                newPath = newPath.Remove(0, 1)
                             End If
-                            If directoryName.StartsWith(BasePath) Then
-                                directoryName = directoryName.Remove(0, BasePath.Length)
+                            If newPath.StartsWith(BasePath) Then
+                                newPath = newPath.Remove(0, BasePath.Length)
                             End If
-                            If directoryName.StartsWith("\") Then
-                                directoryName = directoryName.Remove(0, 1)
+                            If newPath.StartsWith("\") Then
+                                newPath = newPath.Remove(0, 1)
                             End If
                             If DestBasePath > "" Then
                                 If DestBasePath.StartsWith("\") Then DestBasePath = DestBasePath.Remove(0, 1)
-                                directoryName = DestBasePath & "\" & directoryName
+                                newPath = DestBasePath & "\" & newPath
                             End If
                             ' The target password is set only when one is given; otherwise the
                             ' target's current setting is left unchanged.
@@ -792,12 +791,12 @@ Public Class Executors : Inherits ArchHelper
                                 outZipFile.Password = HasloDest
                             End If
                             If theEntry.IsFile Then
-                                directoryName = outZipFile.NameTransform.TransformFile(directoryName)
+                                newPath = outZipFile.NameTransform.TransformFile(newPath)
                                 FileCount += 1
-                                If outZipFile.FindEntry(directoryName, True) > -1 Then
+                                If outZipFile.FindEntry(newPath, True) > -1 Then
                                     Select Case MyMessSetup.Response
                                         Case MessageResponsesEnum.NoResponse
-                                            MyMes(ValraBex.Helper.Messkeys.MsgBox, 55, directoryName, 54, 2)
+                                            MyMes(ValraBex.Helper.Messkeys.MsgBox, 55, newPath, 54, 2)
                                             Select Case MyMessSetup.Response
                                                 Case MessageResponsesEnum.YesToAll
                                                     proceed = True
@@ -829,7 +828,7 @@ Public Class Executors : Inherits ArchHelper
                                         Dim SourceFileBytes() As Byte = ms.ToArray
                                         Dim m As New Executors.MemoryDataSource(SourceFileBytes)
                                         m.GetSource()
-                                        outZipFile.Add(m, directoryName)
+                                        outZipFile.Add(m, newPath)
                                         FileCountAdd += 1
                                         m = Nothing
                                         RaiseMyEvent(ValraBex.Helper.Messkeys.Progress, ValraBex.Helper.ConnectionTypes.TaskStatus, 7, theEntry.Name)
@@ -838,10 +837,10 @@ Public Class Executors : Inherits ArchHelper
                                 End If
                             End If
                             If theEntry.IsDirectory Then
-                                directoryName = outZipFile.NameTransform.TransformDirectory(directoryName)
-                                If outZipFile.FindEntry(directoryName, True) = -1 Then
+                                newPath = outZipFile.NameTransform.TransformDirectory(newPath)
+                                If outZipFile.FindEntry(newPath, True) = -1 Then
                                     outZipFile.BeginUpdate()
-                                    outZipFile.AddDirectory(directoryName)
+                                    outZipFile.AddDirectory(newPath)
                                     outZipFile.CommitUpdate()
                                 End If
                             End If
@@ -1023,18 +1022,18 @@ Public Class Executors : Inherits ArchHelper
         Dim ArchUnc As Boolean = False
         ' The output is named after the archive minus its last extension. Example: "D:\Out" and
         ' "C:\x\data.csv.bz2" give "D:\Out\data.csv".
-        Dim DestFolderx As String = IO.Path.Combine(DestinationFolder, IO.Path.GetFileNameWithoutExtension(BZipFilePath))
+        Dim DestFilePath As String = IO.Path.Combine(DestinationFolder, IO.Path.GetFileNameWithoutExtension(BZipFilePath))
         Dim OverwriteOption As MsgBoxResult
         If Not OPT.OverwiteDE Then
-            If My.Computer.FileSystem.FileExists(DestFolderx) Then
+            If My.Computer.FileSystem.FileExists(DestFilePath) Then
                 ' The same Yes/No/Cancel rules as Unzip apply: Yes turns on the shared overwrite
                 ' option, No picks a numbered name, and Cancel stops.
-                OverwriteOption = SoftFunctions.Message(ValraBex.Helper.Messkeys.Progress, 157, DestFolderx, 99, MsgBoxStyle.Question + MsgBoxStyle.YesNoCancel, SoftName)
+                OverwriteOption = SoftFunctions.Message(ValraBex.Helper.Messkeys.Progress, 157, DestFilePath, 99, MsgBoxStyle.Question + MsgBoxStyle.YesNoCancel, SoftName)
                 If OverwriteOption = MsgBoxResult.Yes Then
                     OPT.OverwiteDE = True
                 End If
                 If OverwriteOption = MsgBoxResult.No Then
-                    DestFolderx = Files.MiscFileRoutines.IncFileName(DestFolderx)
+                    DestFilePath = Files.MiscFileRoutines.IncFileName(DestFilePath)
                 End If
                 If OverwriteOption = MsgBoxResult.Cancel Then
                     RaiseMyEvent(ValraBex.Helper.Messkeys.MsgBox, ValraBex.Helper.ConnectionTypes.LogAction, 37)
@@ -1043,12 +1042,12 @@ Public Class Executors : Inherits ArchHelper
                 End If
             End If
         End If
-        If My.Computer.FileSystem.FileExists(DestFolderx) Then
-            My.Computer.FileSystem.DeleteFile(DestFolderx, FileIO.UIOption.OnlyErrorDialogs, FileIO.RecycleOption.SendToRecycleBin, FileIO.UICancelOption.ThrowException)
+        If My.Computer.FileSystem.FileExists(DestFilePath) Then
+            My.Computer.FileSystem.DeleteFile(DestFilePath, FileIO.UIOption.OnlyErrorDialogs, FileIO.RecycleOption.SendToRecycleBin, FileIO.UICancelOption.ThrowException)
         End If
         RaiseMyEvent(ValraBex.Helper.Messkeys.Progress, ValraBex.Helper.ConnectionTypes.TaskStatus, 83, , , BZipFilePath)
         Dim fsIn As System.IO.FileStream = System.IO.File.OpenRead(BZipFilePath)
-        Dim outStream As System.IO.FileStream = System.IO.File.Create(DestFolderx)
+        Dim outStream As System.IO.FileStream = System.IO.File.Create(DestFilePath)
         ' With isStreamOwner True, both streams are closed by this call.
         ICSharpCode.SharpZipLib.BZip2.BZip2.Decompress(fsIn, outStream, True)
         fsIn.Close()
@@ -1056,7 +1055,7 @@ Public Class Executors : Inherits ArchHelper
         outStream.Flush()
         outStream.Close()
         outStream.Dispose()
-        RaiseMyEvent(ValraBex.Helper.Messkeys.Progress, ValraBex.Helper.ConnectionTypes.LogStatus, 84, , , DestFolderx)
+        RaiseMyEvent(ValraBex.Helper.Messkeys.Progress, ValraBex.Helper.ConnectionTypes.LogStatus, 84, , , DestFilePath)
     End Sub
     ''' <summary>
     ''' Compresses only the first selected item, since a BZip2 stream holds a single file. An empty
@@ -1096,16 +1095,16 @@ Public Class Executors : Inherits ArchHelper
         On Error Resume Next
         LoadArchOpt()
         Dim ArchUnc As Boolean = False
-        Dim DestFolderx As String = IO.Path.Combine(DestinationFolder, IO.Path.GetFileNameWithoutExtension(ZipFilePath))
+        Dim DestFilePath As String = IO.Path.Combine(DestinationFolder, IO.Path.GetFileNameWithoutExtension(ZipFilePath))
         Dim OverwriteOption As MsgBoxResult
         If Not OPT.OverwiteDE Then
-            If My.Computer.FileSystem.FileExists(DestFolderx) Then
-                OverwriteOption = SoftFunctions.Message(ValraBex.Helper.Messkeys.Progress, 157, DestFolderx, 99, MsgBoxStyle.Question + MsgBoxStyle.YesNoCancel, SoftName)
+            If My.Computer.FileSystem.FileExists(DestFilePath) Then
+                OverwriteOption = SoftFunctions.Message(ValraBex.Helper.Messkeys.Progress, 157, DestFilePath, 99, MsgBoxStyle.Question + MsgBoxStyle.YesNoCancel, SoftName)
                 If OverwriteOption = MsgBoxResult.Yes Then
                     OPT.OverwiteDE = True
                 End If
                 If OverwriteOption = MsgBoxResult.No Then
-                    DestFolderx = Files.MiscFileRoutines.IncFileName(DestFolderx)
+                    DestFilePath = Files.MiscFileRoutines.IncFileName(DestFilePath)
                 End If
                 If OverwriteOption = MsgBoxResult.Cancel Then
                     RaiseMyEvent(ValraBex.Helper.Messkeys.MsgBox, ValraBex.Helper.ConnectionTypes.LogAction, 37)
@@ -1115,12 +1114,12 @@ Public Class Executors : Inherits ArchHelper
             End If
         End If
         ' The existing file goes to the Recycle Bin before a new one is created at that path.
-        If My.Computer.FileSystem.FileExists(DestFolderx) Then
-            My.Computer.FileSystem.DeleteFile(DestFolderx, FileIO.UIOption.OnlyErrorDialogs, FileIO.RecycleOption.SendToRecycleBin, FileIO.UICancelOption.ThrowException)
+        If My.Computer.FileSystem.FileExists(DestFilePath) Then
+            My.Computer.FileSystem.DeleteFile(DestFilePath, FileIO.UIOption.OnlyErrorDialogs, FileIO.RecycleOption.SendToRecycleBin, FileIO.UICancelOption.ThrowException)
         End If
         Dim buffer(4095) As Byte
         Using s As System.IO.Stream = New ICSharpCode.SharpZipLib.GZip.GZipInputStream(System.IO.File.OpenRead(ZipFilePath))
-            Using fs As System.IO.FileStream = System.IO.File.Create(DestFolderx)
+            Using fs As System.IO.FileStream = System.IO.File.Create(DestFilePath)
                 ICSharpCode.SharpZipLib.Core.StreamUtils.Copy(s, fs, buffer)
             End Using
         End Using
@@ -1216,31 +1215,30 @@ Public Class Executors : Inherits ArchHelper
                     End If
                     Dim directoryName As String = IO.Path.GetDirectoryName(theEntry.Name)
                     Dim fileName As String = IO.Path.GetFileName(theEntry.Name)
-                    Dim t As String = ""
+                    Dim newPath As String = ""
                     If directoryName.Length > 0 Then
-                        Dim y As String = IO.Path.Combine(DestinationFolder, directoryName)
-                        t = IO.Path.Combine(y, fileName)
+                        newPath = IO.Path.Combine(IO.Path.Combine(DestinationFolder, directoryName), fileName)
                     Else
-                        t = IO.Path.Combine(DestinationFolder, fileName)
+                        newPath = IO.Path.Combine(DestinationFolder, fileName)
                     End If
                     ' Entries whose name resolves outside the destination are skipped without a
                     ' message and are not counted in FileCount.
-                    If Not IsInsideFolder(DestinationFolder, t) Then
+                    If Not IsInsideFolder(DestinationFolder, newPath) Then
                         Continue While
                     End If
                     If Not theEntry.IsDirectory Then
-                        ArchUnc = Archives.FilterFilesForDeCompression(theEntry.Name, t, theEntry.ModTime, -1, theEntry.Size, True)
+                        ArchUnc = Archives.FilterFilesForDeCompression(theEntry.Name, newPath, theEntry.ModTime, -1, theEntry.Size, True)
                         FileCount += 1
                     Else
                         ArchUnc = True
                     End If
                     If ArchUnc Then
                         If directoryName.Length > 0 Then
-                            Dim directoryName2 As String = IO.Path.Combine(DestinationFolder, directoryName)
-                            If Not Directory.Exists(directoryName2) Then
-                                Directory.CreateDirectory(directoryName2)
+                            Dim destDir As String = IO.Path.Combine(DestinationFolder, directoryName)
+                            If Not Directory.Exists(destDir) Then
+                                Directory.CreateDirectory(destDir)
                                 If theEntry.IsDirectory Then
-                                    System.IO.Directory.SetLastWriteTime(t, theEntry.ModTime)
+                                    System.IO.Directory.SetLastWriteTime(newPath, theEntry.ModTime)
                                 End If
                             End If
                         End If
@@ -1250,13 +1248,13 @@ Public Class Executors : Inherits ArchHelper
                             FileCountExtract += 1
                             If fileName <> String.Empty Then
                                 If Not OPT.OverwiteDE Then
-                                    If My.Computer.FileSystem.FileExists(t) Then
+                                    If My.Computer.FileSystem.FileExists(newPath) Then
                                         Dim OverwriteOption As MsgBoxResult = SoftFunctions.Message(ValraBex.Helper.Messkeys.Progress, 157, fileName, 99, MsgBoxStyle.Question + MsgBoxStyle.YesNoCancel, SoftName)
                                         If OverwriteOption = MsgBoxResult.Yes Then
                                             OPT.OverwiteDE = True
                                         End If
                                         If OverwriteOption = MsgBoxResult.No Then
-                                            t = Files.MiscFileRoutines.IncFileName(t)
+                                            newPath = Files.MiscFileRoutines.IncFileName(newPath)
                                         End If
                                         If OverwriteOption = MsgBoxResult.Cancel Then
                                             RaiseMyEvent(ValraBex.Helper.Messkeys.MsgBox, ValraBex.Helper.ConnectionTypes.LogAction, 37)
@@ -1265,10 +1263,10 @@ Public Class Executors : Inherits ArchHelper
                                         End If
                                     End If
                                 End If
-                                If My.Computer.FileSystem.FileExists(t) Then
-                                    My.Computer.FileSystem.DeleteFile(t, FileIO.UIOption.OnlyErrorDialogs, FileIO.RecycleOption.SendToRecycleBin, FileIO.UICancelOption.ThrowException)
+                                If My.Computer.FileSystem.FileExists(newPath) Then
+                                    My.Computer.FileSystem.DeleteFile(newPath, FileIO.UIOption.OnlyErrorDialogs, FileIO.RecycleOption.SendToRecycleBin, FileIO.UICancelOption.ThrowException)
                                 End If
-                                Using ofs As Stream = File.Create(t)
+                                Using ofs As Stream = File.Create(newPath)
                                     If BufferSize > theEntry.Size Then BufferSize = CInt(theEntry.Size)
                                     Dim proceed As Boolean = False
                                     Do
@@ -1286,7 +1284,7 @@ Public Class Executors : Inherits ArchHelper
                                         EventDo()
                                     Loop
                                 End Using
-                                File.SetLastWriteTime(t, theEntry.ModTime)
+                                File.SetLastWriteTime(newPath, theEntry.ModTime)
                                 BufferSize = OPT.BufferSize
                                 If ScanResponse = ScanFilesResponse.Aborted Then Exit While
                             End If
@@ -1482,16 +1480,16 @@ Public Class Executors : Inherits ArchHelper
                 While Not IsNothing(theEntry)
                     For xidx As Integer = 1 To cFilesCol.Count
                         EventDo()
-                        Dim proceed2 As Boolean = False
+                        Dim proceed As Boolean = False
                         Dim FileCollx As String = cFilesCol(xidx)
-                        Dim newPath1 As String = ""
+                        Dim newPath As String = ""
                         Dim directoryName As String = IO.Path.GetDirectoryName(theEntry.Name)
                         Dim fileName As String = IO.Path.GetFileName(theEntry.Name)
                         If FileCollx = theEntry.Name And Not theEntry.IsDirectory Then
-                            proceed2 = True
+                            proceed = True
                             FileCount += 1
                         End If
-                        If proceed2 Then
+                        If proceed Then
                             If NewName > "" And Not theEntry.IsDirectory Then fileName = NewName
                             RaiseMyEvent(ValraBex.Helper.Messkeys.Progress, ValraBex.Helper.ConnectionTypes.TaskStatus, 93, fileName)
                             EventDo()
@@ -1502,35 +1500,35 @@ Public Class Executors : Inherits ArchHelper
                                 If directoryName.StartsWith("\") Or directoryName.StartsWith("/") Then
                                     directoryName = directoryName.Remove(0, 1)
                                 End If
-                                newPath1 = IO.Path.Combine( _
+                                newPath = IO.Path.Combine( _
                                 IO.Path.Combine(DestinationFolder, directoryName), fileName)
                             Else
-                                newPath1 = IO.Path.Combine(DestinationFolder, fileName)
+                                newPath = IO.Path.Combine(DestinationFolder, fileName)
                             End If
                             If fileName = String.Empty Then Exit For
-                            If Not IsInsideFolder(DestinationFolder, newPath1) Then Exit For
-                            If proceed2 Then
+                            If Not IsInsideFolder(DestinationFolder, newPath) Then Exit For
+                            If proceed Then
                                 If Not ForceOverwriteForViewer Then
-                                    proceed2 = Archives.FilterFilesForDeCompression(theEntry.Name, newPath1, theEntry.ModTime, -1, theEntry.Size, True)
-                                    If proceed2 Then
-                                        Dim rest As ValraBex.Helper.ActionResults = SeeIfTargetCanBeOverwritten(newPath1, False)
+                                    proceed = Archives.FilterFilesForDeCompression(theEntry.Name, newPath, theEntry.ModTime, -1, theEntry.Size, True)
+                                    If proceed Then
+                                        Dim rest As ValraBex.Helper.ActionResults = SeeIfTargetCanBeOverwritten(newPath, False)
                                         If Not rest.Proceed Then
                                             Failed = True
                                             Exit While
                                         End If
-                                        proceed2 = rest.Succes
+                                        proceed = rest.Succes
                                     End If
                                 End If
-                                If proceed2 Then
-                                    Dim directoryName2 As String = IO.Path.GetDirectoryName(newPath1)
-                                    If directoryName2 > "" And directoryName2.Length > 3 Then
-                                        If Not Directory.Exists(directoryName2) Then Directory.CreateDirectory(directoryName2)
+                                If proceed Then
+                                    Dim destDir As String = IO.Path.GetDirectoryName(newPath)
+                                    If destDir > "" And destDir.Length > 3 Then
+                                        If Not Directory.Exists(destDir) Then Directory.CreateDirectory(destDir)
                                     End If
                                     Dim BufferSize As Integer = OPT.BufferSize
                                     If FilesSizeInBytes > 1048576 Then
                                         RaiseMyEvent(ValraBex.Helper.Messkeys.Progress, ValraBex.Helper.ConnectionTypes.MyEvents, , , , , , , "openprogress")
                                     End If
-                                    Dim ofs As Stream = File.Create(newPath1)
+                                    Dim ofs As Stream = File.Create(newPath)
                                     ' The buffer shrinks to the entry size. A zero-length entry
                                     ' gets an empty buffer, so an empty file is written.
                                     If BufferSize > theEntry.Size Then BufferSize = CInt(theEntry.Size)
@@ -1552,7 +1550,7 @@ Public Class Executors : Inherits ArchHelper
                                     ofs.Flush()
                                     ofs.Close()
                                     ofs.Dispose()
-                                    File.SetLastWriteTime(newPath1, theEntry.ModTime)
+                                    File.SetLastWriteTime(newPath, theEntry.ModTime)
                                     BufferSize = OPT.BufferSize
                                 End If
                                 If ScanResponse = ScanFilesResponse.Aborted Or NewName > "" Then
