@@ -308,7 +308,7 @@ Public Class ArchiveLister
     End Function
     '''<summary>Prepares listing Archive .ZIP into internal collection</summary>
     Public Function ListZipArchiveToLister(ByVal FileName As String, ByVal HasloReady As Boolean, ByVal GetThumbs As Boolean) As Boolean
-        Dim ListError As Boolean
+        Dim PasswordAsked As Boolean
         Dim i, j, k, n, folders_size, files_size, folders_count, files_count As Integer
         Dim fi As SHFILEINFO
         Dim ZipInput As ICSharpCode.SharpZipLib.Zip.ZipInputStream
@@ -316,8 +316,8 @@ Public Class ArchiveLister
         Dim isCanceled As Boolean
         Dim ex As Exception
         Dim LItem As Helper.ShellFileInfo
-        Dim LItem1 As ListViewItem
-        Dim EntryStream As ICSharpCode.SharpZipLib.Zip.ZipEntry
+        Dim EntryItem As ListViewItem
+        Dim Entry As ICSharpCode.SharpZipLib.Zip.ZipEntry
         Dim fattrs As SHFILEINFO
         Dim fullFolder As String
         Dim rc() As String
@@ -365,13 +365,13 @@ Public Class ArchiveLister
             folders_size = 5
             ReDim FoldersList(folders_size)
             Do
-                EntryStream = ZipInput.GetNextEntry()
-                If IsNothing(EntryStream) = True Then Exit Do
-                If EntryStream.IsCrypted = True Then
-                    ' The first encrypted entry asks once for the password. ListError then marks
+                Entry = ZipInput.GetNextEntry()
+                If IsNothing(Entry) = True Then Exit Do
+                If Entry.IsCrypted = True Then
+                    ' The first encrypted entry asks once for the password. PasswordAsked then marks
                     ' that it was given, and the stream keeps it for later entries.
                     If HasloReady = False Then
-                        If ListError = False Then
+                        If PasswordAsked = False Then
                             'MessagePlugin
                             Helper.RaiseMyEvent(Messkeys.QuestionMessage, ConnectionTypes.PasswordEncryptionFile, 0, 0, 0, "", "", "", "passarch", FileName, 0)
                             'MessagePlugin
@@ -385,7 +385,7 @@ Public Class ArchiveLister
                             Else
                                 ZipInput.Password = Archives.CurrentPassword
                                 CurrentPassword = Archives.CurrentPassword
-                                ListError = True
+                                PasswordAsked = True
                             End If
                         End If
                     Else
@@ -397,48 +397,48 @@ Public Class ArchiveLister
                 fattrs = New SHFILEINFO
                 LItem = New Helper.ShellFileInfo
                 LItem.Pidl = IntPtr.Zero
-                LItem.Path = EntryStream.Name
+                LItem.Path = Entry.Name
                 ' An entry named *.zip is always listed as a file, even if the archive marks it as
                 ' a directory.
-                If LCase(LItem.Path).EndsWith(".zip") = True Then LItem.IsFolder = False Else LItem.IsFolder = EntryStream.IsDirectory
+                If LCase(LItem.Path).EndsWith(".zip") = True Then LItem.IsFolder = False Else LItem.IsFolder = Entry.IsDirectory
                 LItem.IsArchiveFile = True
                 If LItem.IsFolder = True Then LItem.DisplayName = RemoveSlash(LItem.Path) Else LItem.DisplayName = IO.Path.GetFileName(LItem.Path)
-                LItem1 = New ListViewItem(LItem.DisplayName)
-                LItem1.Name = LItem1.Text
-                LItem.Data2 = EntryStream.CompressedSize
-                LItem.Data1 = EntryStream.Size
+                EntryItem = New ListViewItem(LItem.DisplayName)
+                EntryItem.Name = EntryItem.Text
+                LItem.Data2 = Entry.CompressedSize
+                LItem.Data1 = Entry.Size
                 ' This is a "^"-separated record: format tag, date, encrypted flag, AES key size,
                 ' can-decompress flag, comment, entry index, method, CRC. The leading "ZIP" tells
                 ' it apart from the TAR record.
-                LItem.Data3 = "ZIP^" + EntryStream.DateTime.ToString + "^" + EntryStream.IsCrypted.ToString + "^" + EntryStream.AESKeySize.ToString + "^" + EntryStream.CanDecompress.ToString + "^"
-                LItem.Data3 += CStr(IIf(IsNothing(EntryStream.Comment) = False, EntryStream.Comment, "")) + "^" + EntryStream.ZipFileIndex.ToString + "^" + EntryStream.CompressionMethod.ToString + "^" + EntryStream.Crc.ToString
+                LItem.Data3 = "ZIP^" + Entry.DateTime.ToString + "^" + Entry.IsCrypted.ToString + "^" + Entry.AESKeySize.ToString + "^" + Entry.CanDecompress.ToString + "^"
+                LItem.Data3 += CStr(IIf(IsNothing(Entry.Comment) = False, Entry.Comment, "")) + "^" + Entry.ZipFileIndex.ToString + "^" + Entry.CompressionMethod.ToString + "^" + Entry.Crc.ToString
                 ' Folder entries skip this block. They reach FoldersList only through the
                 ' parent-path loop below.
                 If LItem.IsFolder = False Then
                     LItem.Attribute = IO.FileAttributes.Compressed
-                    If EntryStream.IsCrypted = True Then
+                    If Entry.IsCrypted = True Then
                         LItem.Attribute = LItem.Attribute Or IO.FileAttributes.Encrypted
-                        LItem1.ForeColor = Color.Red
+                        EntryItem.ForeColor = Color.Red
                     End If
                     If IO.Path.HasExtension(LItem.Path) = True Then
                         SHGetFileInfo(IO.Path.GetExtension(LItem.Path), 0, fattrs, cbFileInfo, i)
-                        LItem1.ImageIndex = fattrs.iIcon
-                        LItem1.SubItems.Add(fattrs.szTypeName)
+                        EntryItem.ImageIndex = fattrs.iIcon
+                        EntryItem.SubItems.Add(fattrs.szTypeName)
                     Else
                         SHGetFileInfo("*.*", 0, fattrs, cbFileInfo, k)
-                        LItem1.ImageIndex = fattrs.iIcon
-                        LItem1.SubItems.Add(fattrs.szTypeName)
+                        EntryItem.ImageIndex = fattrs.iIcon
+                        EntryItem.SubItems.Add(fattrs.szTypeName)
                     End If
                     ' The column order is type, size, compressed size, date, encrypted flag, sort
                     ' key. The folder rows below fill the same columns with blanks.
-                    LItem1.SubItems.Add(CurrencyToString(False, EntryStream.Size, CurrencyMethoda.Auto, True)) 'Data1
-                    LItem1.SubItems.Add(CurrencyToString(False, EntryStream.CompressedSize, CurrencyMethoda.Auto, True)) 'Data2
-                    LItem1.SubItems.Add(EntryStream.DateTime.ToString)
-                    LItem1.SubItems.Add(EntryStream.IsCrypted)
-                    LItem1.SubItems.Add("B" & LItem.DisplayName)
+                    EntryItem.SubItems.Add(CurrencyToString(False, Entry.Size, CurrencyMethoda.Auto, True)) 'Data1
+                    EntryItem.SubItems.Add(CurrencyToString(False, Entry.CompressedSize, CurrencyMethoda.Auto, True)) 'Data2
+                    EntryItem.SubItems.Add(Entry.DateTime.ToString)
+                    EntryItem.SubItems.Add(Entry.IsCrypted)
+                    EntryItem.SubItems.Add("B" & LItem.DisplayName)
                     If GetThumbs = True Then LItem.Thumb = GetThumbnail(LItem, 0)
-                    LItem1.Tag = LItem
-                    FilesList(files_count) = LItem1
+                    EntryItem.Tag = LItem
+                    FilesList(files_count) = EntryItem
                     files_count += 1
                     ' Example: 6 slots, indexes 0 to 5. The sixth file makes files_count 6, and
                     ' the array grows to index 10.
@@ -463,26 +463,26 @@ Public Class ArchiveLister
                         ' however many entries sit under it.
                         If Helper.cFoldersCol.Contains(newFolder) = False Then
                             Helper.cFoldersCol.Add(LItem.Path, newFolder)
-                            Dim LItem2 As Helper.ShellFileInfo = New Helper.ShellFileInfo
-                            Dim LItem3 As ListViewItem
-                            LItem2.Pidl = IntPtr.Zero
-                            LItem2.Path = newFolder
-                            LItem2.IsFolder = True
-                            LItem2.IsArchiveFile = True
-                            LItem2.Attribute = IO.FileAttributes.Directory
-                            LItem2.DisplayName = rc(n)
-                            LItem3 = New ListViewItem(LItem2.DisplayName)
-                            LItem3.Name = LItem3.Text
-                            LItem3.ImageIndex = j
-                            LItem3.SubItems.Add(sTypeName)
-                            LItem3.SubItems.Add("") 'Data1
-                            LItem3.SubItems.Add("") 'Data2
-                            LItem3.SubItems.Add("") 'ModDate
-                            LItem3.SubItems.Add("") 'Crc32
-                            LItem3.SubItems.Add("A" & LItem2.DisplayName)
-                            If GetThumbs = True Then LItem2.Thumb = GetThumbnail(LItem2, 0)
-                            LItem3.Tag = LItem2
-                            FoldersList(folders_count) = LItem3
+                            Dim FolderInfo As Helper.ShellFileInfo = New Helper.ShellFileInfo
+                            Dim FolderItem As ListViewItem
+                            FolderInfo.Pidl = IntPtr.Zero
+                            FolderInfo.Path = newFolder
+                            FolderInfo.IsFolder = True
+                            FolderInfo.IsArchiveFile = True
+                            FolderInfo.Attribute = IO.FileAttributes.Directory
+                            FolderInfo.DisplayName = rc(n)
+                            FolderItem = New ListViewItem(FolderInfo.DisplayName)
+                            FolderItem.Name = FolderItem.Text
+                            FolderItem.ImageIndex = j
+                            FolderItem.SubItems.Add(sTypeName)
+                            FolderItem.SubItems.Add("") 'Data1
+                            FolderItem.SubItems.Add("") 'Data2
+                            FolderItem.SubItems.Add("") 'ModDate
+                            FolderItem.SubItems.Add("") 'Crc32
+                            FolderItem.SubItems.Add("A" & FolderInfo.DisplayName)
+                            If GetThumbs = True Then FolderInfo.Thumb = GetThumbnail(FolderInfo, 0)
+                            FolderItem.Tag = FolderInfo
+                            FoldersList(folders_count) = FolderItem
                             folders_count += 1
                             If folders_count > folders_size Then
                                 folders_size += 5
@@ -539,8 +539,8 @@ Public Class ArchiveLister
         Dim isCanceled As Boolean
         Dim ex As Exception
         Dim LItem As Helper.ShellFileInfo
-        Dim LItem1, LItem2 As ListViewItem
-        Dim EntryStream As ICSharpCode.SharpZipLib.Tar.TarEntry
+        Dim EntryItem, FolderItem As ListViewItem
+        Dim Entry As ICSharpCode.SharpZipLib.Tar.TarEntry
         Dim fattrs As SHFILEINFO
         Dim fullFolder As String
         Dim rc() As String
@@ -578,38 +578,38 @@ Public Class ArchiveLister
             v_size = 5
             ReDim FoldersList(v_size)
             Do
-                EntryStream = TarInput.GetNextEntry()
-                If IsNothing(EntryStream) = True Then Exit Do
+                Entry = TarInput.GetNextEntry()
+                If IsNothing(Entry) = True Then Exit Do
                 fattrs = New SHFILEINFO
                 LItem = New Helper.ShellFileInfo
                 LItem.Pidl = IntPtr.Zero
-                LItem.Path = EntryStream.Name
-                If LCase(LItem.Path).EndsWith(".Tar") = True Then LItem.IsFolder = False Else LItem.IsFolder = EntryStream.IsDirectory
+                LItem.Path = Entry.Name
+                If LCase(LItem.Path).EndsWith(".Tar") = True Then LItem.IsFolder = False Else LItem.IsFolder = Entry.IsDirectory
                 LItem.IsArchiveFile = True
                 If LItem.IsFolder = True Then LItem.DisplayName = RemoveSlash(LItem.Path) Else LItem.DisplayName = IO.Path.GetFileName(LItem.Path)
-                LItem1 = New ListViewItem(LItem.DisplayName)
-                LItem1.Name = LItem1.Text
-                LItem.Data2 = EntryStream.Size
-                LItem.Data1 = EntryStream.TarHeader.Size
+                EntryItem = New ListViewItem(LItem.DisplayName)
+                EntryItem.Name = EntryItem.Text
+                LItem.Data2 = Entry.Size
+                LItem.Data1 = Entry.TarHeader.Size
                 ' A "^"-separated record: format tag, modification time, group, user, checksum,
                 ' version, device major, device minor.
-                LItem.Data3 = "TAR^" + EntryStream.ModTime.ToString + "^" + CStr(IIf(IsNothing(EntryStream.GroupName) = False, EntryStream.GroupName, "")) + "^" + CStr(IIf(IsNothing(EntryStream.UserName) = False, EntryStream.UserName, "")) + "^"
-                LItem.Data3 += EntryStream.TarHeader.Checksum.ToString + "^" + CStr(IIf(IsNothing(EntryStream.TarHeader.Version) = False, EntryStream.TarHeader.Version, "")) + "^" + EntryStream.TarHeader.DevMajor.ToString + "^" + EntryStream.TarHeader.DevMinor.ToString
+                LItem.Data3 = "TAR^" + Entry.ModTime.ToString + "^" + CStr(IIf(IsNothing(Entry.GroupName) = False, Entry.GroupName, "")) + "^" + CStr(IIf(IsNothing(Entry.UserName) = False, Entry.UserName, "")) + "^"
+                LItem.Data3 += Entry.TarHeader.Checksum.ToString + "^" + CStr(IIf(IsNothing(Entry.TarHeader.Version) = False, Entry.TarHeader.Version, "")) + "^" + Entry.TarHeader.DevMajor.ToString + "^" + Entry.TarHeader.DevMinor.ToString
                 If LItem.IsFolder = False Then
                     LItem.Attribute = IO.FileAttributes.Compressed
                     j = 17425
                     SHGetFileInfo(IO.Path.GetExtension(LItem.Path), 0, fattrs, cbFileInfo, j)
-                    LItem1.ImageIndex = fattrs.iIcon
-                    LItem1.SubItems.Add(fattrs.szTypeName)
-                    LItem1.SubItems.Add(CurrencyToString(False, EntryStream.TarHeader.Size, CurrencyMethoda.Auto, True)) 'Data1
-                    LItem1.SubItems.Add(CurrencyToString(False, EntryStream.Size, CurrencyMethoda.Auto, True)) 'Data2
-                    LItem1.SubItems.Add(EntryStream.ModTime.ToString)
+                    EntryItem.ImageIndex = fattrs.iIcon
+                    EntryItem.SubItems.Add(fattrs.szTypeName)
+                    EntryItem.SubItems.Add(CurrencyToString(False, Entry.TarHeader.Size, CurrencyMethoda.Auto, True)) 'Data1
+                    EntryItem.SubItems.Add(CurrencyToString(False, Entry.Size, CurrencyMethoda.Auto, True)) 'Data2
+                    EntryItem.SubItems.Add(Entry.ModTime.ToString)
                     ' The encrypted column is always False for TAR rows.
-                    LItem1.SubItems.Add(False)
-                    LItem1.SubItems.Add("B" & LItem.DisplayName)
+                    EntryItem.SubItems.Add(False)
+                    EntryItem.SubItems.Add("B" & LItem.DisplayName)
                     If GetThumbs = True Then LItem.Thumb = GetThumbnail(LItem, 0)
-                    LItem1.Tag = LItem
-                    FilesList(f_count) = LItem1
+                    EntryItem.Tag = LItem
+                    FilesList(f_count) = EntryItem
                     f_count += 1
                     If f_count > f_size Then
                         f_size += 5
@@ -630,25 +630,25 @@ Public Class ArchiveLister
                         newFolder = MakeMyFolderPath(fullFolder)
                         If Helper.cFoldersCol.Contains(newFolder) = False Then
                             Helper.cFoldersCol.Add(LItem.Path, newFolder)
-                            Dim LItem4 As Helper.ShellFileInfo = New Helper.ShellFileInfo
-                            LItem4.Pidl = IntPtr.Zero
-                            LItem4.Path = newFolder
-                            LItem4.IsFolder = True
-                            LItem4.IsArchiveFile = True
-                            LItem4.Attribute = IO.FileAttributes.Directory
-                            LItem4.DisplayName = rc(k)
-                            LItem2 = New ListViewItem(LItem4.DisplayName)
-                            LItem2.Name = LItem2.Text
-                            LItem2.ImageIndex = i
-                            LItem2.SubItems.Add(sTypeName)
-                            LItem2.SubItems.Add("") 'Data1
-                            LItem2.SubItems.Add("") 'Data2
-                            LItem2.SubItems.Add("") 'ModDate
-                            LItem2.SubItems.Add("") 'Crc32
-                            LItem2.SubItems.Add("A" & LItem4.DisplayName)
-                            If GetThumbs = True Then LItem4.Thumb = GetThumbnail(LItem4, 0)
-                            LItem2.Tag = LItem4
-                            FoldersList(v_count) = LItem2
+                            Dim FolderInfo As Helper.ShellFileInfo = New Helper.ShellFileInfo
+                            FolderInfo.Pidl = IntPtr.Zero
+                            FolderInfo.Path = newFolder
+                            FolderInfo.IsFolder = True
+                            FolderInfo.IsArchiveFile = True
+                            FolderInfo.Attribute = IO.FileAttributes.Directory
+                            FolderInfo.DisplayName = rc(k)
+                            FolderItem = New ListViewItem(FolderInfo.DisplayName)
+                            FolderItem.Name = FolderItem.Text
+                            FolderItem.ImageIndex = i
+                            FolderItem.SubItems.Add(sTypeName)
+                            FolderItem.SubItems.Add("") 'Data1
+                            FolderItem.SubItems.Add("") 'Data2
+                            FolderItem.SubItems.Add("") 'ModDate
+                            FolderItem.SubItems.Add("") 'Crc32
+                            FolderItem.SubItems.Add("A" & FolderInfo.DisplayName)
+                            If GetThumbs = True Then FolderInfo.Thumb = GetThumbnail(FolderInfo, 0)
+                            FolderItem.Tag = FolderInfo
+                            FoldersList(v_count) = FolderItem
                             v_count += 1
                             If v_count > v_size Then
                                 v_size += 5
