@@ -203,17 +203,17 @@ Public Class Archives
         Try
             RaiseEvent Connection(Helper.ConnectionTypes.Current, 3, 0, 0, FileName, 0)
 
-            Dim MyList As Integer = 5
-            ReDim FilesList(MyList)
+            Dim ArraySizeMax As Integer = 5
+            ReDim FilesList(ArraySizeMax)
 
-            Dim HojItem As ZipEntry = MyZip.GetNextEntry()
+            Dim TheEntry As ZipEntry = MyZip.GetNextEntry()
             Dim sfi_new As Helper.ShellFileInfo
-            While Not IsNothing(HojItem)
+            While Not IsNothing(TheEntry)
                 Dim returnValueXX As New SystemCommons.SHFILEINFO()
                 sfi_new = New Helper.ShellFileInfo
                 sfi_new.Pidl = IntPtr.Zero
-                sfi_new.Path = HojItem.Name.ToString
-                sfi_new.IsFolder = HojItem.IsDirectory
+                sfi_new.Path = TheEntry.Name.ToString
+                sfi_new.IsFolder = TheEntry.IsDirectory
                 sfi_new.Attribute = IO.FileAttributes.Compressed
                 If sfi_new.IsFolder Then
                     sfi_new.DisplayName = Files.MiscFileRoutines.RemoveSlash(sfi_new.Path)
@@ -237,21 +237,21 @@ Public Class Archives
                     SystemCommons.SHGetFileInfo(Path.GetExtension(sfi_new.Path), 0, returnValueXX, SystemCommons.cbFileInfo, sfi)
                     lvi.ImageIndex = returnValueXX.iIcon
                     lvi.SubItems.Add(returnValueXX.szTypeName)
-                    lvi.SubItems.Add(Mathematic.CurrencyToString(False, CDec(HojItem.Size), Mathematic.CurrencyMethoda.Bytes, True))
-                    lvi.SubItems.Add(Mathematic.CurrencyToString(False, CDec(HojItem.CompressedSize), Mathematic.CurrencyMethoda.Bytes, True))
+                    lvi.SubItems.Add(Mathematic.CurrencyToString(False, CDec(TheEntry.Size), Mathematic.CurrencyMethoda.Bytes, True))
+                    lvi.SubItems.Add(Mathematic.CurrencyToString(False, CDec(TheEntry.CompressedSize), Mathematic.CurrencyMethoda.Bytes, True))
                 End If
 
-                If HojItem.IsCrypted Then
+                If TheEntry.IsCrypted Then
                     sfi_new.Attribute = sfi_new.Attribute Or FileAttributes.Encrypted
                     lvi.ForeColor = Color.Red
                 End If
 
                 ' Using the display text as Name lets ListView key lookups find the item.
                 lvi.Name = lvi.Text
-                sfi_new.Data2 = HojItem.CompressedSize
-                sfi_new.Data1 = HojItem.Size
-                lvi.SubItems.Add(HojItem.DateTime.ToString)
-                lvi.SubItems.Add(CStr(HojItem.IsCrypted))
+                sfi_new.Data2 = TheEntry.CompressedSize
+                sfi_new.Data1 = TheEntry.Size
+                lvi.SubItems.Add(TheEntry.DateTime.ToString)
+                lvi.SubItems.Add(CStr(TheEntry.IsCrypted))
                 lvi.SubItems.Add("B" & sfi_new.DisplayName)
                 ' Tag carries the ShellFileInfo whose Path is the raw entry name.
                 ' UnzipSingleFiles matches selected items through it.
@@ -264,12 +264,12 @@ Public Class Archives
                 ' There are 6 slots at first (0 to 5). Once Nr passes 5, each new entry grows
                 ' the array by one, e.g. Nr = 6 gives FilesList(6) with 7 slots. One spare
                 ' slot always remains.
-                If Nr > MyList Then
+                If Nr > ArraySizeMax Then
                     ReDim Preserve FilesList(Nr)
                     Application.DoEvents()
                 End If
 
-                HojItem = MyZip.GetNextEntry()
+                TheEntry = MyZip.GetNextEntry()
                 returnValueXX = Nothing
             End While
         Catch ex As Exception
@@ -672,14 +672,14 @@ EndPoint:
 
         ' Only the first selected item is compressed. BZip2 holds a single stream.
         Dim strFile As String = CStr(Helper.cFilesCol.Item(1))
-        Dim MyStream2 As FileStream = File.OpenRead(strFile)
+        Dim MyStream As FileStream = File.OpenRead(strFile)
         ' The file is always written with ".bz", e.g. "a.bzip2" becomes "a.bz".
         TargetDestPath = IO.Path.ChangeExtension(TargetDestPath, ".bz")
         Dim MyBZip As FileStream = File.Create(TargetDestPath)
 
-        BZip2.Compress(MyStream2, MyBZip, True, 4096 - 70)
-        MyStream2.Close()
-        MyStream2.Dispose()
+        BZip2.Compress(MyStream, MyBZip, True, 4096 - 70)
+        MyStream.Close()
+        MyStream.Dispose()
         MyBZip.Close()
         MyBZip.Dispose()
 
@@ -805,7 +805,7 @@ EndPoint:
         Dim TarOS As TarOutputStream = New TarOutputStream(New FileStream(TargetDestPath, FileMode.Create, FileAccess.ReadWrite))
         Dim MyEntry As New TarEntry(New TarHeader)
 
-        For i As Integer = 1 To CInt(Helper.cFilesCol.Count)
+        For i As Integer = 1 To Helper.cFilesCol.Count
             SrcEntry = CStr(Helper.cFilesCol.Item(i))
             SrcEntry = SrcEntry.Replace(BaseFolder, "")
 
@@ -815,9 +815,9 @@ EndPoint:
 
             ' CreateEntryFromFile takes size, time and mode from the file on disk. The name is
             ' then replaced with the path relative to BaseFolder.
-            Dim Argl As TarEntry = TarEntry.CreateEntryFromFile(CStr(Helper.cFilesCol.Item(i)))
-            Argl.Name = SrcEntry
-            TarOS.PutNextEntry(Argl)
+            Dim FileEntry As TarEntry = TarEntry.CreateEntryFromFile(CStr(Helper.cFilesCol.Item(i)))
+            FileEntry.Name = SrcEntry
+            TarOS.PutNextEntry(FileEntry)
 
             Dim SrcFileStream As New FileStream(CStr(Helper.cFilesCol(i)), FileMode.Open, FileAccess.Read)
             Dim Lenght As Integer = CInt(SrcFileStream.Length - 1)
