@@ -24,11 +24,11 @@ Public Class FileSearchers
     Private inProgress As Boolean
     Private Ac As Integer
     Private m_iRecCount As Integer
-    Private vExto As String
+    Private CurrExt As String
     Private m_bIncludeSubfolders As Boolean
     Private bHidden As Boolean
     Private bSystem As Boolean
-    Private Allo As Boolean
+    Private Allowed As Boolean
     Private FilesCount As Integer
     Private FoldersCount As Integer
     Private m_osOutputStyle As EFileFinderOutputStyle
@@ -275,14 +275,14 @@ Public Class FileSearchers
             Exit Sub
         Else
             bCurAtrib = wfd.dwFileAttributes
-            Allo = True
+            Allowed = True
             ' When an item is both hidden and system, the system test runs last and decides alone:
             ' the item is kept only if bSystem is set, whatever bHidden says.
-            If (bCurAtrib And System.IO.FileAttributes.Hidden) <> 0 Then Allo = bHidden
-            If (bCurAtrib And System.IO.FileAttributes.System) <> 0 Then Allo = bSystem
+            If (bCurAtrib And System.IO.FileAttributes.Hidden) <> 0 Then Allowed = bHidden
+            If (bCurAtrib And System.IO.FileAttributes.System) <> 0 Then Allowed = bSystem
 
-            If Allo = True Then
-                vExto = System.IO.Path.GetExtension(sFileName)
+            If Allowed = True Then
+                CurrExt = System.IO.Path.GetExtension(sFileName)
 
                 FolderFile = IsFolder(sFolder & sFileName)
                 ' Folders report size 0 and add nothing to CurFileSizes; only files add to the
@@ -315,7 +315,7 @@ Public Class FileSearchers
 
                 ' CurrSize is passed by reference after it has been added to CurFileSizes, so a
                 ' handler that changes it does not change the total.
-                RaiseEvent FoundFile(sFolder & sFileName, bCurAtrib, CurrSize, LastWriteTimeWFD, AccessTimeWFD, CreateTimeWFD, vExto, lpSHFileInfo2.szTypeName, FolderFile)
+                RaiseEvent FoundFile(sFolder & sFileName, bCurAtrib, CurrSize, LastWriteTimeWFD, AccessTimeWFD, CreateTimeWFD, CurrExt, lpSHFileInfo2.szTypeName, FolderFile)
             End If
         End If
     End Sub
@@ -698,7 +698,7 @@ AbortSearch:
             If sFileName = "." Or sFileName = ".." Then
                 'do nothing
             Else
-                vExto = Path.GetExtension(sFileName)
+                CurrExt = Path.GetExtension(sFileName)
                 If IsFolder(Folder & sFileName) = False And LCase(sFileName).Contains(LCase(sFileNamePattern)) Then
                     cFilesCol.Add(Folder & sFileName)
                 Else
@@ -718,7 +718,7 @@ AbortSearch:
                     If sFileName = "." Or sFileName = ".." Then
                         'do nothing
                     Else
-                        vExto = Path.GetExtension(sFileName)
+                        CurrExt = Path.GetExtension(sFileName)
                         If IsFolder(Folder & sFileName) = False And LCase(sFileName).Contains(LCase(sFileNamePattern)) Then
                             cFilesCol.Add(Folder & sFileName)
                         Else
@@ -788,7 +788,7 @@ AbortSearch:
             If sFileName = "." Or sFileName = ".." Then
                 'do nothing
             Else
-                vExto = Path.GetExtension(sFileName)
+                CurrExt = Path.GetExtension(sFileName)
                 If IsFolder(Folder & sFileName) = False And LCase(sFileName).Contains(sFileNamePattern) Then
                     cFilesCol.Add(Folder & sFileName)
                 End If
@@ -808,7 +808,7 @@ AbortSearch:
                     If sFileName = "." Or sFileName = ".." Then
                         'do nothing
                     Else
-                        vExto = Path.GetExtension(sFileName)
+                        CurrExt = Path.GetExtension(sFileName)
                         If IsFolder(Folder & sFileName) = False And LCase(sFileName).Contains(sFileNamePattern) Then
                             cFilesCol.Add(Folder & sFileName)
                         End If
@@ -875,7 +875,7 @@ AbortSearch:
             If sFileName = "." Or sFileName = ".." Then
                 'do nothing
             Else
-                vExto = Path.GetExtension(sFileName)
+                CurrExt = Path.GetExtension(sFileName)
                 If IsFolder(Folder & sFileName) Then
                     cFoldersCol.Add(Folder & sFileName)
                 End If
@@ -894,7 +894,7 @@ AbortSearch:
                     If sFileName = "." Or sFileName = ".." Then
                         'do nothing
                     Else
-                        vExto = Path.GetExtension(sFileName)
+                        CurrExt = Path.GetExtension(sFileName)
                         If IsFolder(Folder & sFileName) Then
                             cFoldersCol.Add(Folder & sFileName)
                         End If
@@ -1066,7 +1066,7 @@ AbortSearch:
             If sFileName = "." Or sFileName = ".." Then
                 'do nothing
             Else
-                vExto = Path.GetExtension(sFileName)
+                CurrExt = Path.GetExtension(sFileName)
                 If IsFolder(Folder & sFileName) = False Then
                     FilesCount += 1
                     ' Keys run "File1", "File2", and so on in section "Files", numbered by the
@@ -1091,7 +1091,7 @@ AbortSearch:
                     If sFileName = "." Or sFileName = ".." Then
                         'do nothing
                     Else
-                        vExto = Path.GetExtension(sFileName)
+                        CurrExt = Path.GetExtension(sFileName)
                         If IsFolder(Folder & sFileName) = False Then
                             FilesCount += 1
                             SaveStrVal("Files", "File" & FilesCount, Folder & sFileName)
