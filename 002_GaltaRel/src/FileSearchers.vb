@@ -302,20 +302,20 @@ Public Class FileSearchers
                 AccessTimeWFD = My.Computer.FileSystem.GetFileInfo(sFolder & sFileName).LastAccessTime
                 CreateTimeWFD = My.Computer.FileSystem.GetFileInfo(sFolder & sFileName).CreationTime
 
-                Dim lpSHFileInfo2 As SystemCommons.SHFILEINFO
-                lpSHFileInfo2 = Nothing
+                Dim lpSHFileInfo As SystemCommons.SHFILEINFO
+                lpSHFileInfo = Nothing
                 If FolderFile Then
                     ' &H400 requests the type name returned in szTypeName. For files, &H10 is
                     ' added so the shell takes the type from the name and the given attributes
                     ' instead of opening the file.
-                    SystemCommons.SHGetFileInfo(sFolder & sFileName, 0, lpSHFileInfo2, Marshal.SizeOf(lpSHFileInfo2), &H400)
+                    SystemCommons.SHGetFileInfo(sFolder & sFileName, 0, lpSHFileInfo, Marshal.SizeOf(lpSHFileInfo), &H400)
                 Else
-                    SystemCommons.SHGetFileInfo(sFolder & sFileName, 0, lpSHFileInfo2, Marshal.SizeOf(lpSHFileInfo2), (&H10 Or &H400))
+                    SystemCommons.SHGetFileInfo(sFolder & sFileName, 0, lpSHFileInfo, Marshal.SizeOf(lpSHFileInfo), (&H10 Or &H400))
                 End If
 
                 ' CurrSize is passed by reference after it has been added to CurFileSizes, so a
                 ' handler that changes it does not change the total.
-                RaiseEvent FoundFile(sFolder & sFileName, bCurAtrib, CurrSize, LastWriteTimeWFD, AccessTimeWFD, CreateTimeWFD, CurrExt, lpSHFileInfo2.szTypeName, FolderFile)
+                RaiseEvent FoundFile(sFolder & sFileName, bCurAtrib, CurrSize, LastWriteTimeWFD, AccessTimeWFD, CreateTimeWFD, CurrExt, lpSHFileInfo.szTypeName, FolderFile)
             End If
         End If
     End Sub
