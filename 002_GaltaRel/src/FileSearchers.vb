@@ -305,12 +305,12 @@ Public Class FileSearchers
                 Dim lpSHFileInfo As SystemCommons.SHFILEINFO
                 lpSHFileInfo = Nothing
                 If FolderFile Then
-                    ' &H400 requests the type name returned in szTypeName. For files, &H10 is
+                    ' &H400 requests the type name returned in szTypeName. For files, USEFILEATTRIBUTES is
                     ' added so the shell takes the type from the name and the given attributes
                     ' instead of opening the file.
                     SystemCommons.SHGetFileInfo(sFolder & sFileName, 0, lpSHFileInfo, Marshal.SizeOf(lpSHFileInfo), &H400)
                 Else
-                    SystemCommons.SHGetFileInfo(sFolder & sFileName, 0, lpSHFileInfo, Marshal.SizeOf(lpSHFileInfo), (&H10 Or &H400))
+                    SystemCommons.SHGetFileInfo(sFolder & sFileName, 0, lpSHFileInfo, Marshal.SizeOf(lpSHFileInfo), (SystemCommons.SHGFI.USEFILEATTRIBUTES Or &H400))
                 End If
 
                 ' CurrSize is passed by reference after it has been added to CurFileSizes, so a
