@@ -504,8 +504,8 @@ Public Class Explorer
             ' DROPEFFECT_MOVE for cut, and 5 is DROPEFFECT_COPY (1) plus DROPEFFECT_LINK (4) for
             ' copy. PasteFiles reads these same two values back, so a change on one side needs the
             ' same change on the other.
-            Dim moveEffect As Byte() = New Byte(3) {CByte(If(cut, 2, 5)), 0, 0, 0}
-            dropEffect.Write(moveEffect, 0, moveEffect.Length)
+            Dim effectBytes As Byte() = New Byte(3) {CByte(If(cut, 2, 5)), 0, 0, 0}
+            dropEffect.Write(effectBytes, 0, effectBytes.Length)
             ' Rewound, so that PasteFiles reads the value from the start of the stream.
             dropEffect.Position = 0
             data.SetData("Preferred DropEffect", dropEffect)
@@ -527,11 +527,11 @@ Public Class Explorer
             ' Only the low byte of the DWORD is read, which equals the whole value for 2 and 5.
             ' Any other value, such as 1 written by another program, matches no Case below, and
             ' the paste then does nothing.
-            Dim flag As Integer = dropEffect.ReadByte()
+            Dim effect As Integer = dropEffect.ReadByte()
             dropEffect.Dispose()
-            Select Case flag
+            Select Case effect
                 Case 2, 5
-                    Dim move As Boolean = (flag = 2)
+                    Dim move As Boolean = (effect = 2)
                     ' Do copy/move file operation
                     Dim StCol As String = ""
 
