@@ -1099,13 +1099,13 @@ Tu:     RaiseEvent Connection(Connections.ProgresOff, "", 0)
                     ' FileAttributes is masked with the Directory flag, so a value of 16 or 48
                     ' gives True and 32 gives False. Items without an extension take the same test
                     ' below.
-                    bsc.IsFolder = CBool(CLng(CLng(she.Properties.System.FileAttributes.Value)) And CLng(System.IO.FileAttributes.Directory))
+                    bsc.IsFolder = CBool(CLng(she.Properties.System.FileAttributes.Value) And CLng(System.IO.FileAttributes.Directory))
             End Select
         Else
-            bsc.IsFolder = CBool(CLng(CLng(she.Properties.System.FileAttributes.Value)) And CLng(System.IO.FileAttributes.Directory))
+            bsc.IsFolder = CBool(CLng(she.Properties.System.FileAttributes.Value) And CLng(System.IO.FileAttributes.Directory))
         End If
-        bsc.IsHidden = CBool(CLng(CLng(she.Properties.System.FileAttributes.Value)) And CLng(System.IO.FileAttributes.Hidden))
-        bsc.SystemFile = CBool(CLng(CLng(she.Properties.System.FileAttributes.Value)) And CLng(System.IO.FileAttributes.System))
+        bsc.IsHidden = CBool(CLng(she.Properties.System.FileAttributes.Value) And CLng(System.IO.FileAttributes.Hidden))
+        bsc.SystemFile = CBool(CLng(she.Properties.System.FileAttributes.Value) And CLng(System.IO.FileAttributes.System))
 
         ' A three-character path ending in ":\", such as "C:\", marks a drive root. "C:\Temp" or a
         ' UNC share root does not.
