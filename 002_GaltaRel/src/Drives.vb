@@ -214,7 +214,7 @@ Public Class Drives
         DriveNumber = Asc(DriveLetter) - 65
         DriveType = APIGetDriveType(DriveLetter & ":\")
         ' In GetDriveType, 2 means a removable drive. DiskCopy is only started for that type.
-        If DriveType = 2 Then
+        If DriveType = IO.DriveType.Removable Then
             Result = Shell("rundll32.exe diskcopy.dll,DiskCopyRunDll " & _
                         CStr(DriveNumber) & "," & CStr(DriveNumber), AppWinStyle.NormalFocus)
         Else
