@@ -117,13 +117,13 @@ Public Class FTPServer
             Exit Sub
         End If
 
-        Helper.RaiseMyEvent(19, 4, 9, 0, 0, "", "", "", dirName, 0, 0)
+        Helper.RaiseMyEvent(ValraBex.Helper.Messkeys.WebTools, ValraBex.Helper.ConnectionTypes.Info, 9, 0, 0, "", "", "", dirName, 0, 0)
         SendCommand("CWD " & dirName)
         ' RemotePath changes only after the server accepts CWD with 250, so a refused change keeps
         ' the previous folder.
         If (retValue <> 250) Then
             RaiseEvent Connection(ConnectionEnums.ErrorOcurredStop, 0)
-            Helper.RaiseMyEvent(19, 3, 1, 0, 0, "", "", "", Reply.Substring(4), 0, 0)
+            Helper.RaiseMyEvent(ValraBex.Helper.Messkeys.WebTools, ValraBex.Helper.ConnectionTypes.ErrorStop, 1, 0, 0, "", "", "", Reply.Substring(4), 0, 0)
             Return
         End If
         RemotePath = dirName
@@ -132,7 +132,7 @@ Public Class FTPServer
         SendCommand("LIST")
         If ((retValue <> 150) And (retValue <> &H7D)) Then
             RaiseEvent Connection(ConnectionEnums.ErrorOcurredStop, 0)
-            Helper.RaiseMyEvent(19, 3, 1, 0, 0, "", "", "", Reply.Substring(4), 0, 0)
+            Helper.RaiseMyEvent(ValraBex.Helper.Messkeys.WebTools, ValraBex.Helper.ConnectionTypes.ErrorStop, 1, 0, 0, "", "", "", Reply.Substring(4), 0, 0)
             Return
         End If
         Dim s As String = ""
@@ -197,7 +197,7 @@ Public Class FTPServer
                             ReDim Preserve DirsList(DI)
 
                             ' Notify screen there are new items
-                            Helper.RaiseMyEvent(2, 16, 0, 0, 0, "", "", "", "", 0, 0)
+                            Helper.RaiseMyEvent(ValraBex.Helper.Messkeys.General, ValraBex.Helper.ConnectionTypes.EventDo, 0, 0, 0, "", "", "", "", 0, 0)
                         End If
 
                     Else
@@ -221,7 +221,7 @@ Public Class FTPServer
                             ReDim Preserve FilesList(FI1)
 
                             ' Notify screen there are new items
-                            Helper.RaiseMyEvent(2, 16, 0, 0, 0, "", "", "", "", 0, 0)
+                            Helper.RaiseMyEvent(ValraBex.Helper.Messkeys.General, ValraBex.Helper.ConnectionTypes.EventDo, 0, 0, 0, "", "", "", "", 0, 0)
                         End If
                     End If
                 Next
@@ -240,7 +240,7 @@ Public Class FTPServer
                 ReDim Preserve DirsList(DI - 1)
             End If
         Else
-            Helper.RaiseMyEvent(19, 3, 1, 0, 0, "", "", "", Reply.Substring(4), 0, 0)
+            Helper.RaiseMyEvent(ValraBex.Helper.Messkeys.WebTools, ValraBex.Helper.ConnectionTypes.ErrorStop, 1, 0, 0, "", "", "", Reply.Substring(4), 0, 0)
         End If
 
         RaiseEvent Connection(ConnectionEnums.ListingReady, 0)
@@ -295,7 +295,7 @@ Public Class FTPServer
                 ID = 14
             End If
 
-            Helper.RaiseMyEvent(19, 2, ID, 0, 0, "", "", "", "", 0, 0)
+            Helper.RaiseMyEvent(ValraBex.Helper.Messkeys.WebTools, ValraBex.Helper.ConnectionTypes.Status, ID, 0, 0, "", "", "", "", 0, 0)
 
             Return False
         End If
@@ -364,7 +364,7 @@ Public Class FTPServer
                 End If
 LoginFailed:
                 RaiseEvent Connection(ConnectionEnums.ErrorOcurredStop, 0)
-                Helper.RaiseMyEvent(19, 3, 1, 0, 0, "", "", "", Reply.Substring(4), 0, 0)
+                Helper.RaiseMyEvent(ValraBex.Helper.Messkeys.WebTools, ValraBex.Helper.ConnectionTypes.ErrorStop, 1, 0, 0, "", "", "", Reply.Substring(4), 0, 0)
 
         End Select
 
@@ -402,7 +402,7 @@ LoginFailed:
 
                 Catch ex As Exception
                     RaiseEvent Connection(ConnectionEnums.ErrorOcurredStop, 0)
-                    Helper.RaiseMyEvent(19, 3, 1, 0, 0, "", "", "", ex.Message, 0, 0)
+                    Helper.RaiseMyEvent(ValraBex.Helper.Messkeys.WebTools, ValraBex.Helper.ConnectionTypes.ErrorStop, 1, 0, 0, "", "", "", ex.Message, 0, 0)
 
                 End Try
 
@@ -414,7 +414,7 @@ LoginFailed:
                     Me.ServerSocket.Connect(IPEndPoint)
                 Catch ex As Exception
                     RaiseEvent Connection(ConnectionEnums.ErrorOcurredStop, 0)
-                    Helper.RaiseMyEvent(19, 3, 1, 0, 0, "", "", "", "", 0, 0)
+                    Helper.RaiseMyEvent(ValraBex.Helper.Messkeys.WebTools, ValraBex.Helper.ConnectionTypes.ErrorStop, 1, 0, 0, "", "", "", "", 0, 0)
                     Return
                 End Try
 
@@ -428,7 +428,7 @@ LoginFailed:
                 End If
 
                 RaiseEvent Connection(ConnectionEnums.ErrorOcurredStop, 0)
-                Helper.RaiseMyEvent(19, 3, 1, 0, 0, "", "", "", Reply.Substring(4), 0, 0)
+                Helper.RaiseMyEvent(ValraBex.Helper.Messkeys.WebTools, ValraBex.Helper.ConnectionTypes.ErrorStop, 1, 0, 0, "", "", "", Reply.Substring(4), 0, 0)
 
         End Select
 
@@ -465,9 +465,9 @@ LoginFailed:
         SendCommand("ABOR")
         If ServerStatuses.ConnectionMode = ConnectionModeEnums.Synch Then
             If (Me.retValue = 200) Then
-                Helper.RaiseMyEvent(19, 3, 23, 0, 0, "", "", "", Reply.Substring(4), 0, 0)
+                Helper.RaiseMyEvent(ValraBex.Helper.Messkeys.WebTools, ValraBex.Helper.ConnectionTypes.ErrorStop, 23, 0, 0, "", "", "", Reply.Substring(4), 0, 0)
             Else
-                Helper.RaiseMyEvent(19, 3, 0, 0, 0, "", "", "", Reply.Substring(4), 0, 0)
+                Helper.RaiseMyEvent(ValraBex.Helper.Messkeys.WebTools, ValraBex.Helper.ConnectionTypes.ErrorStop, 0, 0, 0, "", "", "", Reply.Substring(4), 0, 0)
             End If
         End If
     End Sub
@@ -509,7 +509,7 @@ LoginFailed:
                     ' 350, the transfer restarts from offset 0 into the emptied local file.
                     Me.SendCommand(("REST " & offset))
                     If (Me.retValue <> 350) Then
-                        Helper.RaiseMyEvent(19, 3, 25, 0, 0, "", "", "", Reply.Substring(4), 0, 0)
+                        Helper.RaiseMyEvent(ValraBex.Helper.Messkeys.WebTools, ValraBex.Helper.ConnectionTypes.ErrorStop, 25, 0, 0, "", "", "", Reply.Substring(4), 0, 0)
                         offset = 0
                         output.SetLength(0)
                     End If
@@ -523,7 +523,7 @@ LoginFailed:
                 output.Close()
                 dataSocket.Close()
                 RaiseEvent Connection(ConnectionEnums.ErrorOcurredStop, 0)
-                Helper.RaiseMyEvent(19, 3, 25, 0, 0, "", "", "", Reply.Substring(4), 0, 0)
+                Helper.RaiseMyEvent(ValraBex.Helper.Messkeys.WebTools, ValraBex.Helper.ConnectionTypes.ErrorStop, 25, 0, 0, "", "", "", Reply.Substring(4), 0, 0)
                 Return
             Else
                 RaiseEvent Connection(ConnectionEnums.TransferStart, CurrentFile)
@@ -548,7 +548,7 @@ LoginFailed:
                     dataSocket.Close()
                     RaiseEvent Connection(ConnectionEnums.ErrorOcurredStop, 0)
 
-                    Helper.RaiseMyEvent(19, 3, 25, 0, 0, "", "", "", ex.Message, 0, 0)
+                    Helper.RaiseMyEvent(ValraBex.Helper.Messkeys.WebTools, ValraBex.Helper.ConnectionTypes.ErrorStop, 25, 0, 0, "", "", "", ex.Message, 0, 0)
                     Return
                 End Try
             End If
@@ -559,7 +559,7 @@ LoginFailed:
             ReadServerReply()
             ' After the data connection closes, the server must confirm with 226 or 250.
             If ((Me.retValue <> &HE2) And (Me.retValue <> 250)) Then
-                Helper.RaiseMyEvent(19, 3, 25, 0, 0, "", "", "", Me.Reply.Substring(4), 0, 0)
+                Helper.RaiseMyEvent(ValraBex.Helper.Messkeys.WebTools, ValraBex.Helper.ConnectionTypes.ErrorStop, 25, 0, 0, "", "", "", Me.Reply.Substring(4), 0, 0)
                 RaiseEvent Connection(ConnectionEnums.ErrorOcurredStop, CurrentFile)
             Else
                 RaiseEvent Connection(ConnectionEnums.TransferComplete, CurrentFile)
@@ -568,7 +568,7 @@ LoginFailed:
             Dim Error_Message As String = ex.Message
             If output IsNot Nothing Then output.Close()
             RaiseEvent Connection(ConnectionEnums.ErrorOcurredStop, 0)
-            Helper.RaiseMyEvent(19, 3, 25, 0, 0, "", "", "", Error_Message, 0, 0)
+            Helper.RaiseMyEvent(ValraBex.Helper.Messkeys.WebTools, ValraBex.Helper.ConnectionTypes.ErrorStop, 25, 0, 0, "", "", "", Error_Message, 0, 0)
         End Try
     End Sub
     'get file size
@@ -581,7 +581,7 @@ LoginFailed:
             Return size
         End If
 
-        Helper.RaiseMyEvent(19, 3, 13, 0, 0, "", "", "", Reply.Substring(4), 0, 0)
+        Helper.RaiseMyEvent(ValraBex.Helper.Messkeys.WebTools, ValraBex.Helper.ConnectionTypes.ErrorStop, 13, 0, 0, "", "", "", Reply.Substring(4), 0, 0)
         Return -1
     End Function
     'Sets the data transfer mode binary or ASCII
@@ -632,7 +632,7 @@ LoginFailed:
         ' Only the file name is sent, so the file is stored in the current remote folder.
         SendCommand("STOR " & System.IO.Path.GetFileName(fileName))
         If retValue <> 125 And retValue <> 150 Then
-            Helper.RaiseMyEvent(19, 3, 1, 0, 0, "", "", "", Reply.Substring(4), 0, 0)
+            Helper.RaiseMyEvent(ValraBex.Helper.Messkeys.WebTools, ValraBex.Helper.ConnectionTypes.ErrorStop, 1, 0, 0, "", "", "", Reply.Substring(4), 0, 0)
             dataSocket.Close()
             Return
         End If
@@ -656,7 +656,7 @@ LoginFailed:
 
         ReadServerReply()
         If retValue <> 226 And retValue <> 250 Then
-            Helper.RaiseMyEvent(19, 3, 1, 0, 0, "", "", "", Reply.Substring(4), 0, 0)
+            Helper.RaiseMyEvent(ValraBex.Helper.Messkeys.WebTools, ValraBex.Helper.ConnectionTypes.ErrorStop, 1, 0, 0, "", "", "", Reply.Substring(4), 0, 0)
         End If
     End Sub
 
@@ -667,7 +667,7 @@ LoginFailed:
 
         SendCommand("DELE " & fileName)
         If retValue <> 250 Then
-            Helper.RaiseMyEvent(19, 3, 1, 0, 0, "", "", "", Reply.Substring(4), 0, 0)
+            Helper.RaiseMyEvent(ValraBex.Helper.Messkeys.WebTools, ValraBex.Helper.ConnectionTypes.ErrorStop, 1, 0, 0, "", "", "", Reply.Substring(4), 0, 0)
         End If
     End Sub
 
@@ -678,11 +678,11 @@ LoginFailed:
 
         SendCommand("RNFR " & oldFileName)
         If retValue <> 350 Then
-            Helper.RaiseMyEvent(19, 3, 1, 0, 0, "", "", "", Reply.Substring(4), 0, 0)
+            Helper.RaiseMyEvent(ValraBex.Helper.Messkeys.WebTools, ValraBex.Helper.ConnectionTypes.ErrorStop, 1, 0, 0, "", "", "", Reply.Substring(4), 0, 0)
         End If
         SendCommand("RNTO " & newFileName)
         If retValue <> 250 Then
-            Helper.RaiseMyEvent(19, 3, 1, 0, 0, "", "", "", Reply.Substring(4), 0, 0)
+            Helper.RaiseMyEvent(ValraBex.Helper.Messkeys.WebTools, ValraBex.Helper.ConnectionTypes.ErrorStop, 1, 0, 0, "", "", "", Reply.Substring(4), 0, 0)
         End If
     End Sub
 
@@ -694,7 +694,7 @@ LoginFailed:
         SendCommand("MKD " & dirName)
         ' Replies up to 400 count as success.
         If retValue > 400 Then
-            Helper.RaiseMyEvent(19, 3, 1, 0, 0, "", "", "", Reply.Substring(4), 0, 0)
+            Helper.RaiseMyEvent(ValraBex.Helper.Messkeys.WebTools, ValraBex.Helper.ConnectionTypes.ErrorStop, 1, 0, 0, "", "", "", Reply.Substring(4), 0, 0)
         End If
     End Sub
 
@@ -705,7 +705,7 @@ LoginFailed:
 
         SendCommand("RMD " & dirName)
         If retValue <> 250 Then
-            Helper.RaiseMyEvent(19, 3, 1, 0, 0, "", "", "", Reply.Substring(4), 0, 0)
+            Helper.RaiseMyEvent(ValraBex.Helper.Messkeys.WebTools, ValraBex.Helper.ConnectionTypes.ErrorStop, 1, 0, 0, "", "", "", Reply.Substring(4), 0, 0)
         End If
     End Sub
     'closes connection to server and quits
@@ -771,7 +771,7 @@ LoginFailed:
     Private Function createDataSocket() As Socket
         Me.SendCommand("PASV")
         If (Me.retValue <> 227) Then
-            Helper.RaiseMyEvent(19, 3, 1, 0, 0, "", "", "", Reply.Substring(4), 0, 0)
+            Helper.RaiseMyEvent(ValraBex.Helper.Messkeys.WebTools, ValraBex.Helper.ConnectionTypes.ErrorStop, 1, 0, 0, "", "", "", Reply.Substring(4), 0, 0)
         End If
         Dim index As Integer = Me.Reply.IndexOf("("c)
         Dim num2 As Integer = Me.Reply.IndexOf(")"c)
@@ -842,13 +842,13 @@ LoginFailed:
             Case SocketAsyncOperation.Connect ' Nawiązywanie połączenia
                 If e.SocketError <> SocketError.Success Then
                     RaiseEvent Connection(ConnectionEnums.ErrorOcurredStop, 0)
-                    Helper.RaiseMyEvent(19, 3, 1, 0, 0, "", "", "", e.SocketError.ToString, 0, 0)
+                    Helper.RaiseMyEvent(ValraBex.Helper.Messkeys.WebTools, ValraBex.Helper.ConnectionTypes.ErrorStop, 1, 0, 0, "", "", "", e.SocketError.ToString, 0, 0)
                     Exit Sub
                 End If
                 RaiseEvent Connection(ConnectionEnums.Connected, 0)
                 ConnectionEstablished()
             Case SocketAsyncOperation.Send ' Wysłanie
-                Helper.RaiseMyEvent(19, 4, 24, 0, 0, "", "", "", "", 0, 0)
+                Helper.RaiseMyEvent(ValraBex.Helper.Messkeys.WebTools, ValraBex.Helper.ConnectionTypes.Info, 24, 0, 0, "", "", "", "", 0, 0)
             Case SocketAsyncOperation.Receive ' Odbiór
             Case SocketAsyncOperation.ReceiveFrom
             Case SocketAsyncOperation.ReceiveMessageFrom
