@@ -774,29 +774,30 @@ LoginFailed:
             Helper.RaiseMyEvent(ValraBex.Helper.Messkeys.WebTools, ValraBex.Helper.ConnectionTypes.ErrorStop, 1, 0, 0, "", "", "", Reply.Substring(4), 0, 0)
         End If
         Dim index As Integer = Me.Reply.IndexOf("("c)
-        Dim num2 As Integer = Me.Reply.IndexOf(")"c)
-        Dim s As String = Me.Reply.Substring((index + 1), ((num2 - index) - 1))
-        Dim numArray As Integer() = New Integer(5) {}
+        Dim closeParen As Integer = Me.Reply.IndexOf(")"c)
+        Dim s As String = Me.Reply.Substring((index + 1), ((closeParen - index) - 1))
+        Dim numbers As Integer() = New Integer(5) {}
         Dim length As Integer = s.Length
-        Dim num4 As Integer = -1
-        Dim str2 As String = ""
+        Dim part As Integer = -1
+        Dim digits As String = ""
         Dim i As Integer = 0
         ' Scans the text between the parentheses digit by digit; any character other than a digit
         ' or a comma throws IOException with the whole reply.
-        Do While ((i < length) And (num4 <= 6))
+        Do While ((i < length) And (part <= 6))
             Dim chr As Char = Char.Parse(s.Substring(i, 1))
             If Char.IsDigit(chr) Then
-                str2 = (str2 & chr)
+                digits = (digits & chr)
             ElseIf (chr <> ","c) Then
                 Throw New IOException(("Malformed PASV reply: " & Me.Reply))
             End If
             If (((chr = ","c) Or ((i + 1) = length))) Then
                 Try
 
-                    ' num4 starts at -1 and is incremented before use, so the first number lands
+                    ' part starts at -1 and is incremented before use, so the first number lands
                     ' in slot 0 and each comma moves to the next slot.
-                    numArray((Math.Max(System.Threading.Interlocked.Increment(num4), (num4 - 1)))) = Integer.Parse(str2)
-                    str2 = ""
+                    part += 1
+                    numbers(part) = Integer.Parse(digits)
+                    digits = ""
                 Catch ex As Exception
                     Throw New IOException(("Malformed PASV reply: " & Me.Reply))
                 End Try
@@ -806,7 +807,7 @@ LoginFailed:
         ' The data port is the fifth number times 256 plus the sixth, e.g. "(192,168,1,2,19,137)"
         ' gives 19 * 256 + 137 = 5001. The address is the control connection's peer, not the first
         ' four numbers.
-        Dim port As Integer = ((numArray(4) << 8) + numArray(5))
+        Dim port As Integer = ((numbers(4) << 8) + numbers(5))
         Dim dataSocket As New Socket(AddressFamily.InterNetwork, SocketType.Stream, ProtocolType.Tcp)
         Dim remoteEP As New IPEndPoint(CType(Me.ServerSocket.RemoteEndPoint, IPEndPoint).Address, port)
         Try
