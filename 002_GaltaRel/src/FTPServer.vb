@@ -130,7 +130,7 @@ Public Class FTPServer
         ' PASV has to be sent before LIST so the server has a data port ready for the listing.
         Dim dataSocket As Socket = Me.createDataSocket
         SendCommand("LIST")
-        If ((retValue <> 150) And (retValue <> &H7D)) Then
+        If ((retValue <> 150) And (retValue <> 125)) Then
             RaiseEvent Connection(ConnectionEnums.ErrorOcurredStop, 0)
             Helper.RaiseMyEvent(ValraBex.Helper.Messkeys.WebTools, ValraBex.Helper.ConnectionTypes.ErrorStop, 1, 0, 0, "", "", "", Reply.Substring(4), 0, 0)
             Return
@@ -148,7 +148,7 @@ Public Class FTPServer
         ' connection.
         dataSocket.Close()
         ReadServerReply()
-        If (retValue = &HE2) Then
+        If (retValue = 226) Then
             Dim im As Integer = SystemProcs.SystemImageListManager.IconIndexFromFileDisk(Environment.SystemDirectory, True)
             Dim Items As Integer = 10
 
@@ -345,12 +345,12 @@ Public Class FTPServer
                 Me.SendCommand("USER " & Me.RemoteUser)
                 ' USER may answer 331, which asks for a password, or 230, already logged in. PASS
                 ' must then give 230 or 202.
-                If ((Me.retValue <> &H14B) And (Me.retValue <> &HE6)) Then
+                If ((Me.retValue <> 331) And (Me.retValue <> 230)) Then
                     Me.cleanup()
                 Else
-                    If (Me.retValue <> &HE6) Then
+                    If (Me.retValue <> 230) Then
                         Me.SendCommand("PASS " & Me.RemotePassword)
-                        If ((Me.retValue <> &HE6) And (Me.retValue <> &HCA)) Then
+                        If ((Me.retValue <> 230) And (Me.retValue <> 202)) Then
                             Me.cleanup()
                             GoTo LoginFailed
                         End If
@@ -420,7 +420,7 @@ LoginFailed:
 
                 ReadServerReply()
                 ' A new connection must greet with 220 before USER is sent.
-                If (Me.retValue <> &HDC) Then
+                If (Me.retValue <> 220) Then
                     Me.close()
                 Else
                     ConnectionEstablished()
@@ -519,7 +519,7 @@ LoginFailed:
                 End If
             End If
             Me.SendCommand(("RETR " & remFileName))
-            If ((Me.retValue <> &H96) And (Me.retValue <> &H7D)) Then
+            If ((Me.retValue <> 150) And (Me.retValue <> 125)) Then
                 output.Close()
                 dataSocket.Close()
                 RaiseEvent Connection(ConnectionEnums.ErrorOcurredStop, 0)
@@ -558,7 +558,7 @@ LoginFailed:
             End If
             ReadServerReply()
             ' After the data connection closes, the server must confirm with 226 or 250.
-            If ((Me.retValue <> &HE2) And (Me.retValue <> 250)) Then
+            If ((Me.retValue <> 226) And (Me.retValue <> 250)) Then
                 Helper.RaiseMyEvent(ValraBex.Helper.Messkeys.WebTools, ValraBex.Helper.ConnectionTypes.ErrorStop, 25, 0, 0, "", "", "", Me.Reply.Substring(4), 0, 0)
                 RaiseEvent Connection(ConnectionEnums.ErrorOcurredStop, CurrentFile)
             Else
@@ -576,7 +576,7 @@ LoginFailed:
         On Error Resume Next
         Me.SendCommand("SIZE " & vFileName)
         Dim size As Long = 0
-        If Me.retValue = &HD5 Then
+        If Me.retValue = 213 Then
             size = Long.Parse(Me.Reply.Substring(4))
             Return size
         End If
@@ -592,7 +592,7 @@ LoginFailed:
             Me.SendCommand("TYPE A")
         End If
         ' A reply other than 200 is not acted on, and the transfer that follows goes ahead.
-        If (Me.retValue <> &HC8) Then
+        If (Me.retValue <> 200) Then
         End If
     End Sub
 
@@ -726,7 +726,7 @@ LoginFailed:
         Me.Reply = Me.ReadReplyLine
         ' The first three characters are the numeric reply code that every caller tests through
         ' retValue.
-        Me.retValue = Integer.Parse(Me.Reply.Substring(0, &H3))
+        Me.retValue = Integer.Parse(Me.Reply.Substring(0, 3))
 
     End Sub
 
