@@ -149,7 +149,7 @@ Public Class FTPServer
         dataSocket.Close()
         ReadServerReply()
         If (retValue = 226) Then
-            Dim im As Integer = SystemProcs.SystemImageListManager.IconIndexFromFileDisk(Environment.SystemDirectory, True)
+            Dim folderImage As Integer = SystemProcs.SystemImageListManager.IconIndexFromFileDisk(Environment.SystemDirectory, True)
             Dim Items As Integer = 10
 
             ' Both arrays start with 11 slots (0 to 10). Past that they grow by one slot per item,
@@ -158,7 +158,7 @@ Public Class FTPServer
             ReDim FilesList(Items)
             ReDim DirsList(Items)
 
-            Dim DI As Integer = 0, FI1 As Integer = 0
+            Dim dirCount As Integer = 0, fileCount As Integer = 0
             Dim matches As MatchCollection = Me.GetMatchingRegex(s)
             Dim lines As String() = Nothing
             If (((matches.Count = 0) Or (matches Is Nothing))) Then
@@ -182,31 +182,31 @@ Public Class FTPServer
                         LI.SubItems.Add("")
                         LI.SubItems.Add(dat)
                         LI.SubItems.Add(perm)
-                        LI.ImageIndex = im
+                        LI.ImageIndex = folderImage
                         FI.IsFolder = True
                         FI.Data1 = 0
                         LI.Tag = FI
                         ' The hidden last column holds "A" + name for folders and "B" + name for
                         ' files, so sorting on it puts folders before files.
                         LI.SubItems.Add("A" & FI.DisplayName)
-                        DirsList(DI) = LI
-                        DI = DI + 1
+                        DirsList(dirCount) = LI
+                        dirCount = dirCount + 1
 
-                        If DI > Items Then
+                        If dirCount > Items Then
 
-                            ReDim Preserve DirsList(DI)
+                            ReDim Preserve DirsList(dirCount)
 
                             ' Notify screen there are new items
                             Helper.RaiseMyEvent(ValraBex.Helper.Messkeys.General, ValraBex.Helper.ConnectionTypes.EventDo, 0, 0, 0, "", "", "", "", 0, 0)
                         End If
 
                     Else
-                        Dim N1 As Long
-                        ' A size that does not parse leaves N1 at 0.
-                        Long.TryParse(m.Groups("size").Value, N1)
-                        Dim N2 As String = Mathematic.CurrencyToString(False, N1, 4, True)
-                        FI.Data1 = N1
-                        LI.SubItems.Add(N2)
+                        Dim fileSize As Long
+                        ' A size that does not parse leaves fileSize at 0.
+                        Long.TryParse(m.Groups("size").Value, fileSize)
+                        Dim sizeText As String = Mathematic.CurrencyToString(False, fileSize, 4, True)
+                        FI.Data1 = fileSize
+                        LI.SubItems.Add(sizeText)
 
                         LI.SubItems.Add(dat)
                         LI.SubItems.Add(perm)
@@ -214,11 +214,11 @@ Public Class FTPServer
                         FI.IsFolder = False
                         LI.Tag = FI
                         LI.SubItems.Add("B" & FI.DisplayName)
-                        FilesList(FI1) = LI
-                        FI1 = FI1 + 1
+                        FilesList(fileCount) = LI
+                        fileCount = fileCount + 1
 
-                        If FI1 > Items Then
-                            ReDim Preserve FilesList(FI1)
+                        If fileCount > Items Then
+                            ReDim Preserve FilesList(fileCount)
 
                             ' Notify screen there are new items
                             Helper.RaiseMyEvent(ValraBex.Helper.Messkeys.General, ValraBex.Helper.ConnectionTypes.EventDo, 0, 0, 0, "", "", "", "", 0, 0)
@@ -228,16 +228,16 @@ Public Class FTPServer
             End If
 
             ' An empty group leaves the list as Nothing, not as an empty array.
-            If FI1 = 0 Then
+            If fileCount = 0 Then
                 FilesList = Nothing
             Else
-                ReDim Preserve FilesList(FI1 - 1)
+                ReDim Preserve FilesList(fileCount - 1)
             End If
 
-            If DI = 0 Then
+            If dirCount = 0 Then
                 DirsList = Nothing
             Else
-                ReDim Preserve DirsList(DI - 1)
+                ReDim Preserve DirsList(dirCount - 1)
             End If
         Else
             Helper.RaiseMyEvent(ValraBex.Helper.Messkeys.WebTools, ValraBex.Helper.ConnectionTypes.ErrorStop, 1, 0, 0, "", "", "", Reply.Substring(4), 0, 0)
