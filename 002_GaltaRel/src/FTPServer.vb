@@ -204,7 +204,7 @@ Public Class FTPServer
                         Dim fileSize As Long
                         ' A size that does not parse leaves fileSize at 0.
                         Long.TryParse(m.Groups("size").Value, fileSize)
-                        Dim sizeText As String = Mathematic.CurrencyToString(False, fileSize, 4, True)
+                        Dim sizeText As String = Mathematic.CurrencyToString(False, fileSize, Mathematic.CurrencyMethoda.Auto, True)
                         FI.Data1 = fileSize
                         LI.SubItems.Add(sizeText)
 
