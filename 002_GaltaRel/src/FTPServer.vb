@@ -137,7 +137,7 @@ Public Class FTPServer
         End If
         Dim s As String = ""
         Do
-            Dim bytes As Integer = dataSocket.Receive(Me.buffer, Me.buffer.Length, 0)
+            Dim bytes As Integer = dataSocket.Receive(Me.buffer, Me.buffer.Length, SocketFlags.None)
             s = (s & Me.ASCII.GetString(Me.buffer, 0, bytes))
             If (bytes <= 0) Then
                 Exit Do
@@ -451,7 +451,7 @@ LoginFailed:
 
                 ' In synch mode the reply is read at once, so retValue belongs to this command
                 ' when the call returns.
-                Me.ServerSocket.Send(data, data.Length, 0)
+                Me.ServerSocket.Send(data, data.Length, SocketFlags.None)
                 Me.ReadServerReply()
         End Select
 
@@ -532,7 +532,7 @@ LoginFailed:
                         ' The loop ends when Receive returns 0, meaning the server closed the data
                         ' connection. The Downloading event carries the size of this chunk, not a
                         ' running total.
-                        Me.bytes = dataSocket.Receive(Me.buffer, Me.buffer.Length, 0)
+                        Me.bytes = dataSocket.Receive(Me.buffer, Me.buffer.Length, SocketFlags.None)
                         output.Write(Me.buffer, 0, Me.bytes)
 
                         If bytes > 0 Then
@@ -648,7 +648,7 @@ LoginFailed:
         ' InlineAssignHelper stores the read count in bytes and returns it, so reading and testing
         ' happen in one expression. The loop stops when Read returns 0.
         While (InlineAssignHelper(bytes, input.Read(buffer, 0, buffer.Length))) > 0
-            dataSocket.Send(buffer, bytes, 0)
+            dataSocket.Send(buffer, bytes, SocketFlags.None)
         End While
         input.Close()
         Console.WriteLine("")
@@ -752,7 +752,7 @@ LoginFailed:
 
         Do While Me.Pending.IndexOf(ControlChars.Lf) < 0
             Me.bytes = 0
-            Me.bytes = Me.ServerSocket.Receive(Me.buffer, Me.buffer.Length, 0)
+            Me.bytes = Me.ServerSocket.Receive(Me.buffer, Me.buffer.Length, SocketFlags.None)
             If Me.bytes <= 0 Then Return Me.mes
             Me.Pending = (Me.Pending & Me.ASCII.GetString(Me.buffer, 0, Me.bytes))
         Loop
