@@ -796,32 +796,32 @@ Public Class SystemProcs
                 ' the caller moves on to the next child.
                 If IO.Path.GetFileName(itemPath).ToUpper().Equals(IO.Path.GetFileName(fileName).ToUpper()) Then
                     Dim unkInterface As IUnknown = Nothing
-                    Dim ppv As Integer = Nothing
+                    Dim prgf As Integer = Nothing
                     ' The GUID is IID_IExtractImage.
                     item.GetUIObjectOf(IntPtr.Zero, 1,
                                        pidl, New Guid("BB2E617C-0920-11d1-9A0B-00C04FC2D6C1"),
-                                       ppv, Extract)
+                                       prgf, Extract)
                     If Extract Is Nothing Then Exit Try
                     Dim thumbSize As Size
                     thumbSize = New Size
                     thumbSize.Width = DesiredSize.Width
                     thumbSize.Height = DesiredSize.Height
                     Dim pathBuffer As New StringBuilder(260, 260)
-                    Dim offset, flags As Integer
-                    offset = 0
-                    flags = &H20
+                    Dim priority, colorDepth As Integer
+                    priority = 0
+                    colorDepth = &H20
                     ' QUALITY | NOBORDER | ORIGSIZE = &H200 | &H100 | &H40 = &H340.
-                    Dim priority As EIEIFLAG = _
+                    Dim extractFlags As EIEIFLAG = _
                          EIEIFLAG.IEIFLAG_QUALITY Or _
                         EIEIFLAG.IEIFLAG_NOBORDER Or _
                         EIEIFLAG.IEIFLAG_ORIGSIZE
-                    Dim foobar As Integer
-                    foobar = CInt(priority)
+                    Dim flags As Integer
+                    flags = CInt(extractFlags)
                     ' A COMException from GetLocation or Extract leaves hBmp at zero, which
                     ' leads to the fallback in Finally.
                     Try
                         Extract.GetLocation(pathBuffer, pathBuffer.Capacity,
-                                                                   offset, thumbSize, flags, foobar)
+                                                                   priority, thumbSize, colorDepth, flags)
                         Extract.Extract(hBmp)
                     Catch comex As System.Runtime.InteropServices.COMException
                     End Try
