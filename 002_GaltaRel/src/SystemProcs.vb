@@ -248,15 +248,15 @@ Public Class SystemProcs
                 Dim folderPtr As IShellFolder = Nothing
                 Try
                     For Each pidl In pidls
-                        Dim pParent As IntPtr = Nothing
+                        Dim pidlRel As IntPtr = Nothing
                         If Not pidl.Equals(IntPtr.Zero) Then
                             ' SHBindToParent returns the parent folder and a pointer to the
                             ' last ID inside the absolute PIDL; no new block is allocated.
                             ' folderPtr is overwritten on each pass, so only the last bound
                             ' folder is asked for the menu. All paths must therefore share one
                             ' parent folder.
-                            If Win32.SHBindToParent(pidl, New Guid("{000214E6-0000-0000-C000-000000000046}"), folderPtr, pParent) = Win32.ERROR_SUCCESS AndAlso folderPtr IsNot Nothing Then
-                                pidlsRel.Add(pParent)
+                            If Win32.SHBindToParent(pidl, New Guid("{000214E6-0000-0000-C000-000000000046}"), folderPtr, pidlRel) = Win32.ERROR_SUCCESS AndAlso folderPtr IsNot Nothing Then
+                                pidlsRel.Add(pidlRel)
                             End If
                         End If
                     Next
@@ -517,16 +517,16 @@ Public Class SystemProcs
             On Error Resume Next
             Initializer()
             Dim vicon As Icon = Nothing
-            Dim himl As IntPtr = IntPtr.Zero
+            Dim hIcon As IntPtr = IntPtr.Zero
             If smallIcon Then
-                himl = ImageList_GetIcon(smImgList, Index, 0)
+                hIcon = ImageList_GetIcon(smImgList, Index, 0)
             Else
-                himl = ImageList_GetIcon(lgImgList, Index, 0)
+                hIcon = ImageList_GetIcon(lgImgList, Index, 0)
             End If
-            If Not (IsNothing(himl)) Then
+            If Not (IsNothing(hIcon)) Then
                 ' Icon.FromHandle does not take ownership, so the HICON stays alive until the
                 ' caller destroys vicon.Handle.
-                vicon = Icon.FromHandle(himl)
+                vicon = Icon.FromHandle(hIcon)
             End If
             Return vicon
         End Function
