@@ -809,7 +809,7 @@ Public Class SystemProcs
                     Dim pathBuffer As New StringBuilder(260, 260)
                     Dim priority, colorDepth As Integer
                     priority = 0
-                    colorDepth = &H20
+                    colorDepth = 32
                     ' QUALITY | NOBORDER | ORIGSIZE = &H200 | &H100 | &H40 = &H340.
                     Dim extractFlags As EIEIFLAG = _
                          EIEIFLAG.IEIFLAG_QUALITY Or _
