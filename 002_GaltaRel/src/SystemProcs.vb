@@ -533,7 +533,6 @@ Public Class SystemProcs
         Public Shared Function GetDefaultImageFromFileDisk(ByVal FileName As String, ByVal SmallIcon As Boolean) As Bitmap
             On Error Resume Next
             Dim shfi As New SHFILEINFO
-            Dim StructSize As Integer = Marshal.SizeOf(shfi)
             If SmallIcon Then
                 SHGetFileInfo(FileName, 0, shfi, Marshal.SizeOf(shfi), CInt(SHGFI.ICON Or SHGFI.SMALLICON))
             Else
@@ -564,7 +563,6 @@ Public Class SystemProcs
         Public Shared Function GetDefaultImageFromFileAttr(ByVal FileName As String, ByVal SmallIcon As Boolean) As Bitmap
             On Error Resume Next
             Dim shfi As New SHFILEINFO
-            Dim StructSize As Integer = Marshal.SizeOf(shfi)
             If SmallIcon Then
                 SHGetFileInfo(FileName, 0, shfi, Marshal.SizeOf(shfi),
                               CInt(SHGFI.ICON Or SHGFI.SMALLICON Or SHGFI.USEFILEATTRIBUTES))
@@ -795,7 +793,6 @@ Public Class SystemProcs
                 ' NoFolderIcon becomes False, so no fallback is made. Success stays False and
                 ' the caller moves on to the next child.
                 If IO.Path.GetFileName(itemPath).ToUpper().Equals(IO.Path.GetFileName(fileName).ToUpper()) Then
-                    Dim unkInterface As IUnknown = Nothing
                     Dim prgf As Integer = Nothing
                     ' The GUID is IID_IExtractImage.
                     item.GetUIObjectOf(IntPtr.Zero, 1,
