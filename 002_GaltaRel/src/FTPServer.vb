@@ -321,8 +321,6 @@ Public Class FTPServer
                     ServerStatuses.LoggedIN = False
                 End If
             Case ConnectionModeEnums.Synch
-                Dim stan As Boolean = False
-
                 ServerSocket.Disconnect(False)
 
                 RaiseEvent Connection(ConnectionEnums.Disconected, 0)
