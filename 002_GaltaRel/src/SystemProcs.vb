@@ -120,7 +120,7 @@ Public Class SystemProcs
             sWindowText = Left(sWindowText, sWindowTextLen)
             Return sWindowText
         End Function
-        Private Const DDDREMOVEDEFINITION As Long = 2
+        Private Const DDD_REMOVE_DEFINITION As Long = 2
         Public Function Subst(Drive As String, Path As String) As Boolean
             On Error Resume Next
             ' Flag 0 maps Drive (as "X:") to Path. A nonzero result means success.
@@ -129,7 +129,7 @@ Public Class SystemProcs
         Public Function UnSubst(Drive As String) As Boolean
             ' Flag 2 removes a mapping of Drive. With no target given, the most recently
             ' defined mapping is the one removed.
-            Return (DefineDosDevice(DDDREMOVEDEFINITION, Drive, Nothing) <> 0)
+            Return (DefineDosDevice(DDD_REMOVE_DEFINITION, Drive, Nothing) <> 0)
         End Function
         Private Declare Function DefineDosDevice Lib "kernel32" Alias "DefineDosDeviceA" (
                                                                 ByVal dwFlags As Integer,
@@ -434,13 +434,13 @@ Public Class SystemProcs
         Private Shared smImgList As IntPtr = IntPtr.Zero
         Private Shared lgImgList As IntPtr = IntPtr.Zero
         Private Const LVS_SHAREIMAGELISTS As Integer = 64
-        Private Const LVFIRST As Integer = &H1000
-        Private Const LVSETIMAGELIST As Integer = (LVFIRST + 3)
+        Private Const LVM_FIRST As Integer = &H1000
+        Private Const LVM_SETIMAGELIST As Integer = (LVM_FIRST + 3)
         Private Const LVSIL_NORMAL As Integer = 0
         Private Const LVSIL_SMALL As Integer = 1
         Private Const LVSIL_STATE As Integer = 2
         Private Const TV_FIRST As Integer = &H1100
-        Private Const TVSETIMAGELIST As Integer = (TV_FIRST + 9)
+        Private Const TVM_SETIMAGELIST As Integer = (TV_FIRST + 9)
         Private Const TVSIL_NORMAL As Integer = 0
         Private Const TVSIL_STATE As Integer = 2
         Public Shared ImgList As ImageList = New ImageList
@@ -596,10 +596,10 @@ Public Class SystemProcs
             If ForSystemImages Then
                 ' &H1003 is LVM_SETIMAGELIST. System images fill both the small and normal
                 ' slots, while a custom list replaces only the normal slot.
-                SendMessage(listView.Handle, LVSETIMAGELIST, CType(LVSIL_SMALL, IntPtr), smImgList)
-                SendMessage(listView.Handle, LVSETIMAGELIST, CType(LVSIL_NORMAL, IntPtr), lgImgList)
+                SendMessage(listView.Handle, LVM_SETIMAGELIST, CType(LVSIL_SMALL, IntPtr), smImgList)
+                SendMessage(listView.Handle, LVM_SETIMAGELIST, CType(LVSIL_NORMAL, IntPtr), lgImgList)
             Else
-                SendMessage(listView.Handle, LVSETIMAGELIST, CType(LVSIL_NORMAL, IntPtr), ImgListHandle)
+                SendMessage(listView.Handle, LVM_SETIMAGELIST, CType(LVSIL_NORMAL, IntPtr), ImgListHandle)
             End If
         End Sub
         Public Shared Sub SetTreeViewImageList(ByVal treeView As TreeView, ByVal forStateImages As Boolean)
@@ -609,7 +609,7 @@ Public Class SystemProcs
             If forStateImages Then wParam = TVSIL_STATE
             ' &H1109 is TVM_SETIMAGELIST. The tree view always gets the small system list, in
             ' the normal or the state slot.
-            SendMessage(treeView.Handle, TVSETIMAGELIST, CType(wParam, IntPtr), smImgList)
+            SendMessage(treeView.Handle, TVM_SETIMAGELIST, CType(wParam, IntPtr), smImgList)
         End Sub
         Public Shared Function GetThumbnailKnownFile(ByVal vPath As String) As Bitmap
             On Error Resume Next
