@@ -117,27 +117,27 @@ Public Class FTPServer
             Exit Sub
         End If
 
-        Helper.RaiseMyEvent(19, 4, 9, 0, 0, "", "", "", dirName, 0, 0)
+        Helper.RaiseMyEvent(ValraBex.Helper.Messkeys.WebTools, ValraBex.Helper.ConnectionTypes.Info, 9, 0, 0, "", "", "", dirName, 0, 0)
         SendCommand("CWD " & dirName)
         ' RemotePath changes only after the server accepts CWD with 250, so a refused change keeps
         ' the previous folder.
         If (retValue <> 250) Then
             RaiseEvent Connection(ConnectionEnums.ErrorOcurredStop, 0)
-            Helper.RaiseMyEvent(19, 3, 1, 0, 0, "", "", "", Reply.Substring(4), 0, 0)
+            Helper.RaiseMyEvent(ValraBex.Helper.Messkeys.WebTools, ValraBex.Helper.ConnectionTypes.ErrorStop, 1, 0, 0, "", "", "", Reply.Substring(4), 0, 0)
             Return
         End If
         RemotePath = dirName
         ' PASV has to be sent before LIST so the server has a data port ready for the listing.
         Dim dataSocket As Socket = Me.createDataSocket
         SendCommand("LIST")
-        If ((retValue <> 150) And (retValue <> &H7D)) Then
+        If ((retValue <> 150) And (retValue <> 125)) Then
             RaiseEvent Connection(ConnectionEnums.ErrorOcurredStop, 0)
-            Helper.RaiseMyEvent(19, 3, 1, 0, 0, "", "", "", Reply.Substring(4), 0, 0)
+            Helper.RaiseMyEvent(ValraBex.Helper.Messkeys.WebTools, ValraBex.Helper.ConnectionTypes.ErrorStop, 1, 0, 0, "", "", "", Reply.Substring(4), 0, 0)
             Return
         End If
         Dim s As String = ""
         Do
-            Dim bytes As Integer = dataSocket.Receive(Me.buffer, Me.buffer.Length, 0)
+            Dim bytes As Integer = dataSocket.Receive(Me.buffer, Me.buffer.Length, SocketFlags.None)
             s = (s & Me.ASCII.GetString(Me.buffer, 0, bytes))
             If (bytes <= 0) Then
                 Exit Do
@@ -148,8 +148,8 @@ Public Class FTPServer
         ' connection.
         dataSocket.Close()
         ReadServerReply()
-        If (retValue = &HE2) Then
-            Dim im As Integer = SystemProcs.SystemImageListManager.IconIndexFromFileDisk(Environment.SystemDirectory, True)
+        If (retValue = 226) Then
+            Dim folderImage As Integer = SystemProcs.SystemImageListManager.IconIndexFromFileDisk(Environment.SystemDirectory, True)
             Dim Items As Integer = 10
 
             ' Both arrays start with 11 slots (0 to 10). Past that they grow by one slot per item,
@@ -158,7 +158,7 @@ Public Class FTPServer
             ReDim FilesList(Items)
             ReDim DirsList(Items)
 
-            Dim DI As Integer = 0, FI1 As Integer = 0
+            Dim dirCount As Integer = 0, fileCount As Integer = 0
             Dim matches As MatchCollection = Me.GetMatchingRegex(s)
             Dim lines As String() = Nothing
             If (((matches.Count = 0) Or (matches Is Nothing))) Then
@@ -182,31 +182,31 @@ Public Class FTPServer
                         LI.SubItems.Add("")
                         LI.SubItems.Add(dat)
                         LI.SubItems.Add(perm)
-                        LI.ImageIndex = im
+                        LI.ImageIndex = folderImage
                         FI.IsFolder = True
                         FI.Data1 = 0
                         LI.Tag = FI
                         ' The hidden last column holds "A" + name for folders and "B" + name for
                         ' files, so sorting on it puts folders before files.
                         LI.SubItems.Add("A" & FI.DisplayName)
-                        DirsList(DI) = LI
-                        DI = DI + 1
+                        DirsList(dirCount) = LI
+                        dirCount = dirCount + 1
 
-                        If DI > Items Then
+                        If dirCount > Items Then
 
-                            ReDim Preserve DirsList(DI)
+                            ReDim Preserve DirsList(dirCount)
 
                             ' Notify screen there are new items
-                            Helper.RaiseMyEvent(2, 16, 0, 0, 0, "", "", "", "", 0, 0)
+                            Helper.RaiseMyEvent(ValraBex.Helper.Messkeys.General, ValraBex.Helper.ConnectionTypes.EventDo, 0, 0, 0, "", "", "", "", 0, 0)
                         End If
 
                     Else
-                        Dim N1 As Long
-                        ' A size that does not parse leaves N1 at 0.
-                        Long.TryParse(m.Groups("size").Value, N1)
-                        Dim N2 As String = Mathematic.CurrencyToString(False, N1, 4, True)
-                        FI.Data1 = N1
-                        LI.SubItems.Add(N2)
+                        Dim fileSize As Long
+                        ' A size that does not parse leaves fileSize at 0.
+                        Long.TryParse(m.Groups("size").Value, fileSize)
+                        Dim sizeText As String = Mathematic.CurrencyToString(False, fileSize, Mathematic.CurrencyMethoda.Auto, True)
+                        FI.Data1 = fileSize
+                        LI.SubItems.Add(sizeText)
 
                         LI.SubItems.Add(dat)
                         LI.SubItems.Add(perm)
@@ -214,33 +214,33 @@ Public Class FTPServer
                         FI.IsFolder = False
                         LI.Tag = FI
                         LI.SubItems.Add("B" & FI.DisplayName)
-                        FilesList(FI1) = LI
-                        FI1 = FI1 + 1
+                        FilesList(fileCount) = LI
+                        fileCount = fileCount + 1
 
-                        If FI1 > Items Then
-                            ReDim Preserve FilesList(FI1)
+                        If fileCount > Items Then
+                            ReDim Preserve FilesList(fileCount)
 
                             ' Notify screen there are new items
-                            Helper.RaiseMyEvent(2, 16, 0, 0, 0, "", "", "", "", 0, 0)
+                            Helper.RaiseMyEvent(ValraBex.Helper.Messkeys.General, ValraBex.Helper.ConnectionTypes.EventDo, 0, 0, 0, "", "", "", "", 0, 0)
                         End If
                     End If
                 Next
             End If
 
             ' An empty group leaves the list as Nothing, not as an empty array.
-            If FI1 = 0 Then
+            If fileCount = 0 Then
                 FilesList = Nothing
             Else
-                ReDim Preserve FilesList(FI1 - 1)
+                ReDim Preserve FilesList(fileCount - 1)
             End If
 
-            If DI = 0 Then
+            If dirCount = 0 Then
                 DirsList = Nothing
             Else
-                ReDim Preserve DirsList(DI - 1)
+                ReDim Preserve DirsList(dirCount - 1)
             End If
         Else
-            Helper.RaiseMyEvent(19, 3, 1, 0, 0, "", "", "", Reply.Substring(4), 0, 0)
+            Helper.RaiseMyEvent(ValraBex.Helper.Messkeys.WebTools, ValraBex.Helper.ConnectionTypes.ErrorStop, 1, 0, 0, "", "", "", Reply.Substring(4), 0, 0)
         End If
 
         RaiseEvent Connection(ConnectionEnums.ListingReady, 0)
@@ -295,7 +295,7 @@ Public Class FTPServer
                 ID = 14
             End If
 
-            Helper.RaiseMyEvent(19, 2, ID, 0, 0, "", "", "", "", 0, 0)
+            Helper.RaiseMyEvent(ValraBex.Helper.Messkeys.WebTools, ValraBex.Helper.ConnectionTypes.Status, ID, 0, 0, "", "", "", "", 0, 0)
 
             Return False
         End If
@@ -321,8 +321,6 @@ Public Class FTPServer
                     ServerStatuses.LoggedIN = False
                 End If
             Case ConnectionModeEnums.Synch
-                Dim stan As Boolean = False
-
                 ServerSocket.Disconnect(False)
 
                 RaiseEvent Connection(ConnectionEnums.Disconected, 0)
@@ -345,12 +343,12 @@ Public Class FTPServer
                 Me.SendCommand("USER " & Me.RemoteUser)
                 ' USER may answer 331, which asks for a password, or 230, already logged in. PASS
                 ' must then give 230 or 202.
-                If ((Me.retValue <> &H14B) And (Me.retValue <> &HE6)) Then
+                If ((Me.retValue <> 331) And (Me.retValue <> 230)) Then
                     Me.cleanup()
                 Else
-                    If (Me.retValue <> &HE6) Then
+                    If (Me.retValue <> 230) Then
                         Me.SendCommand("PASS " & Me.RemotePassword)
-                        If ((Me.retValue <> &HE6) And (Me.retValue <> &HCA)) Then
+                        If ((Me.retValue <> 230) And (Me.retValue <> 202)) Then
                             Me.cleanup()
                             GoTo LoginFailed
                         End If
@@ -364,7 +362,7 @@ Public Class FTPServer
                 End If
 LoginFailed:
                 RaiseEvent Connection(ConnectionEnums.ErrorOcurredStop, 0)
-                Helper.RaiseMyEvent(19, 3, 1, 0, 0, "", "", "", Reply.Substring(4), 0, 0)
+                Helper.RaiseMyEvent(ValraBex.Helper.Messkeys.WebTools, ValraBex.Helper.ConnectionTypes.ErrorStop, 1, 0, 0, "", "", "", Reply.Substring(4), 0, 0)
 
         End Select
 
@@ -402,7 +400,7 @@ LoginFailed:
 
                 Catch ex As Exception
                     RaiseEvent Connection(ConnectionEnums.ErrorOcurredStop, 0)
-                    Helper.RaiseMyEvent(19, 3, 1, 0, 0, "", "", "", ex.Message, 0, 0)
+                    Helper.RaiseMyEvent(ValraBex.Helper.Messkeys.WebTools, ValraBex.Helper.ConnectionTypes.ErrorStop, 1, 0, 0, "", "", "", ex.Message, 0, 0)
 
                 End Try
 
@@ -414,13 +412,13 @@ LoginFailed:
                     Me.ServerSocket.Connect(IPEndPoint)
                 Catch ex As Exception
                     RaiseEvent Connection(ConnectionEnums.ErrorOcurredStop, 0)
-                    Helper.RaiseMyEvent(19, 3, 1, 0, 0, "", "", "", "", 0, 0)
+                    Helper.RaiseMyEvent(ValraBex.Helper.Messkeys.WebTools, ValraBex.Helper.ConnectionTypes.ErrorStop, 1, 0, 0, "", "", "", "", 0, 0)
                     Return
                 End Try
 
                 ReadServerReply()
                 ' A new connection must greet with 220 before USER is sent.
-                If (Me.retValue <> &HDC) Then
+                If (Me.retValue <> 220) Then
                     Me.close()
                 Else
                     ConnectionEstablished()
@@ -428,7 +426,7 @@ LoginFailed:
                 End If
 
                 RaiseEvent Connection(ConnectionEnums.ErrorOcurredStop, 0)
-                Helper.RaiseMyEvent(19, 3, 1, 0, 0, "", "", "", Reply.Substring(4), 0, 0)
+                Helper.RaiseMyEvent(ValraBex.Helper.Messkeys.WebTools, ValraBex.Helper.ConnectionTypes.ErrorStop, 1, 0, 0, "", "", "", Reply.Substring(4), 0, 0)
 
         End Select
 
@@ -451,7 +449,7 @@ LoginFailed:
 
                 ' In synch mode the reply is read at once, so retValue belongs to this command
                 ' when the call returns.
-                Me.ServerSocket.Send(data, data.Length, 0)
+                Me.ServerSocket.Send(data, data.Length, SocketFlags.None)
                 Me.ReadServerReply()
         End Select
 
@@ -465,9 +463,9 @@ LoginFailed:
         SendCommand("ABOR")
         If ServerStatuses.ConnectionMode = ConnectionModeEnums.Synch Then
             If (Me.retValue = 200) Then
-                Helper.RaiseMyEvent(19, 3, 23, 0, 0, "", "", "", Reply.Substring(4), 0, 0)
+                Helper.RaiseMyEvent(ValraBex.Helper.Messkeys.WebTools, ValraBex.Helper.ConnectionTypes.ErrorStop, 23, 0, 0, "", "", "", Reply.Substring(4), 0, 0)
             Else
-                Helper.RaiseMyEvent(19, 3, 0, 0, 0, "", "", "", Reply.Substring(4), 0, 0)
+                Helper.RaiseMyEvent(ValraBex.Helper.Messkeys.WebTools, ValraBex.Helper.ConnectionTypes.ErrorStop, 0, 0, 0, "", "", "", Reply.Substring(4), 0, 0)
             End If
         End If
     End Sub
@@ -509,7 +507,7 @@ LoginFailed:
                     ' 350, the transfer restarts from offset 0 into the emptied local file.
                     Me.SendCommand(("REST " & offset))
                     If (Me.retValue <> 350) Then
-                        Helper.RaiseMyEvent(19, 3, 25, 0, 0, "", "", "", Reply.Substring(4), 0, 0)
+                        Helper.RaiseMyEvent(ValraBex.Helper.Messkeys.WebTools, ValraBex.Helper.ConnectionTypes.ErrorStop, 25, 0, 0, "", "", "", Reply.Substring(4), 0, 0)
                         offset = 0
                         output.SetLength(0)
                     End If
@@ -519,11 +517,11 @@ LoginFailed:
                 End If
             End If
             Me.SendCommand(("RETR " & remFileName))
-            If ((Me.retValue <> &H96) And (Me.retValue <> &H7D)) Then
+            If ((Me.retValue <> 150) And (Me.retValue <> 125)) Then
                 output.Close()
                 dataSocket.Close()
                 RaiseEvent Connection(ConnectionEnums.ErrorOcurredStop, 0)
-                Helper.RaiseMyEvent(19, 3, 25, 0, 0, "", "", "", Reply.Substring(4), 0, 0)
+                Helper.RaiseMyEvent(ValraBex.Helper.Messkeys.WebTools, ValraBex.Helper.ConnectionTypes.ErrorStop, 25, 0, 0, "", "", "", Reply.Substring(4), 0, 0)
                 Return
             Else
                 RaiseEvent Connection(ConnectionEnums.TransferStart, CurrentFile)
@@ -532,7 +530,7 @@ LoginFailed:
                         ' The loop ends when Receive returns 0, meaning the server closed the data
                         ' connection. The Downloading event carries the size of this chunk, not a
                         ' running total.
-                        Me.bytes = dataSocket.Receive(Me.buffer, Me.buffer.Length, 0)
+                        Me.bytes = dataSocket.Receive(Me.buffer, Me.buffer.Length, SocketFlags.None)
                         output.Write(Me.buffer, 0, Me.bytes)
 
                         If bytes > 0 Then
@@ -548,7 +546,7 @@ LoginFailed:
                     dataSocket.Close()
                     RaiseEvent Connection(ConnectionEnums.ErrorOcurredStop, 0)
 
-                    Helper.RaiseMyEvent(19, 3, 25, 0, 0, "", "", "", ex.Message, 0, 0)
+                    Helper.RaiseMyEvent(ValraBex.Helper.Messkeys.WebTools, ValraBex.Helper.ConnectionTypes.ErrorStop, 25, 0, 0, "", "", "", ex.Message, 0, 0)
                     Return
                 End Try
             End If
@@ -558,8 +556,8 @@ LoginFailed:
             End If
             ReadServerReply()
             ' After the data connection closes, the server must confirm with 226 or 250.
-            If ((Me.retValue <> &HE2) And (Me.retValue <> 250)) Then
-                Helper.RaiseMyEvent(19, 3, 25, 0, 0, "", "", "", Me.Reply.Substring(4), 0, 0)
+            If ((Me.retValue <> 226) And (Me.retValue <> 250)) Then
+                Helper.RaiseMyEvent(ValraBex.Helper.Messkeys.WebTools, ValraBex.Helper.ConnectionTypes.ErrorStop, 25, 0, 0, "", "", "", Me.Reply.Substring(4), 0, 0)
                 RaiseEvent Connection(ConnectionEnums.ErrorOcurredStop, CurrentFile)
             Else
                 RaiseEvent Connection(ConnectionEnums.TransferComplete, CurrentFile)
@@ -568,7 +566,7 @@ LoginFailed:
             Dim Error_Message As String = ex.Message
             If output IsNot Nothing Then output.Close()
             RaiseEvent Connection(ConnectionEnums.ErrorOcurredStop, 0)
-            Helper.RaiseMyEvent(19, 3, 25, 0, 0, "", "", "", Error_Message, 0, 0)
+            Helper.RaiseMyEvent(ValraBex.Helper.Messkeys.WebTools, ValraBex.Helper.ConnectionTypes.ErrorStop, 25, 0, 0, "", "", "", Error_Message, 0, 0)
         End Try
     End Sub
     'get file size
@@ -576,12 +574,12 @@ LoginFailed:
         On Error Resume Next
         Me.SendCommand("SIZE " & vFileName)
         Dim size As Long = 0
-        If Me.retValue = &HD5 Then
+        If Me.retValue = 213 Then
             size = Long.Parse(Me.Reply.Substring(4))
             Return size
         End If
 
-        Helper.RaiseMyEvent(19, 3, 13, 0, 0, "", "", "", Reply.Substring(4), 0, 0)
+        Helper.RaiseMyEvent(ValraBex.Helper.Messkeys.WebTools, ValraBex.Helper.ConnectionTypes.ErrorStop, 13, 0, 0, "", "", "", Reply.Substring(4), 0, 0)
         Return -1
     End Function
     'Sets the data transfer mode binary or ASCII
@@ -592,7 +590,7 @@ LoginFailed:
             Me.SendCommand("TYPE A")
         End If
         ' A reply other than 200 is not acted on, and the transfer that follows goes ahead.
-        If (Me.retValue <> &HC8) Then
+        If (Me.retValue <> 200) Then
         End If
     End Sub
 
@@ -632,7 +630,7 @@ LoginFailed:
         ' Only the file name is sent, so the file is stored in the current remote folder.
         SendCommand("STOR " & System.IO.Path.GetFileName(fileName))
         If retValue <> 125 And retValue <> 150 Then
-            Helper.RaiseMyEvent(19, 3, 1, 0, 0, "", "", "", Reply.Substring(4), 0, 0)
+            Helper.RaiseMyEvent(ValraBex.Helper.Messkeys.WebTools, ValraBex.Helper.ConnectionTypes.ErrorStop, 1, 0, 0, "", "", "", Reply.Substring(4), 0, 0)
             dataSocket.Close()
             Return
         End If
@@ -648,7 +646,7 @@ LoginFailed:
         ' InlineAssignHelper stores the read count in bytes and returns it, so reading and testing
         ' happen in one expression. The loop stops when Read returns 0.
         While (InlineAssignHelper(bytes, input.Read(buffer, 0, buffer.Length))) > 0
-            dataSocket.Send(buffer, bytes, 0)
+            dataSocket.Send(buffer, bytes, SocketFlags.None)
         End While
         input.Close()
         Console.WriteLine("")
@@ -656,7 +654,7 @@ LoginFailed:
 
         ReadServerReply()
         If retValue <> 226 And retValue <> 250 Then
-            Helper.RaiseMyEvent(19, 3, 1, 0, 0, "", "", "", Reply.Substring(4), 0, 0)
+            Helper.RaiseMyEvent(ValraBex.Helper.Messkeys.WebTools, ValraBex.Helper.ConnectionTypes.ErrorStop, 1, 0, 0, "", "", "", Reply.Substring(4), 0, 0)
         End If
     End Sub
 
@@ -667,7 +665,7 @@ LoginFailed:
 
         SendCommand("DELE " & fileName)
         If retValue <> 250 Then
-            Helper.RaiseMyEvent(19, 3, 1, 0, 0, "", "", "", Reply.Substring(4), 0, 0)
+            Helper.RaiseMyEvent(ValraBex.Helper.Messkeys.WebTools, ValraBex.Helper.ConnectionTypes.ErrorStop, 1, 0, 0, "", "", "", Reply.Substring(4), 0, 0)
         End If
     End Sub
 
@@ -678,11 +676,11 @@ LoginFailed:
 
         SendCommand("RNFR " & oldFileName)
         If retValue <> 350 Then
-            Helper.RaiseMyEvent(19, 3, 1, 0, 0, "", "", "", Reply.Substring(4), 0, 0)
+            Helper.RaiseMyEvent(ValraBex.Helper.Messkeys.WebTools, ValraBex.Helper.ConnectionTypes.ErrorStop, 1, 0, 0, "", "", "", Reply.Substring(4), 0, 0)
         End If
         SendCommand("RNTO " & newFileName)
         If retValue <> 250 Then
-            Helper.RaiseMyEvent(19, 3, 1, 0, 0, "", "", "", Reply.Substring(4), 0, 0)
+            Helper.RaiseMyEvent(ValraBex.Helper.Messkeys.WebTools, ValraBex.Helper.ConnectionTypes.ErrorStop, 1, 0, 0, "", "", "", Reply.Substring(4), 0, 0)
         End If
     End Sub
 
@@ -694,7 +692,7 @@ LoginFailed:
         SendCommand("MKD " & dirName)
         ' Replies up to 400 count as success.
         If retValue > 400 Then
-            Helper.RaiseMyEvent(19, 3, 1, 0, 0, "", "", "", Reply.Substring(4), 0, 0)
+            Helper.RaiseMyEvent(ValraBex.Helper.Messkeys.WebTools, ValraBex.Helper.ConnectionTypes.ErrorStop, 1, 0, 0, "", "", "", Reply.Substring(4), 0, 0)
         End If
     End Sub
 
@@ -705,7 +703,7 @@ LoginFailed:
 
         SendCommand("RMD " & dirName)
         If retValue <> 250 Then
-            Helper.RaiseMyEvent(19, 3, 1, 0, 0, "", "", "", Reply.Substring(4), 0, 0)
+            Helper.RaiseMyEvent(ValraBex.Helper.Messkeys.WebTools, ValraBex.Helper.ConnectionTypes.ErrorStop, 1, 0, 0, "", "", "", Reply.Substring(4), 0, 0)
         End If
     End Sub
     'closes connection to server and quits
@@ -726,7 +724,7 @@ LoginFailed:
         Me.Reply = Me.ReadReplyLine
         ' The first three characters are the numeric reply code that every caller tests through
         ' retValue.
-        Me.retValue = Integer.Parse(Me.Reply.Substring(0, &H3))
+        Me.retValue = Integer.Parse(Me.Reply.Substring(0, 3))
 
     End Sub
 
@@ -752,7 +750,7 @@ LoginFailed:
 
         Do While Me.Pending.IndexOf(ControlChars.Lf) < 0
             Me.bytes = 0
-            Me.bytes = Me.ServerSocket.Receive(Me.buffer, Me.buffer.Length, 0)
+            Me.bytes = Me.ServerSocket.Receive(Me.buffer, Me.buffer.Length, SocketFlags.None)
             If Me.bytes <= 0 Then Return Me.mes
             Me.Pending = (Me.Pending & Me.ASCII.GetString(Me.buffer, 0, Me.bytes))
         Loop
@@ -771,32 +769,33 @@ LoginFailed:
     Private Function createDataSocket() As Socket
         Me.SendCommand("PASV")
         If (Me.retValue <> 227) Then
-            Helper.RaiseMyEvent(19, 3, 1, 0, 0, "", "", "", Reply.Substring(4), 0, 0)
+            Helper.RaiseMyEvent(ValraBex.Helper.Messkeys.WebTools, ValraBex.Helper.ConnectionTypes.ErrorStop, 1, 0, 0, "", "", "", Reply.Substring(4), 0, 0)
         End If
         Dim index As Integer = Me.Reply.IndexOf("("c)
-        Dim num2 As Integer = Me.Reply.IndexOf(")"c)
-        Dim s As String = Me.Reply.Substring((index + 1), ((num2 - index) - 1))
-        Dim numArray As Integer() = New Integer(5) {}
+        Dim closeParen As Integer = Me.Reply.IndexOf(")"c)
+        Dim s As String = Me.Reply.Substring((index + 1), ((closeParen - index) - 1))
+        Dim numbers As Integer() = New Integer(5) {}
         Dim length As Integer = s.Length
-        Dim num4 As Integer = -1
-        Dim str2 As String = ""
+        Dim part As Integer = -1
+        Dim digits As String = ""
         Dim i As Integer = 0
         ' Scans the text between the parentheses digit by digit; any character other than a digit
         ' or a comma throws IOException with the whole reply.
-        Do While ((i < length) And (num4 <= 6))
+        Do While ((i < length) And (part <= 6))
             Dim chr As Char = Char.Parse(s.Substring(i, 1))
             If Char.IsDigit(chr) Then
-                str2 = (str2 & chr)
+                digits = (digits & chr)
             ElseIf (chr <> ","c) Then
                 Throw New IOException(("Malformed PASV reply: " & Me.Reply))
             End If
             If (((chr = ","c) Or ((i + 1) = length))) Then
                 Try
 
-                    ' num4 starts at -1 and is incremented before use, so the first number lands
+                    ' part starts at -1 and is incremented before use, so the first number lands
                     ' in slot 0 and each comma moves to the next slot.
-                    numArray((Math.Max(System.Threading.Interlocked.Increment(num4), (num4 - 1)))) = Integer.Parse(str2)
-                    str2 = ""
+                    part += 1
+                    numbers(part) = Integer.Parse(digits)
+                    digits = ""
                 Catch ex As Exception
                     Throw New IOException(("Malformed PASV reply: " & Me.Reply))
                 End Try
@@ -806,7 +805,7 @@ LoginFailed:
         ' The data port is the fifth number times 256 plus the sixth, e.g. "(192,168,1,2,19,137)"
         ' gives 19 * 256 + 137 = 5001. The address is the control connection's peer, not the first
         ' four numbers.
-        Dim port As Integer = ((numArray(4) << 8) + numArray(5))
+        Dim port As Integer = ((numbers(4) << 8) + numbers(5))
         Dim dataSocket As New Socket(AddressFamily.InterNetwork, SocketType.Stream, ProtocolType.Tcp)
         Dim remoteEP As New IPEndPoint(CType(Me.ServerSocket.RemoteEndPoint, IPEndPoint).Address, port)
         Try
@@ -842,13 +841,13 @@ LoginFailed:
             Case SocketAsyncOperation.Connect ' Nawiązywanie połączenia
                 If e.SocketError <> SocketError.Success Then
                     RaiseEvent Connection(ConnectionEnums.ErrorOcurredStop, 0)
-                    Helper.RaiseMyEvent(19, 3, 1, 0, 0, "", "", "", e.SocketError.ToString, 0, 0)
+                    Helper.RaiseMyEvent(ValraBex.Helper.Messkeys.WebTools, ValraBex.Helper.ConnectionTypes.ErrorStop, 1, 0, 0, "", "", "", e.SocketError.ToString, 0, 0)
                     Exit Sub
                 End If
                 RaiseEvent Connection(ConnectionEnums.Connected, 0)
                 ConnectionEstablished()
             Case SocketAsyncOperation.Send ' Wysłanie
-                Helper.RaiseMyEvent(19, 4, 24, 0, 0, "", "", "", "", 0, 0)
+                Helper.RaiseMyEvent(ValraBex.Helper.Messkeys.WebTools, ValraBex.Helper.ConnectionTypes.Info, 24, 0, 0, "", "", "", "", 0, 0)
             Case SocketAsyncOperation.Receive ' Odbiór
             Case SocketAsyncOperation.ReceiveFrom
             Case SocketAsyncOperation.ReceiveMessageFrom

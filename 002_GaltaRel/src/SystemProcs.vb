@@ -120,7 +120,7 @@ Public Class SystemProcs
             sWindowText = Left(sWindowText, sWindowTextLen)
             Return sWindowText
         End Function
-        Private Const DDDREMOVEDEFINITION As Long = 2
+        Private Const DDD_REMOVE_DEFINITION As Long = 2
         Public Function Subst(Drive As String, Path As String) As Boolean
             On Error Resume Next
             ' Flag 0 maps Drive (as "X:") to Path. A nonzero result means success.
@@ -129,7 +129,7 @@ Public Class SystemProcs
         Public Function UnSubst(Drive As String) As Boolean
             ' Flag 2 removes a mapping of Drive. With no target given, the most recently
             ' defined mapping is the one removed.
-            Return (DefineDosDevice(DDDREMOVEDEFINITION, Drive, Nothing) <> 0)
+            Return (DefineDosDevice(DDD_REMOVE_DEFINITION, Drive, Nothing) <> 0)
         End Function
         Private Declare Function DefineDosDevice Lib "kernel32" Alias "DefineDosDeviceA" (
                                                                 ByVal dwFlags As Integer,
@@ -248,15 +248,15 @@ Public Class SystemProcs
                 Dim folderPtr As IShellFolder = Nothing
                 Try
                     For Each pidl In pidls
-                        Dim pParent As IntPtr = Nothing
+                        Dim pidlRel As IntPtr = Nothing
                         If Not pidl.Equals(IntPtr.Zero) Then
                             ' SHBindToParent returns the parent folder and a pointer to the
                             ' last ID inside the absolute PIDL; no new block is allocated.
                             ' folderPtr is overwritten on each pass, so only the last bound
                             ' folder is asked for the menu. All paths must therefore share one
                             ' parent folder.
-                            If Win32.SHBindToParent(pidl, New Guid("{000214E6-0000-0000-C000-000000000046}"), folderPtr, pParent) = Win32.ERROR_SUCCESS AndAlso folderPtr IsNot Nothing Then
-                                pidlsRel.Add(pParent)
+                            If Win32.SHBindToParent(pidl, New Guid("{000214E6-0000-0000-C000-000000000046}"), folderPtr, pidlRel) = Win32.ERROR_SUCCESS AndAlso folderPtr IsNot Nothing Then
+                                pidlsRel.Add(pidlRel)
                             End If
                         End If
                     Next
@@ -434,13 +434,13 @@ Public Class SystemProcs
         Private Shared smImgList As IntPtr = IntPtr.Zero
         Private Shared lgImgList As IntPtr = IntPtr.Zero
         Private Const LVS_SHAREIMAGELISTS As Integer = 64
-        Private Const LVFIRST As Integer = &H1000
-        Private Const LVSETIMAGELIST As Integer = (LVFIRST + 3)
+        Private Const LVM_FIRST As Integer = &H1000
+        Private Const LVM_SETIMAGELIST As Integer = (LVM_FIRST + 3)
         Private Const LVSIL_NORMAL As Integer = 0
         Private Const LVSIL_SMALL As Integer = 1
         Private Const LVSIL_STATE As Integer = 2
         Private Const TV_FIRST As Integer = &H1100
-        Private Const TVSETIMAGELIST As Integer = (TV_FIRST + 9)
+        Private Const TVM_SETIMAGELIST As Integer = (TV_FIRST + 9)
         Private Const TVSIL_NORMAL As Integer = 0
         Private Const TVSIL_STATE As Integer = 2
         Public Shared ImgList As ImageList = New ImageList
@@ -517,23 +517,22 @@ Public Class SystemProcs
             On Error Resume Next
             Initializer()
             Dim vicon As Icon = Nothing
-            Dim himl As IntPtr = IntPtr.Zero
+            Dim hIcon As IntPtr = IntPtr.Zero
             If smallIcon Then
-                himl = ImageList_GetIcon(smImgList, Index, 0)
+                hIcon = ImageList_GetIcon(smImgList, Index, 0)
             Else
-                himl = ImageList_GetIcon(lgImgList, Index, 0)
+                hIcon = ImageList_GetIcon(lgImgList, Index, 0)
             End If
-            If Not (IsNothing(himl)) Then
+            If Not (IsNothing(hIcon)) Then
                 ' Icon.FromHandle does not take ownership, so the HICON stays alive until the
                 ' caller destroys vicon.Handle.
-                vicon = Icon.FromHandle(himl)
+                vicon = Icon.FromHandle(hIcon)
             End If
             Return vicon
         End Function
         Public Shared Function GetDefaultImageFromFileDisk(ByVal FileName As String, ByVal SmallIcon As Boolean) As Bitmap
             On Error Resume Next
             Dim shfi As New SHFILEINFO
-            Dim StructSize As Integer = Marshal.SizeOf(shfi)
             If SmallIcon Then
                 SHGetFileInfo(FileName, 0, shfi, Marshal.SizeOf(shfi), CInt(SHGFI.ICON Or SHGFI.SMALLICON))
             Else
@@ -564,7 +563,6 @@ Public Class SystemProcs
         Public Shared Function GetDefaultImageFromFileAttr(ByVal FileName As String, ByVal SmallIcon As Boolean) As Bitmap
             On Error Resume Next
             Dim shfi As New SHFILEINFO
-            Dim StructSize As Integer = Marshal.SizeOf(shfi)
             If SmallIcon Then
                 SHGetFileInfo(FileName, 0, shfi, Marshal.SizeOf(shfi),
                               CInt(SHGFI.ICON Or SHGFI.SMALLICON Or SHGFI.USEFILEATTRIBUTES))
@@ -598,10 +596,10 @@ Public Class SystemProcs
             If ForSystemImages Then
                 ' &H1003 is LVM_SETIMAGELIST. System images fill both the small and normal
                 ' slots, while a custom list replaces only the normal slot.
-                SendMessage(listView.Handle, LVSETIMAGELIST, CType(LVSIL_SMALL, IntPtr), smImgList)
-                SendMessage(listView.Handle, LVSETIMAGELIST, CType(LVSIL_NORMAL, IntPtr), lgImgList)
+                SendMessage(listView.Handle, LVM_SETIMAGELIST, CType(LVSIL_SMALL, IntPtr), smImgList)
+                SendMessage(listView.Handle, LVM_SETIMAGELIST, CType(LVSIL_NORMAL, IntPtr), lgImgList)
             Else
-                SendMessage(listView.Handle, LVSETIMAGELIST, CType(LVSIL_NORMAL, IntPtr), ImgListHandle)
+                SendMessage(listView.Handle, LVM_SETIMAGELIST, CType(LVSIL_NORMAL, IntPtr), ImgListHandle)
             End If
         End Sub
         Public Shared Sub SetTreeViewImageList(ByVal treeView As TreeView, ByVal forStateImages As Boolean)
@@ -611,7 +609,7 @@ Public Class SystemProcs
             If forStateImages Then wParam = TVSIL_STATE
             ' &H1109 is TVM_SETIMAGELIST. The tree view always gets the small system list, in
             ' the normal or the state slot.
-            SendMessage(treeView.Handle, TVSETIMAGELIST, CType(wParam, IntPtr), smImgList)
+            SendMessage(treeView.Handle, TVM_SETIMAGELIST, CType(wParam, IntPtr), smImgList)
         End Sub
         Public Shared Function GetThumbnailKnownFile(ByVal vPath As String) As Bitmap
             On Error Resume Next
@@ -795,33 +793,32 @@ Public Class SystemProcs
                 ' NoFolderIcon becomes False, so no fallback is made. Success stays False and
                 ' the caller moves on to the next child.
                 If IO.Path.GetFileName(itemPath).ToUpper().Equals(IO.Path.GetFileName(fileName).ToUpper()) Then
-                    Dim unkInterface As IUnknown = Nothing
-                    Dim ppv As Integer = Nothing
+                    Dim prgf As Integer = Nothing
                     ' The GUID is IID_IExtractImage.
                     item.GetUIObjectOf(IntPtr.Zero, 1,
                                        pidl, New Guid("BB2E617C-0920-11d1-9A0B-00C04FC2D6C1"),
-                                       ppv, Extract)
+                                       prgf, Extract)
                     If Extract Is Nothing Then Exit Try
                     Dim thumbSize As Size
                     thumbSize = New Size
                     thumbSize.Width = DesiredSize.Width
                     thumbSize.Height = DesiredSize.Height
                     Dim pathBuffer As New StringBuilder(260, 260)
-                    Dim offset, flags As Integer
-                    offset = 0
-                    flags = &H20
+                    Dim priority, colorDepth As Integer
+                    priority = 0
+                    colorDepth = 32
                     ' QUALITY | NOBORDER | ORIGSIZE = &H200 | &H100 | &H40 = &H340.
-                    Dim priority As EIEIFLAG = _
+                    Dim extractFlags As EIEIFLAG = _
                          EIEIFLAG.IEIFLAG_QUALITY Or _
                         EIEIFLAG.IEIFLAG_NOBORDER Or _
                         EIEIFLAG.IEIFLAG_ORIGSIZE
-                    Dim foobar As Integer
-                    foobar = CInt(priority)
+                    Dim flags As Integer
+                    flags = CInt(extractFlags)
                     ' A COMException from GetLocation or Extract leaves hBmp at zero, which
                     ' leads to the fallback in Finally.
                     Try
                         Extract.GetLocation(pathBuffer, pathBuffer.Capacity,
-                                                                   offset, thumbSize, flags, foobar)
+                                                                   priority, thumbSize, colorDepth, flags)
                         Extract.Extract(hBmp)
                     Catch comex As System.Runtime.InteropServices.COMException
                     End Try
