@@ -265,11 +265,11 @@ Partial Public Class Folders
         Public Shared Function GUIDToCLSID(vpath As String) As SystemCommons.CSIDL
             On Error Resume Next
             Dim cID As String
-            Dim vEndChars As String = "{"
-            Dim vStartChars As String = "}"
+            Dim vStartChars As String = "{"
+            Dim vEndChars As String = "}"
             ' The first delimiter passed is "{" and the second is "}". The cases below compare
             ' against the bare GUID, without braces.
-            cID = DataRoutines.BetweenChars(vpath, vEndChars, vStartChars)
+            cID = DataRoutines.BetweenChars(vpath, vStartChars, vEndChars)
             Select Case cID
                 Case "00021400-0000-0000-C000-000000000046" : GUIDToCLSID = SystemCommons.CSIDL.DESKTOP
                 ' A NONE result, whether listed here or from Case Else, makes GUIDToPath take
@@ -344,9 +344,9 @@ Partial Public Class Folders
         Private Shared Function GuidToLiteral(vpath As String) As String
             On Error Resume Next
             Dim cID As String
-            Dim vEndChars As String = "{"
-            Dim vStartChars As String = "}"
-            cID = DataRoutines.BetweenChars(vpath, vEndChars, vStartChars)
+            Dim vStartChars As String = "{"
+            Dim vEndChars As String = "}"
+            cID = DataRoutines.BetweenChars(vpath, vStartChars, vEndChars)
             Select Case cID
                 Case "00021400-0000-0000-C000-000000000046" : GuidToLiteral = "Desktop"
                 Case "00021401-0000-0000-C000-000000000046" : GuidToLiteral = "Link"
