@@ -217,13 +217,13 @@ Partial Public Class Folders
         ''' </summary>
         Public Shared Function CLSIDtoPath(cID As SystemCommons.CSIDL) As String
             On Error Resume Next
-            Dim ErrCode As Integer
+            Dim ret As Integer
             CLSIDtoPath = ""
             Dim vPath As New System.Text.StringBuilder(" ", 500)
             ' The enum is passed as its CSIDL number. A return of zero means the shell gave no
             ' path.
-            ErrCode = SHGetSpecialFolderPath(IntPtr.Zero, vPath, cID, False)
-            If ErrCode = 0 Then
+            ret = SHGetSpecialFolderPath(IntPtr.Zero, vPath, cID, False)
+            If ret = 0 Then
                 Select Case cID
                     Case SystemCommons.CSIDL.DESKTOP
                         CLSIDtoPath = "Desktop"
