@@ -135,13 +135,13 @@ Public Class Libraries
     Public Shared Function IsLibraryPath(vPath As String) As Boolean
         On Error Resume Next
 
-        Dim vXP As String
+        Dim vLibrariesPath As String
 
 
-        vXP = Microsoft.WindowsAPICodePack.Shell.KnownFolders.Libraries.Path
+        vLibrariesPath = Microsoft.WindowsAPICodePack.Shell.KnownFolders.Libraries.Path
 
         ' Plain prefix test. On any error, such as a Nothing path, the result stays False.
-        If vPath.StartsWith(vXP) Then
+        If vPath.StartsWith(vLibrariesPath) Then
             IsLibraryPath = True
         Else
         End If
