@@ -187,14 +187,13 @@ Partial Public Class Folders
     ''' rule is found or the rules cannot be read.
     ''' </summary>
     Public Shared Function IsPermission(vFolder As String) As Boolean
-        Dim path As String = vFolder
         ' Preset so that a directory with no Allow rules reports this text; any exception
         ' replaces it with its own message.
         ActionState.ReturnString = "Unauthorized Access"
         Dim allowed As Boolean = False
         Try
             Dim acl As System.Security.AccessControl.AuthorizationRuleCollection _
-                = System.IO.Directory.GetAccessControl(path).GetAccessRules( _
+                = System.IO.Directory.GetAccessControl(vFolder).GetAccessRules( _
                     True, _
                     True, _
                     GetType(System.Security.Principal.NTAccount))
