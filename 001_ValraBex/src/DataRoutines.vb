@@ -66,11 +66,11 @@ Public Class DataRoutines
     Public Shared Function BetweenChars(ByRef StrToSearch As String, ByRef ParseEntry As String, ByRef EndEntry As String) As String
         On Error Resume Next
         Tempstring = String.Empty
-        AA = InStr(StrToSearch, ParseEntry, CompareMethod.Text)
-        If AA = 0 Then Return ""
-        Xfa = InStr(AA + ParseEntry.Length, StrToSearch, EndEntry, CompareMethod.Text)
-        ' E.g. "id=[42]" with "[" and "]": AA=4 and Xfa=7, so Mid(s, 5, 2) = "42".
-        Tempstring = Mid(StrToSearch, AA + ParseEntry.Length, Xfa - AA - ParseEntry.Length)
+        MarkerPosition = InStr(StrToSearch, ParseEntry, CompareMethod.Text)
+        If MarkerPosition = 0 Then Return ""
+        EndMarkerPosition = InStr(MarkerPosition + ParseEntry.Length, StrToSearch, EndEntry, CompareMethod.Text)
+        ' E.g. "id=[42]" with "[" and "]": MarkerPosition=4 and EndMarkerPosition=7, so Mid(s, 5, 2) = "42".
+        Tempstring = Mid(StrToSearch, MarkerPosition + ParseEntry.Length, EndMarkerPosition - MarkerPosition - ParseEntry.Length)
         Tempstring = Tempstring.Replace(Chr(34), vbNullString)
         Tempstring = Tempstring.Trim
         Return Tempstring
@@ -110,9 +110,9 @@ Public Class DataRoutines
         If EntrySkad = "" Then
             LastPosition = InStr(1, StrToSearch, Chr(34), CompareMethod.Text)
         Else
-            AA = InStr(StrToSearch, EntrySkad, CompareMethod.Text)
-            If AA = 0 Then Return ""
-            FirstPosition = InStr(AA + (EntrySkad).Length, StrToSearch, Chr(34), CompareMethod.Text)
+            MarkerPosition = InStr(StrToSearch, EntrySkad, CompareMethod.Text)
+            If MarkerPosition = 0 Then Return ""
+            FirstPosition = InStr(MarkerPosition + (EntrySkad).Length, StrToSearch, Chr(34), CompareMethod.Text)
             LastPosition = InStr(FirstPosition + 1, StrToSearch, Chr(34), CompareMethod.Text)
         End If
         ' The slice starts on the opening quote, which the Replace below removes. E.g. name="abc"

@@ -6,6 +6,6 @@ Imports System.Windows.Forms
 ''' </summary>
 Module Declarations
     Public Tempstring As String
-    Public AA As Integer
-    Public Xfa As Integer
+    Public MarkerPosition As Integer
+    Public EndMarkerPosition As Integer
 End Module
