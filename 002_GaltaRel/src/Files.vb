@@ -38,7 +38,7 @@ Public Class Files
     'Win Api Deletion
     Public Declare Unicode Function SHFileOperation Lib "shell32.dll" Alias "SHFileOperation" (ByRef FileOp As SystemCommons.SHFILEOPSTRUCT) As Integer
     Private Declare Function GetProcAddressRegister Lib "kernel32" Alias "GetProcAddress" (ByVal hModule As Integer, ByVal lpProcName As String) As Integer
-    Private Declare Function LoadLibraryRegister Lib "`" Alias "LoadLibraryA" (ByVal lpLibFileName As String) As Integer
+    Private Declare Function LoadLibraryRegister Lib "kernel32" Alias "LoadLibraryA" (ByVal lpLibFileName As String) As Integer
     Private Declare Function FreeLibraryRegister Lib "kernel32" Alias "FreeLibrary" (ByVal hLibModule As Integer) As Integer
     Private Const STATUS_WAIT_0 As Short = 0
     Private Const WAIT_OBJECT_0 As Integer = STATUS_WAIT_0 + 0
